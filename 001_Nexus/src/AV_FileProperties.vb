@@ -78,6 +78,7 @@ Public Class AV_FileProperties
         Clipboard.SetText(richTextBox.Rtf, TextDataFormat.Rtf)
     End Sub
 
+#If WORD_INTEROP Then
     Private Sub CopyToWordClipboard(ByVal includeTimecode As Boolean, ByVal boldSpeakerId As Boolean)
         Dim wordApplication As New Microsoft.Office.Interop.Word.Application()
         Dim wordDocument As Microsoft.Office.Interop.Word.Document = wordApplication.Documents.Add()
@@ -104,6 +105,7 @@ Public Class AV_FileProperties
         wordDocument.Close(False)
         wordApplication.Quit()
     End Sub
+#End If
     Private Sub CopyToClipboardWithParagraphProperties(ByVal includeTimecode As Boolean, ByVal boldSpeakerId As Boolean)
         Dim rtfContent As New StringBuilder()
 

@@ -117,7 +117,6 @@ Partial Class About
         Controls.Add(pb_Logo)
         FormBorderStyle = FormBorderStyle.FixedSingle
         MaximizeBox = False
-        MdiChildrenMinimizedAnchorBottom = False
         MinimizeBox = False
         Name = "About"
         ShowIcon = False

@@ -90,10 +90,11 @@ Partial Public Class Form1
 
                             ' Trigger event 1 minute before expiration
                             Dim earlyTriggerTimer As New Timer()
+                            RenewSessionTimer = earlyTriggerTimer
                             ' The tick fires one minute before expiry. A token expiring in 15
                             ' minutes gives 900000 - 60000 = 840000 ms.
                             earlyTriggerTimer.Interval = CInt(durationUntilExpiration.TotalMilliseconds - 60000)
-                            AddHandler earlyTriggerTimer.Tick, AddressOf EarlyTriggerTimer_Tick
+                            AddHandler earlyTriggerTimer.Tick, AddressOf RenewSessionTimer_Tick
                             earlyTriggerTimer.Start()
                         End If
                         ' When the service flags a required password change, the user must finish
@@ -317,9 +318,10 @@ Partial Public Class Form1
 
                         ' Trigger event 1 minute before expiration
                         Dim earlyTriggerTimer As New Timer()
+                        AppRenewSessionTimer = earlyTriggerTimer
                         earlyTriggerTimer.Interval = CInt(durationUntilExpiration.TotalMilliseconds - 60000)
                         ' The service account's expiry goes to its own handler, not the user's.
-                        AddHandler earlyTriggerTimer.Tick, AddressOf EarlyTriggerAppTimer_Tick
+                        AddHandler earlyTriggerTimer.Tick, AddressOf AppRenewSessionTimer_Tick
                         earlyTriggerTimer.Start()
                     End If
                 End If

@@ -21,6 +21,7 @@ Partial Public Class Form1
         ' control is built. An exception from either propagates to the caller.
         Dim projectList As List(Of Project) = Await FetchProjects()
         Dim userCache As List(Of User) = Await FetchUserList()
+        Dim menuScope As New ProjectMenuScope(Nothing) With {.Users = userCache, .ProjectsPage = ntp, .MainForm = Me}
         Dim flowControls As New List(Of Control)
         ' This 6 drives every row size below. The table is 60 px, the container is 62 px, and the
         ' inner rows are 30 px each.
@@ -37,7 +38,7 @@ Partial Public Class Form1
             flowControls.Add(noJobsLabel)
         Else
             ' check which viewStyle
-            Select Case Me.MasterJobListStyle
+            Select Case Me.JobListStyle
                 ' The Classic view always groups by client. JobListSortBy only matters in the
                 ' Compact view.
                 Case JobListStyles.Classic
@@ -278,13 +279,13 @@ Partial Public Class Form1
 
                             Dim miStatus = New ToolStripMenuItem("Status")
                             Dim miActiveSatus = New ToolStripMenuItem("Active")
-                            AddHandler miActiveSatus.Click, AddressOf miChangeStatusActive_Click
+                            AddHandler miActiveSatus.Click, Sub() SetProjectActive(project.projectId)
                             Dim miRestrictedStatus = New ToolStripMenuItem("Restricted")
-                            AddHandler miRestrictedStatus.Click, AddressOf miChangeStatusRestricted_Click
+                            AddHandler miRestrictedStatus.Click, Sub() SetProjectRestricted(project.projectId)
                             Dim miArchivedStatus = New ToolStripMenuItem("Archived")
-                            AddHandler miArchivedStatus.Click, AddressOf miChangeStatusArchived_Click
+                            AddHandler miArchivedStatus.Click, Sub() ArchiveProject(project.projectId)
                             Dim miHiddenStatus = New ToolStripMenuItem("Hidden")
-                            AddHandler miHiddenStatus.Click, AddressOf miChangeStatusHidden_Click
+                            AddHandler miHiddenStatus.Click, Sub() HideProject(project.projectId)
 
                             ' Managers get Active, Restricted and Archived, and admins also get
                             ' Hidden. Any other role gets no Status menu at all, only Refresh and
@@ -303,8 +304,8 @@ Partial Public Class Form1
                                     cms.Items.Add(miStatus)
                             End Select
 
-                            AddHandler miProperties.Click, AddressOf MIProperties_Click
-                            AddHandler miRefresh.Click, AddressOf miRefresh_Click
+                            AddHandler miProperties.Click, Sub() ShowProjectProperties(project.projectId, userCache, enableDoubleClick)
+                            AddHandler miRefresh.Click, AddressOf RefreshProjectToolStripMenuItem_Click
                             procontainer.ContextMenuStrip = cms
 
                             gbClient.Controls.Add(procontainer)
@@ -328,8 +329,8 @@ Partial Public Class Form1
                                 ' client String here and a DateTime in the due-date branch.
                                 Dim groupContainer As New GroupContainerControl(groupKey, userCache, group.ToList, Me.JobListSortBy)
                                 flowControls.Add(groupContainer)
-                                AddHandler groupContainer.RowDoubleClicked, AddressOf GroupContainer_RowDoubleClicked
-                                AddHandler groupContainer.RowRightClicked, AddressOf GroupContainer_RowRightClicked
+                                AddHandler groupContainer.RowDoubleClicked, AddressOf Project_DoubleClick
+                                AddHandler groupContainer.RowRightClicked, AddressOf menuScope.ShowProjectMenu
                             Next
 
                             Dim noGroupGrid As New DataGridView
@@ -413,8 +414,8 @@ Partial Public Class Form1
                                 Dim groupKey As DateTime = group.Key
                                 Dim groupContainer As New GroupContainerControl(groupKey, userCache, group.ToList, Me.JobListSortBy)
                                 flowControls.Add(groupContainer)
-                                AddHandler groupContainer.RowDoubleClicked, AddressOf GroupContainer_RowDoubleClicked
-                                AddHandler groupContainer.RowRightClicked, AddressOf GroupContainer_RowRightClicked
+                                AddHandler groupContainer.RowDoubleClicked, AddressOf Project_DoubleClick
+                                AddHandler groupContainer.RowRightClicked, AddressOf menuScope.ShowProjectMenu
                             Next
 
                             Dim noGroupGrid As New DataGridView

@@ -129,7 +129,7 @@ Partial Public Class Form1
                                                 lvx.ShowItemToolTips = True
                                                 ' The handler is attached once per ListView, since
                                                 ' every tab is built from fresh controls.
-                                                AddHandler lvx.ColumnClick, AddressOf Lv_ColumnClick
+                                                AddHandler lvx.ColumnClick, AddressOf SourceLV_Resort
                                             ElseIf DirectCast(lvx.Tag, TagData).SectionClass = "List" Then
                                                 If DirectCast(lvx.Tag, TagData).SectionSubClass = "SpellingList" Then
                                                     If cle.metadata IsNot Nothing Then

@@ -195,6 +195,15 @@ Partial Public Class Form1
         If Not combined.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) Then Return Nothing
         Return combined
     End Function
+    ''' <summary>
+    ''' Downloads nf into savePath under its own name when savePath is a folder, else to savePath
+    ''' itself. Called from queued work: the download runs on the UI thread and is waited for.
+    ''' </summary>
+    Private Sub SaveFileToDisk(nf As NFile, savePath As String)
+        Dim target As String = If(Directory.Exists(savePath), ResolveDownloadPath(savePath, nf.physical_file_name), savePath)
+        If target Is Nothing Then Return
+        CType(Invoke(New Func(Of Task(Of Boolean))(Function() DownloadFile(nf.projectId, nf.fileId, target))), Task(Of Boolean)).Wait()
+    End Sub
     Private Async Sub NewProject(sender As Object, e As EventArgs)
         Dim userList As List(Of User)
         userList = Await FetchUserList()

@@ -180,35 +180,13 @@ Partial Public Class Form1
 
         ' Assign the context menu to the ListView
         resulttree.ContextMenuStrip = menu
-        AddHandler SendToBackendMenuItem.Click, AddressOf RestoreToBackend_Click
-        AddHandler SendToBackendAndDeleteMenuItem.Click, AddressOf SendToBackendAndDelete_Click
+        Dim bin As New dt(Nothing) With {.MainForm = Me, .RecycleBinItemsListview = resulttree, .RecycleBinContents = RecycleBinContents}
+        AddHandler SendToBackendMenuItem.Click, AddressOf bin.RestoreSelectedFilesButton_Click
+        AddHandler SendToBackendAndDeleteMenuItem.Click, AddressOf bin.DeleteSelectedRecycleBinFilesButton_Click
 
-        AddHandler resulttree.ColumnClick, Sub(s As Object, e As System.Windows.Forms.ColumnClickEventArgs)
-                                               ' This is lambda to handle the sort on column click
-                                               Dim lv As ListView = CType(s, ListView)
-                                               Dim NexusColumnInfo As ColumnInfo = CType(lv.Columns(e.Column).Tag, ColumnInfo)
+        AddHandler resulttree.ColumnClick, AddressOf SourceLV_Resort
 
-                                               Dim newSortOrder As SortOrder = SortOrder.Ascending
-                                               ' If we click on the same column, reverse the order
-                                               Dim Comparer_ As ListViewItemComparer = TryCast(lv.ListViewItemSorter, ListViewItemComparer)
-                                               ' Clicking the current sort column reverses its
-                                               ' order; clicking any other column starts ascending.
-                                               ' Right after opening, a click on Deletion Date
-                                               ' gives oldest first.
-                                               If Comparer_ IsNot Nothing AndAlso e.Column = Comparer_.PrimaryColumn Then
-                                                   newSortOrder = If(Comparer_.Order = SortOrder.Ascending, SortOrder.Descending, SortOrder.Ascending)
-                                               End If
-                                               ' Set the ListViewItemSorter property
-                                               lv.ListViewItemSorter = New ListViewItemComparer(NexusColumnInfo.Index, newSortOrder, CType(NexusColumnInfo.Type, ListViewItemComparer.ValueType))
-                                               ' This keeps the ListView's Sorting in step with the
-                                               ' new comparer's order, which the next click reads
-                                               ' back to decide the toggle.
-                                               lv.Sorting = newSortOrder
-                                               lv.Sort()
-
-                                           End Sub
-
-        AddHandler Me.BinRefresher.Click, AddressOf RecycleBin_Refresh_Button_Click
+        AddHandler Me.BinRefresher.Click, AddressOf bin.RecpcleBinRefreshButton_Click
 
         ' Add controls to the new tab page
         newtab.Controls.Add(resulttree)
@@ -218,6 +196,31 @@ Partial Public Class Form1
 
         ' Select the newly added tab
         Tabs_Container.SelectedTab = newtab
+
+    End Sub
+
+    Private Sub SourceLV_Resort(s As Object, e As System.Windows.Forms.ColumnClickEventArgs)
+        ' Sorts any list on the clicked column
+        Dim lv As ListView = CType(s, ListView)
+        Dim NexusColumnInfo As ColumnInfo = CType(lv.Columns(e.Column).Tag, ColumnInfo)
+
+        Dim newSortOrder As SortOrder = SortOrder.Ascending
+        ' If we click on the same column, reverse the order
+        Dim Comparer_ As ListViewItemComparer = TryCast(lv.ListViewItemSorter, ListViewItemComparer)
+        ' Clicking the current sort column reverses its
+        ' order; clicking any other column starts ascending.
+        ' Right after opening, a click on Deletion Date
+        ' gives oldest first.
+        If Comparer_ IsNot Nothing AndAlso e.Column = Comparer_.PrimaryColumn Then
+            newSortOrder = If(Comparer_.Order = SortOrder.Ascending, SortOrder.Descending, SortOrder.Ascending)
+        End If
+        ' Set the ListViewItemSorter property
+        lv.ListViewItemSorter = New ListViewItemComparer(NexusColumnInfo.Index, newSortOrder, CType(NexusColumnInfo.Type, ListViewItemComparer.ValueType))
+        ' This keeps the ListView's Sorting in step with the
+        ' new comparer's order, which the next click reads
+        ' back to decide the toggle.
+        lv.Sorting = newSortOrder
+        lv.Sort()
 
     End Sub
 

@@ -159,7 +159,7 @@ Namespace Nexus
             .BackColor = AppTheme.BackColor(AppTheme.ThemeRole.Panel),
             .ForeColor = AppTheme.ForeColor(AppTheme.ThemeRole.Text)
         }
-            AddHandler addUserButton.Click, AddressOf AddUser
+            AddHandler addUserButton.Click, AddressOf CreateUser
 
             Dim editUserButton As New Button With {
             .Text = "Edit User",
@@ -167,7 +167,8 @@ Namespace Nexus
             .BackColor = AppTheme.BackColor(AppTheme.ThemeRole.Panel),
             .ForeColor = AppTheme.ForeColor(AppTheme.ThemeRole.Text)
         }
-            AddHandler editUserButton.Click, AddressOf EditSelectedUser
+            Dim userEditor As New dx With {.aoy = userListView, .apa = Me}
+            AddHandler editUserButton.Click, AddressOf userEditor.apb
             ' Nothing is selected yet, so this starts disabled; the handler below keeps edit
             ' enabled only while exactly one row is selected.
             editUserButton.Enabled = userListView.SelectedItems.Count = 1
@@ -181,9 +182,9 @@ Namespace Nexus
             AddHandler userListView.SelectedIndexChanged, Sub()
                                                               editUserButton.Enabled = userListView.SelectedItems.Count = 1
                                                           End Sub
-            AddHandler userListView.ColumnClick, AddressOf Control_Column_Clicked
+            AddHandler userListView.ColumnClick, AddressOf SourceLV_Resort
 
-            AddHandler userListView.DoubleClick, AddressOf EditSelectedUser
+            AddHandler userListView.DoubleClick, AddressOf userEditor.apb
 
             ' Rows start sorted by username, ascending, as plain strings.
             userListView.ListViewItemSorter = New ListViewItemComparer(0, SortOrder.Ascending, ListViewItemComparer.ValueType.StringValue, Nothing, Nothing)
@@ -250,15 +251,34 @@ Namespace Nexus
 
 
         ''' <summary>
+        ''' Uploads one file through UploadFile with the status strip's upload bar showing its progress,
+        ''' then reloads the section's list as PropertiesItem_Click does.
+        ''' </summary>
+        Private Async Function lv_uploadFile(projectId As Integer, lv As ListView, sectionName As String, users As List(Of User), file As FileInfo) As Task
+            Dim bar = TryCast(Status_Main.Items("tspb_Upload"), TextOverlayToolStripProgressBar)
+            If bar IsNot Nothing Then bar.Subtitle = file.Name
+            Dim uploaded = Await UploadFile(file, sectionName, projectId, Sub(sent, total) Status_Main.BeginInvoke(Sub()
+                                                                                                                   If bar IsNot Nothing Then bar.Value = CInt(sent * 100 \ Math.Max(1, total))
+                                                                                                               End Sub))
+            If Not uploaded Then
+                TimedMessage(Status_Main, $"{file.Name} failed to upload.", 10000)
+                Return
+            End If
+            lv.Items.Clear()
+            For Each fileItem As NFile In Await FetchProjectFileList(projectId)
+                If fileItem.MetadataDictionary.ContainsKey("SectionName") AndAlso fileItem.MetadataDictionary("SectionName").ToString = sectionName Then
+                    Create_LVI(fileItem, lv, users)
+                End If
+            Next
+        End Function
+
+        ''' <summary>
         ''' Returns True only on a success status; any failure, including a missing file, returns
         ''' False with no message shown.
         ''' </summary>
         Private Async Function UploadFile(ByVal fileInfo As FileInfo, ByVal sectionName As String, ByVal projectId As Integer, ByVal reportProgress As Action(Of Long, Long)) As Task(Of Boolean)
             Dim successful = False
             Try
-                Dim note = New QNote()
-                note.The_File = 7
-
                 Dim fileContent As New MultipartFormDataContent()
 
                 ' FileMode.Open throws if the file no longer exists, which ends in a False result.

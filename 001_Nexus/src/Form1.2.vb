@@ -119,7 +119,6 @@ Partial Public Class Form1
         Me.txt_Username.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.txt_Username.Location = New System.Drawing.Point(3, 57)
         Me.txt_Username.Name = "txt_Username"
-        Me.txt_Username.PlaceholderText = "Username"
         Me.txt_Username.Size = New System.Drawing.Size(196, 22)
         Me.txt_Username.TabIndex = 1
         '
@@ -128,7 +127,6 @@ Partial Public Class Form1
         Me.txt_Password.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.txt_Password.Location = New System.Drawing.Point(3, 85)
         Me.txt_Password.Name = "txt_Password"
-        Me.txt_Password.PlaceholderText = "Password"
         Me.txt_Password.Size = New System.Drawing.Size(196, 22)
         Me.txt_Password.TabIndex = 2
         Me.txt_Password.UseSystemPasswordChar = True
@@ -167,7 +165,7 @@ Partial Public Class Form1
         'YesNoMaybe
         '
         Me.YesNoMaybe.ColorDepth = System.Windows.Forms.ColorDepth.Depth32Bit
-        Me.YesNoMaybe.ImageStream = CType(resources.GetObject("YesNoMaybe.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.YesNoMaybe.Images.AddRange({My.Resources.icons8_blue_question_16, My.Resources.icons8_check_16, My.Resources.icons8_no_16})
         Me.YesNoMaybe.TransparentColor = System.Drawing.Color.Transparent
         Me.YesNoMaybe.Images.SetKeyName(0, "icons8-blue-question-16.png")
         Me.YesNoMaybe.Images.SetKeyName(1, "icons8-check-16.png")
@@ -176,7 +174,7 @@ Partial Public Class Form1
         'smallicons
         '
         Me.smallicons.ColorDepth = System.Windows.Forms.ColorDepth.Depth32Bit
-        Me.smallicons.ImageStream = CType(resources.GetObject("smallicons.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.smallicons.Images.AddRange({My.Resources.icons8_file_16, My.Resources.icons8_word_16, My.Resources.icons8_pdf_16, My.Resources.icons8_txt_16, My.Resources.icons8_mp3_16, My.Resources.icons8_ogg_16, My.Resources.icons8_wav_16, My.Resources.icons8_wma_16, My.Resources.icons8_video_file_16, My.Resources.icons8_excel_16, My.Resources.icons8_powerpoint_16})
         Me.smallicons.TransparentColor = System.Drawing.Color.Transparent
         Me.smallicons.Images.SetKeyName(0, "icons8-file-16.png")
         Me.smallicons.Images.SetKeyName(1, "icons8-word-16.png")
@@ -229,7 +227,7 @@ Partial Public Class Form1
     End Sub
 
     ' Notification Queue
-    Private WithEvents QTimer As Timer
+    Private WithEvents QTimer As New Timer
 
     Private Function IsValidPrompts(bundle As SystemPromptsBundle) As Boolean
         ' Rejects a null bundle, a blank version, or any missing phase prompt.
@@ -309,7 +307,7 @@ Partial Public Class Form1
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ntf_Main.Icon = My.Resources.Nexus_2
         pb_MainMenu.Image = My.Resources.HamburgerMenu42px
-        AppTheme.CurrentTheme = AppTheme.z.Dark
+        AppTheme.CurrentTheme = AppTheme.ThemeMode.Dark
         InitializeIconsAndMappings()
         LoadSettings()
         WasIUpdated()

@@ -407,12 +407,12 @@ Partial Public Class Form1
                                                 ' reach Participants_MouseClick.
                                                 AddHandler categoryContainer.MouseClick, AddressOf Participants_MouseClick
 
-                                                ' Group participants by ParticipantType
+                                                ' Group participants by Category
                                                 Dim categoryOrder As List(Of String) = project.metadata.ParticipantLayout.CategoryOrder
                                                 ' GroupBy keeps each participant type's members in
                                                 ' their original list order.
                                                 Dim groupedData As Dictionary(Of String, List(Of Participant)) =
-                                                participants.GroupBy(Function(p) p.ParticipantType).ToDictionary(Function(g) g.Key, Function(g) g.ToList)
+                                                participants.GroupBy(Function(p) p.Category).ToDictionary(Function(g) g.Key, Function(g) g.ToList)
 
                                                 ' This set ignores case while groupedData lookups do
                                                 ' not, so a category name already rendered blocks

@@ -111,11 +111,11 @@ Partial Public Class Form1
             NextCheckForUpdates = DateTime.Now.AddMinutes(30)
             Return
         Else
-            ' Sorted ascending, so Last is the highest version. With AppVersion 3 and releases 4
+            ' Sorted ascending, so Last is the highest version. With ApplicationVersion 3 and releases 4
             ' (critical) and 5 (not critical), the user is told about 5 as a normal update.
             Dim newer = UpdateList.
-                        Where(Function(x) x.VersionNumber > AppVersion).
-                        OrderBy(Function(x) x.VersionNumber).
+                        Where(Function(x) x.Version > ApplicationVersion).
+                        OrderBy(Function(x) x.Version).
                         ToList()
             If newer.Count = 0 Then
                 UpdateIsAvailable = False

@@ -8,6 +8,8 @@ Namespace Nexus
         Inherits Form
 
         Partial Friend NotInheritable Class ProjectStatusScope
+            Public ajz As ProjectMenuScope
+            Public ajy As TagData
 
             Friend Async Sub ArchiveProject()
                 Dim modifier As String = "Archived"
@@ -190,7 +192,7 @@ Namespace Nexus
                 menu.Items.Add(properties)
                 Dim status As New ToolStripMenuItem("Status")
                 Dim active As New ToolStripMenuItem("Active")
-                AddHandler recording.Click, AddressOf MainForm.RefreshProjectsMenu_Click
+                AddHandler recording.Click, AddressOf RefreshProjectsMenu_Click
                 AddHandler active.Click, AddressOf handlers.alb
                 Dim stopped As New ToolStripMenuItem("Restricted")
                 AddHandler stopped.Click, AddressOf handlers.ald
@@ -243,7 +245,7 @@ Namespace Nexus
                 menu.Items.Add(properties)
                 Dim status As New ToolStripMenuItem("Status")
                 Dim active As New ToolStripMenuItem("Active")
-                AddHandler recording.Click, AddressOf MainForm.RefreshProjectGroupMenu_Click
+                AddHandler recording.Click, AddressOf RefreshProjectsMenu_Click
                 AddHandler active.Click, AddressOf handlers.alq
                 Dim stopped As New ToolStripMenuItem("Restricted")
                 AddHandler stopped.Click, AddressOf handlers.als
@@ -269,6 +271,92 @@ Namespace Nexus
                         Exit Select
                 End Select
                 menu.Show(System.Windows.Forms.Cursor.Position)
+            End Sub
+
+            ' Both menus' Refresh reloads the job list tab they were opened from.
+            Friend Async Sub RefreshProjectsMenu_Click(sender As Object, e As EventArgs)
+                ProjectsPage = Await MainForm.FetchAndPopulateProjects(ProjectsPage)
+            End Sub
+        End Class
+
+        ' Handlers of the project menu for one project: aky is its id, akz the read-only flag for
+        ' Properties. Archive, Hide and Properties go through the scopes above.
+        Friend NotInheritable Class db
+            Public ala As ProjectMenuScope
+            Public aky As Integer
+            Public akz As Boolean
+
+            Public Sub New(other As db)
+                If other IsNot Nothing Then
+                    ala = other.ala
+                    aky = other.aky
+                    akz = other.akz
+                End If
+            End Sub
+
+            Private Function StatusScope() As ProjectStatusScope
+                Return New ProjectStatusScope With {.ajz = ala, .ajy = New TagData With {.projectId = aky}}
+            End Function
+
+            Friend Sub alb(sender As Object, e As EventArgs)
+                ala.MainForm.SetProjectActive(aky)
+            End Sub
+
+            Friend Sub ald(sender As Object, e As EventArgs)
+                ala.MainForm.SetProjectRestricted(aky)
+            End Sub
+
+            Friend Sub alf(sender As Object, e As EventArgs)
+                StatusScope().ArchiveProject()
+            End Sub
+
+            Friend Sub alh(sender As Object, e As EventArgs)
+                StatusScope().HideProject()
+            End Sub
+
+            Friend Sub alj(sender As Object, e As EventArgs)
+                Dim parent As ProjectStatusScope = StatusScope()
+                Dim scope As New ProjectPropertiesScope(Nothing) With {.ProjectTag = parent.ajy, .EditorAccess = akz, .ParentScope = parent}
+                scope.ShowProperties(sender, e)
+            End Sub
+        End Class
+
+        ' The group menu's handlers: the same jobs as db, under their own field names.
+        Friend NotInheritable Class dd
+            Public alp As ProjectMenuScope
+            Public aln As Integer
+            Public alo As Boolean
+
+            Public Sub New(other As dd)
+                If other IsNot Nothing Then
+                    alp = other.alp
+                    aln = other.aln
+                    alo = other.alo
+                End If
+            End Sub
+
+            Private Function Handlers() As db
+                Return New db(Nothing) With {.ala = alp, .aky = aln, .akz = alo}
+            End Function
+
+            Friend Sub alq(sender As Object, e As EventArgs)
+                Handlers().alb(sender, e)
+            End Sub
+
+            Friend Sub als(sender As Object, e As EventArgs)
+                Handlers().ald(sender, e)
+            End Sub
+
+            Friend Sub alu(sender As Object, e As EventArgs)
+                Handlers().alf(sender, e)
+            End Sub
+
+            Friend Sub alw(sender As Object, e As EventArgs)
+                Handlers().alh(sender, e)
+            End Sub
+
+            Friend Sub aly(sender As Object, e As EventArgs)
+                Handlers().alj(sender, e)
             End Sub
         End Class
 

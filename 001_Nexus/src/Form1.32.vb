@@ -28,31 +28,6 @@ Partial Public Class Form1
         Return diaHearings.ShowDialog()
     End Function
 
-    Private Async Sub SetProjectActive(projectId As Integer)
-        ' The message and refresh happen only when the update reports success.
-        If Await UpdateProjectVisibility("Active", projectId) Then
-            TimedMessage(Status_Main, "Project status changed to 'Active'.", 5000)
-            ' Every tab must be a ClosableTabPage tagged with TagData, or the loop or cast fails.
-            ' Tabs with projectId 0 are refetched so they show the new status.
-            For Each projectCur As ClosableTabPage In Tabs_Container.TabPages
-                If CType(projectCur.Tag, TagData).projectId = 0 Then
-                    projectCur = Await FetchAndPopulateProjects(projectCur)
-                End If
-            Next
-        End If
-    End Sub
-
-    Private Async Sub SetProjectRestricted(projectId As Integer)
-        If Await UpdateProjectVisibility("Restricted", projectId) Then
-            TimedMessage(Status_Main, "Project status changed to 'Restricted'.", 5000)
-            For Each projectCur As ClosableTabPage In Tabs_Container.TabPages
-                If CType(projectCur.Tag, TagData).projectId = 0 Then
-                    projectCur = Await FetchAndPopulateProjects(projectCur)
-                End If
-            Next
-        End If
-    End Sub
-
     Private Async Sub SetProjectArchived(projectId As Integer)
         ' Answering No leaves the project unchanged.
         If MsgBox("If you archive this project, you will require an Administrator to reactivate it." & vbCrLf & vbCrLf & "Are you sure?", MsgBoxStyle.YesNo, "Warning") = MsgBoxResult.Yes Then

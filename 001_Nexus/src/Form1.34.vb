@@ -216,7 +216,7 @@ Partial Public Class Form1
                     regkey.SetValue("ServerTimeout", SettingsServerTimeoutNumeric.Value * 60, RegistryValueKind.DWord)
                     ' Only the font name is saved. The size and style chosen in the dialog are not
                     ' kept.
-                    regkey.SetValue("DefaultListViewFont", SettingsSelectFontButton.Text)
+                    regkey.SetValue("DefaultFont", SettingsSelectFontButton.Text)
                     regkey.SetValue("DefaultSaveLocation", SettingsFolderTextBox.Text)
                     ' Text that matches none of the four cases writes no DoubleClickAction, so the
                     ' earlier value remains.
@@ -286,26 +286,26 @@ Partial Public Class Form1
             ' becoming Friendly.
             Select Case SettingsJobListDateStyle.SelectedIndex
                 Case 0
-                    My.Settings.JobListDateFormat = DateStyles.Short
+                    My.Settings.JobListDateFormat = DateDisplayFormats.Short
                 Case 1
-                    My.Settings.JobListDateFormat = DateStyles.Standard
+                    My.Settings.JobListDateFormat = DateDisplayFormats.Standard
                 Case 2
-                    My.Settings.JobListDateFormat = DateStyles.Long
+                    My.Settings.JobListDateFormat = DateDisplayFormats.Long
                 Case Else
-                    My.Settings.JobListDateFormat = DateStyles.Friendly
+                    My.Settings.JobListDateFormat = DateDisplayFormats.Friendly
             End Select
             Select Case SettingsJobListStyle.SelectedIndex
                 Case 0 'Classic
-                    My.Settings.JobListStyle = ListDisplayStyles.Classic
+                    My.Settings.JobListStyle = JobListStyles.Classic
                     My.Settings.JobListSortBy = 0
                 Case 1 'Compact by client
-                    My.Settings.JobListStyle = ListDisplayStyles.Compact
+                    My.Settings.JobListStyle = JobListStyles.Compact
                     My.Settings.JobListSortBy = 0
                 Case 2 'Compact by due date
-                    My.Settings.JobListStyle = ListDisplayStyles.Compact
+                    My.Settings.JobListStyle = JobListStyles.Compact
                     My.Settings.JobListSortBy = 1
                 Case Else 'Classic
-                    My.Settings.JobListStyle = ListDisplayStyles.Classic
+                    My.Settings.JobListStyle = JobListStyles.Classic
                     My.Settings.JobListSortBy = 0
             End Select
             ' Runs only after every My.Settings value above has been assigned.
@@ -326,7 +326,7 @@ Partial Public Class Form1
         End Sub
 
         Friend Sub SettingsBrowseFolderButton_Click(sender As Object, e As EventArgs)
-            Dim folderBrowserDialog As New FolderBrowserDialog With {.InitialDirectory = SettingsFolderTextBox.Text}
+            Dim folderBrowserDialog As New FolderBrowserDialog With {.SelectedPath = SettingsFolderTextBox.Text}
             If folderBrowserDialog.ShowDialog = DialogResult.OK Then
                 ' The chosen folder takes effect on MainForm at once, before OK is pressed. The
                 ' registry copy is written only by SettingsOkayButton_Click.
@@ -337,14 +337,16 @@ Partial Public Class Form1
 
     End Class
 
-    Partial Friend NotInheritable Class dx
+    Partial Friend NotInheritable Class dt
         Public RecycleBinItemsListview As ListView
+        Public RecycleBinContents As List(Of RecycleBinContent)
         Public RestoreSelectedFilesButton As Button
         Public MainForm As Form1
 
-        Public Sub New(source As dx)
+        Public Sub New(source As dt)
             If source IsNot Nothing Then
                 RecycleBinItemsListview = source.RecycleBinItemsListview
+                RecycleBinContents = source.RecycleBinContents
                 RestoreSelectedFilesButton = source.RestoreSelectedFilesButton
             End If
         End Sub

@@ -8,6 +8,9 @@ Partial Public Class Form1
     Inherits Form
 
     Partial Friend NotInheritable Class dx
+        Public aoy As ListView
+        Public apa As Form1
+
         Friend Async Sub apb(sender As Object, e As EventArgs)
             ' Exactly one user must be selected; a multi-selection is rejected just like an empty
             ' one.
@@ -319,6 +322,9 @@ Partial Public Class Form1
             End If
         End Sub
 
+    End Class
+
+    Friend NotInheritable Class ef
     End Class
 
     Partial Friend NotInheritable Class ee

@@ -63,7 +63,7 @@ Partial Public Class Form1
                     If col.Name = "AssignedTo" And nf.MetadataDictionary.ContainsKey("assignedTo") Then
                         Dim userNames As New List(Of String)
                         For Each au As Integer In AssignedUserIDs
-                            Dim sUser = userList.FirstOrDefault(Function(p) p.uID = au)
+                            Dim sUser = userList.FirstOrDefault(Function(p) p.userId = au)
                             If sUser IsNot Nothing Then
                                 ' One assignee is shown by full display name. With several, each
                                 ' is shown by shortcode, and an assignee with no shortcode is left
@@ -122,7 +122,7 @@ Partial Public Class Form1
                             Dim localDateTime As DateTime = utcDateTime.ToLocalTime()
                             .SubItems.Add(localDateTime.ToString)
                         ElseIf col.Name = "ModifiedBy" Then
-                            Dim sUser = userList.FirstOrDefault(Function(p) p.uID = nf.modified_by)
+                            Dim sUser = userList.FirstOrDefault(Function(p) p.userId = nf.modified_by)
                             If sUser IsNot Nothing Then
                                 .SubItems.Add(sUser.DisplayName)
                             End If
@@ -439,7 +439,7 @@ Partial Public Class Form1
             If col.Name = "AssignedTo" And nf.MetadataDictionary.ContainsKey("assignedTo") Then
                 Dim userNames As New List(Of String)
                 For Each au As Integer In AssignedUserIDs
-                    Dim sUser = userList.FirstOrDefault(Function(p) p.uID = au)
+                    Dim sUser = userList.FirstOrDefault(Function(p) p.userId = au)
                     If sUser IsNot Nothing Then
                         If AssignedUserIDs.Count = 1 Then
                             userNames.Add(sUser.DisplayName)
@@ -485,7 +485,7 @@ Partial Public Class Form1
                     Dim localDateTime As DateTime = utcDateTime.ToLocalTime()
                     lvi.SubItems.Add(localDateTime.ToString)
                 ElseIf col.Name = "ModifiedBy" Then
-                    Dim sUser = userList.FirstOrDefault(Function(p) p.uID = nf.modified_by)
+                    Dim sUser = userList.FirstOrDefault(Function(p) p.userId = nf.modified_by)
                     If sUser IsNot Nothing Then
                         lvi.SubItems.Add(sUser.DisplayName)
                     End If

@@ -212,12 +212,13 @@ Partial Public Class Form1
         cmb_DateFormat.Width = settings_grp.Width - cmb_DateFormat.Left - 16
         cmb_DateFormat.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
 
-        AddHandler button_pnl.Resize, AddressOf OptionButtonsPanel_Resize
-        AddHandler settings_grp.Resize, AddressOf SettingsPanel_Resize
+        Dim settings As New dw(Nothing) With {.MainForm = Me, .ReopenPanel = button_pnl, .ReopenCloseButton = btn_SaveSettings, .NewProjectGroupBox = settings_grp, .NewProjectCloseButton = btn_DefaultSaveLocation, .SettingsFolderTextBox = txt_DefaultSaveLocation, .SettingsSelectFontButton = btn_DefaultFont, .SettingsRefreshCycleNumeric = nud_RefreshInterval, .SettingsServerTimeoutNumeric = nud_ServerTimeout, .SettingsDoubleClickActionCombobox = cmb_DoubleClickAction, .SettingsJobListDateStyle = cmb_DateFormat, .SettingsJobListStyle = cmb_JobListStyle, .SettingsUseProjectSubfolderCheckbox = chk_UseSubfolders}
+        AddHandler button_pnl.Resize, AddressOf settings.ReopenCloseButton_Click
+        AddHandler settings_grp.Resize, AddressOf settings.CreateGroupBox_SizeChanged
 
-        AddHandler btn_SaveSettings.Click, AddressOf btn_SaveSettings_Click
-        AddHandler btn_DefaultFont.Click, AddressOf btn_DefaultFont_Click
-        AddHandler btn_DefaultSaveLocation.Click, AddressOf btn_DefaultDownloadLocation_Click
+        AddHandler btn_SaveSettings.Click, AddressOf settings.SettingsOkayButton_Click
+        AddHandler btn_DefaultFont.Click, AddressOf settings.SettingsSelectFontButton_Click
+        AddHandler btn_DefaultSaveLocation.Click, AddressOf settings.SettingsBrowseFolderButton_Click
         AddHandler btn_SystemPrompts.Click,
             Sub(s As Object, e As EventArgs)
                 ' The editor gets the saved token and is disposed when its modal dialog closes.
@@ -325,7 +326,8 @@ Partial Public Class Form1
                             ' AudioVideo section, and only to Admin or Manager.
                             If lv.SelectedItems.Count = 1 Then
                                 Dim lvQuaraNoItem As New ToolStripMenuItem("Send to QUARANO (Rough Draft)")
-                                AddHandler lvQuaraNoItem.Click, AddressOf lv_QuaraNoBeautify_Click
+                                Dim quaraNoScope As New dz With {.apg = lv, .aph = Me}
+                                AddHandler lvQuaraNoItem.Click, AddressOf quaraNoScope.api
                                 lvContext.Items.Add(lvQuaraNoItem)
                             End If
 
@@ -362,35 +364,19 @@ Partial Public Class Form1
                 Dim lvItem = lv.SelectedItems(0)
                 ' Each item's Tag must be a TagData holding an NFile, because its metadata decides
                 ' the entries below.
-                Dim selectedFile As Classes.NFile = CType(lvItem.Tag, Form1.TagData).file
+                Dim selectedFile As NFile = CType(lvItem.Tag, Form1.TagData).file
+                Dim fileScope As New eb With {.apk = selectedFile, .apl = New dz With {.apg = lv, .aph = Me}}
 
                 If selectedFile.MetadataDictionary.ContainsKey("Notes") Then
 
                     lvContext.Items.Add(New ToolStripSeparator)
 
                     Dim lvCopyNotesItem As New ToolStripMenuItem("Copy Notes to Clipboard")
-                    AddHandler lvCopyNotesItem.Click,
-                    Sub(s As Object, event02 As EventArgs)
-                        Clipboard.Clear()
-                        Dim notes$ = lv.SelectedItems(0).Tag.file.MetadataDictionary.Item("Notes")
-                        Clipboard.SetText(notes)
-                    End Sub
+                    AddHandler lvCopyNotesItem.Click, AddressOf fileScope.apm
                     lvContext.Items.Add(lvCopyNotesItem)
 
                     Dim lvCopyNotesWTimecodesItem As New ToolStripMenuItem("Copy Notes w/Timecodes")
-                    AddHandler lvCopyNotesWTimecodesItem.Click,
-                    Sub(s As Object, event02 As EventArgs)
-                        Clipboard.Clear()
-                        ' A wait cursor is shown while GetXNotes builds the timecoded notes.
-                        Cursor.Current = Cursors.WaitCursor
-                        Dim notes() As Classes.DavinciNote = lv.SelectedItems(0).Tag.file.GetXNotes
-                        Dim notesText = ""
-                        For Each note In notes
-                            notesText &= note.Timecode & vbTab & note.Note
-                        Next
-                        Clipboard.SetText(notesText)
-                        Cursor.Current = Cursors.Default
-                    End Sub
+                    AddHandler lvCopyNotesWTimecodesItem.Click, AddressOf fileScope.apo
                     lvContext.Items.Add(lvCopyNotesWTimecodesItem)
 
                 End If
@@ -399,14 +385,7 @@ Partial Public Class Form1
 
                 If selectedFile.MetadataDictionary.ContainsKey("BeautifiedRTF") AndAlso selectedFile.MetadataDictionary("BeautifiedRTF") IsNot Nothing Then
                     Dim lvReadTranscriptItem As New ToolStripMenuItem("View Transcript")
-                    AddHandler lvReadTranscriptItem.Click,
-                    Sub(s As Object, event02 As EventArgs)
-
-                        ' The audited text and audit notes go along as well, so the viewer can
-                        ' fall back to plain text and show the audit list.
-                        Me.ShowQuaraNoTranscriptResult(selectedFile, selectedFile.MetadataDictionary("BeautifiedRTF"), selectedFile.MetadataDictionary("AuditedText"), selectedFile.MetadataDictionary("AuditNotes"))
-
-                    End Sub
+                    AddHandler lvReadTranscriptItem.Click, AddressOf fileScope.apq
                     lvContext.Items.Add(lvReadTranscriptItem)
 
 
@@ -421,7 +400,7 @@ Partial Public Class Form1
 
     End Sub
 
-    Private Sub ShowQuaraNoTranscriptResult(nf As Classes.NFile, beautifiedRTF As String, auditedText As String, auditNotes As List(Of AuditEntry))
+    Private Sub ShowQuaraNoTranscriptResult(nf As NFile, beautifiedRTF As String, auditedText As String, auditNotes As List(Of AuditEntry))
 
         Dim transcriptViewer As New QuaraNoTranscriptViewer(nf)
         transcriptViewer.Text = "RichText View (Audited)"

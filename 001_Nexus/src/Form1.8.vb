@@ -1,4 +1,3 @@
-Imports System.Collections.Specialized.BitVector32
 Imports System.ComponentModel
 Imports System.Data.Common
 Imports System.Drawing.Text
@@ -14,7 +13,6 @@ Imports System.Text.Json
 Imports System.Text.RegularExpressions
 Imports System.Windows.Forms.AxHost
 Imports System.Windows.Forms.ComponentModel.Com2Interop
-Imports System.Windows.Forms.VisualStyles.VisualStyleElement
 Imports Microsoft.VisualBasic.Logging
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
@@ -25,13 +23,6 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
 #Region "Audio Downloading"
-    ''' <summary>
-    ''' Chunks are at most 615 s long but start every 600 s, so neighbouring chunks share 15 s of
-    ''' audio. The merge relies on that shared audio to find and drop repeated words. For 1500 s of
-    ''' audio the chunks start at 0, 600 and 1200 and last 615, 615 and 300 s.
-    ''' </summary>
-    Private Const QuaraNoDirectTranscriptionLimitSeconds As Double = 615.0R
-    Private Const QuaraNoChunkStrideSeconds As Double = 600.0R
 
 #End Region
 

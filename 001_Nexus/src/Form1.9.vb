@@ -231,7 +231,7 @@ Partial Public Class Form1
         Else
             Dim FolderBrowserDialog As New FolderBrowserDialog
             FolderBrowserDialog.ShowNewFolderButton = True
-            FolderBrowserDialog.InitialDirectory = LastsaveLocation
+            FolderBrowserDialog.SelectedPath = LastsaveLocation
 
             If FolderBrowserDialog.ShowDialog() = DialogResult.OK Then
                 For Each item As ListViewItem In parentObject.SelectedItems
@@ -293,9 +293,7 @@ Partial Public Class Form1
             For Each selectedFile As FileInfo In fileList
                 Dim totalFileSizeMB As Long = selectedFile.Length
                 i += 1
-                uploadQueue.Enqueue(Function() Task.Run(Sub()
-                                                            UploadFile(selectedFile)
-                                                        End Sub))
+                uploadQueue.Enqueue(Function() lv_uploadFile(td.projectId, TargetListView, td.SectionName, td.users, selectedFile))
             Next
             AddHandler uploadQueue.QueueEmptied, Sub(sender1, eventArgs)
                                                  End Sub
@@ -330,7 +328,7 @@ Partial Public Class Form1
 
     Public Function GetProjectById(projectId As Integer) As Project
         ' Returns Nothing when no project has that id. If ids repeat, the first match wins.
-        Return MasterProjectList.FirstOrDefault(Function(p) p.pidInt = projectId)
+        Return MasterProjectList.FirstOrDefault(Function(p) p.projectId = projectId)
     End Function
 
     Public Function SanitizeForFileName(input As String) As String

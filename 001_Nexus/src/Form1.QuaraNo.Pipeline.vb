@@ -246,7 +246,7 @@ Do not output anything other than the transcript text."
         ' CRLF is folded to LF first so Windows line ends leave no stray carriage returns. A lone
         ' CR is not split.
         Dim lines() As String =
-            plainText.Replace(vbCrLf, vbLf).Split(vbLf, StringSplitOptions.None)
+            plainText.Replace(vbCrLf, vbLf).Split({vbLf}, StringSplitOptions.None)
 
         For Each line In lines
 

@@ -22,7 +22,7 @@ Partial Public Class Form1
     Friend WithEvents tmr_CheckForUpdates As Timer
     Friend WithEvents ntf_Main As NotifyIcon
 
-    Dim ApplicationVersion As System.Version
+    Dim ApplicationVersion As System.Version = GetType(Form1).Assembly.GetName().Version
     Public useAudioPreprocessing As Boolean
     Public audioPreprocessingMethod As AudioPrepPreset
     Public CardiChunkingStrategy As ChunkingStrategies
@@ -60,12 +60,12 @@ Partial Public Class Form1
     Public UpdateInProgress As Boolean
     Public RefreshInProgress As Boolean
     Public RefreshInterval As Double
-    Public SiteURL As String
-    Public ApiPath As String
+    Public SiteURL As String = My.Settings.SiteURL
+    Public ApiPath As String = My.Settings.ApiPath
     Public ServerTimeout As Integer
     Friend OPENAI_API_KEY As String
-    Public DefaultListViewFont As Font
-    Public DoubleClickAction As String
+    Public DefaultListViewFont As New Font(FontFamily.GenericSansSerif, 12)
+    Public DoubleClickAction As String = "Open"
     Public JobListDateFormat As DateDisplayFormats
     Public JobListStyle As JobListStyles
     Public JobListSortBy As CompactView.GroupByCriteria
@@ -78,45 +78,48 @@ Partial Public Class Form1
     Public DefaultSaveLocation As String
     Public UseProjectSubfolders As Boolean
     Public LastsaveLocation As String
-    Public WaitingSpinner As Waiting
-    Public ClickGuard As Shield
+    Public WaitingSpinner As New Waiting
+    Public ClickGuard As New Shield
     Private hashed As String
 
     'New task queue processing
-    Private UseNewEngine As Boolean
-    Private taskQueue As TaskQueue
-    Private uploadQueue As TaskQueue
+    Private UseNewEngine As Boolean = True
+    Private taskQueue As New TaskQueue
+    Private uploadQueue As New TaskQueue
     Private UpdateIsAvailable As Boolean
     Private NextCheckForUpdates As Date
     Private ThisUpdateIsCritical As Boolean
-    Private AppRenewRetryTimer As System.Windows.Forms.Timer
+    Private AppRenewRetryTimer As New System.Windows.Forms.Timer
+    Private RenewSessionTimer As System.Windows.Forms.Timer
+    Private AppRenewSessionTimer As System.Windows.Forms.Timer
+    Private ProjectMenuStripProject As Project
     Private MasterProjectList As List(Of Project)
     Friend BS_checker As Integer
     Friend MasterJobListStyle As JobListStyles
     ''' <summary>
     ''' Being a HashSet, adding an ID that is already present changes nothing.
     ''' </summary>
-    Friend OpeningTabs As HashSet(Of Integer)
-    Private notificationQueue As Queue(Of QNote)
+    Friend OpeningTabs As New HashSet(Of Integer)
+    Private notificationQueue As New Queue(Of QNote)
     Private Const MaxQueueSize As Integer = 5
     Public tlprDrag As Boolean
     Public tlprCurrentRow As Integer
     Public tlprCurrentPoint As Point
     Public UpdateList As List(Of UpdateData)
-    Friend WithEvents BinRefresher As Button
-    Public yesNoMaybe_old As ImageList
-    Dim fileExtensionToImageKey As Dictionary(Of String, String)
+    Friend WithEvents BinRefresher As New Button
+    Public yesNoMaybe_old As New ImageList
+    Dim fileExtensionToImageKey As New Dictionary(Of String, String)
     ''' <summary>
     ''' ConcurrentDictionary allows adds and removes from several threads without an outside lock.
     ''' </summary>
-    Private _ongoingTasks As ConcurrentDictionary(Of Task, String)
-    Private _cancellationTokenSource As System.Threading.CancellationTokenSource
+    Private _ongoingTasks As New ConcurrentDictionary(Of Task, String)
+    Private _cancellationTokenSource As New System.Threading.CancellationTokenSource
 
     ''' <summary>
     ''' ReadOnly only fixes the reference, which can be set here or in a constructor. The dictionary
     ''' and its lists can still be changed.
     ''' </summary>
-    Private ReadOnly ForbiddenMimeTypes As Dictionary(Of String, List(Of String))
+    Private ReadOnly ForbiddenMimeTypes As New Dictionary(Of String, List(Of String))
     Public PhaseIII_Markup_WithSpeakerToken_Debug As String
     ''' <summary>
     ''' Windows locale ID for the RTF output. 4105 is 0x1009, English (Canada).

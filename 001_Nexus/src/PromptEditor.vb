@@ -6,8 +6,8 @@ Namespace Nexus
 Public Class PromptEditor
     Inherits Form
 
-    Public SiteURL As String = "https://nexus.example"
-    Public ApiPath As String = "/NexusAPI/v0.1.0"
+    Public SiteURL As String = Form1.SiteURL
+    Public ApiPath As String = Form1.ApiPath
     Public ServerTimeout As Integer = 300
 
     ' --------------------------------------------------------------------

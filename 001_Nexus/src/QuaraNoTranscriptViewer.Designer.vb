@@ -86,7 +86,7 @@ Partial Class QuaraNoTranscriptViewer
         'ilSeverity
         '
         Me.ilSeverity.ColorDepth = System.Windows.Forms.ColorDepth.Depth16Bit
-        Me.ilSeverity.ImageStream = CType(resources.GetObject("ilSeverity.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.ilSeverity.Images.AddRange({New Bitmap(16, 16), New Bitmap(16, 16), New Bitmap(16, 16), New Bitmap(16, 16)})
         Me.ilSeverity.TransparentColor = System.Drawing.Color.Transparent
         Me.ilSeverity.Images.SetKeyName(0, "Warning-Grey-16px.png")
         Me.ilSeverity.Images.SetKeyName(1, "Warning-Blue-16px.png")
@@ -159,7 +159,7 @@ Partial Class QuaraNoTranscriptViewer
         'ilToggle
         '
         Me.ilToggle.ColorDepth = System.Windows.Forms.ColorDepth.Depth24Bit
-        Me.ilToggle.ImageStream = CType(resources.GetObject("ilToggle.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.ilToggle.Images.AddRange({New Bitmap(24, 24), New Bitmap(24, 24)})
         Me.ilToggle.TransparentColor = System.Drawing.Color.Transparent
         Me.ilToggle.Images.SetKeyName(0, "toggle-off-24px.png")
         Me.ilToggle.Images.SetKeyName(1, "toggle-on-24px.png")

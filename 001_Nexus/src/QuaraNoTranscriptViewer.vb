@@ -157,7 +157,7 @@ Public Class QuaraNoTranscriptViewer
 
     Private Function GetAuditSeverityColor(severity As Form1.AuditReasonSeverity) As Color
         Select Case AppTheme.CurrentTheme
-            Case AppTheme.ThemeType.Dark
+            Case AppTheme.ThemeMode.Dark
                 Return GetAuditSeverityColor_Dark(severity)
             Case Else
                 Return GetAuditSeverityColor_Light(severity)

@@ -30,12 +30,12 @@ Public Class TaskQueue
             Await currentTask() ' Execute the next task.
         End While
 
-        RaiseEvent QueueEmptied() ' Raise the event when the queue is empty.
+        RaiseEvent QueueEmptied(Me, EventArgs.Empty) ' Raise the event when the queue is empty.
 
         isExecuting = False
     End Function
 
-    Public Event QueueEmptied()
+    Public Event QueueEmptied As EventHandler
 
 End Class
 End Namespace

@@ -4,6 +4,7 @@ Module VersionExtensions
 	''' Compares Major, Minor, Build and Revision in that order. The first larger part decides, and
 	''' equal versions return False. An unset Build or Revision is -1, so 1.2.0 is newer than 1.2.
 	''' </summary>
+	<System.Runtime.CompilerServices.Extension>
 	Public Function IsNewerThan(extVersion As Version, compareToVersion As Version) As Boolean
 		If extVersion.Major > compareToVersion.Major Then
 			Return True

@@ -86,7 +86,7 @@ Module Program
 
         Using httpClient As New HttpClient()
             Dim bytes = Await httpClient.GetByteArrayAsync(installerUrl)
-            Await File.WriteAllBytesAsync(installerPath, bytes)
+            File.WriteAllBytes(installerPath, bytes)
         End Using
 
         ' Verify hash

@@ -93,6 +93,76 @@ Namespace My
                 Me("NeedUpgrade") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("")> _
+        Public Property DefaultListViewFont() As String
+            Get
+                Return CType(Me("DefaultListViewFont"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("DefaultListViewFont") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("0")> _
+        Public Property DoubleClickAction() As Integer
+            Get
+                Return CType(Me("DoubleClickAction"), Integer)
+            End Get
+            Set(ByVal value As Integer)
+                Me("DoubleClickAction") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("0")> _
+        Public Property JobListDateFormat() As Integer
+            Get
+                Return CType(Me("JobListDateFormat"), Integer)
+            End Get
+            Set(ByVal value As Integer)
+                Me("JobListDateFormat") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("0")> _
+        Public Property JobListStyle() As Integer
+            Get
+                Return CType(Me("JobListStyle"), Integer)
+            End Get
+            Set(ByVal value As Integer)
+                Me("JobListStyle") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("0")> _
+        Public Property JobListSortBy() As Integer
+            Get
+                Return CType(Me("JobListSortBy"), Integer)
+            End Get
+            Set(ByVal value As Integer)
+                Me("JobListSortBy") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("https://nexus.example")> _
+        Public Property SiteURL() As String
+            Get
+                Return CType(Me("SiteURL"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("SiteURL") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("/NexusAPI/v0.1.0")> _
+        Public Property ApiPath() As String
+            Get
+                Return CType(Me("ApiPath"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("ApiPath") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
