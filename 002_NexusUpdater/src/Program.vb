@@ -8,7 +8,7 @@ Module Program
 
     Private nexusExePath As String = Nothing
 
-    Private logPath As String = "C:\Temp\NexusUpdater.log"
+    Private logPath As String = Path.Combine(Path.GetTempPath(), "NexusUpdater.log")
 
     Sub Main(args As String())
         File.AppendAllText(logPath, $"{DateTime.Now:HH:mm:ss} - Updater started{Environment.NewLine}")
