@@ -6,7 +6,9 @@ Imports NexusServer
 ''' <summary>
 ''' Runs the client as the program does against the stand-in server, and answers its dialogs:
 ''' every message box is recorded in Messages and closed with the next entry of Answers (else OK);
-''' any other dialog is passed to OnDialog, which fills it and closes it.
+''' any other modal dialog is passed to OnDialog, which fills it and closes it (a dialog it opens
+''' from there must be opened through BeginInvoke, as the watcher does not tick inside itself), or, without
+''' OnDialog, recorded and cancelled.
 ''' </summary>
 Friend Module ClientHarness
     Private ReadOnly lazyServer As New Lazy(Of StandInServer)(Function()
@@ -66,9 +68,14 @@ Friend Module ClientHarness
                 seen.Add(f)
                 Messages.Add(f.Text & ": " & CStr(text.GetValue(f)))
                 f.DialogResult = If(Answers.Count > 0, Answers.Dequeue(), DialogResult.OK)
-            ElseIf f.Modal AndAlso OnDialog IsNot Nothing Then
+            ElseIf f.Modal Then
                 seen.Add(f)
-                OnDialog(f)
+                If OnDialog IsNot Nothing Then
+                    OnDialog(f)
+                Else
+                    Messages.Add("Dialog " & f.GetType().Name & ": " & f.Text)
+                    f.DialogResult = DialogResult.Cancel
+                End If
             End If
         Next
     End Sub

@@ -144,24 +144,32 @@ Namespace My
             End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("https://nexus.example")> _
-        Public Property SiteURL() As String
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("https://nexus.example")> _
+        Public ReadOnly Property SiteURL() As String
             Get
                 Return CType(Me("SiteURL"), String)
             End Get
-            Set(ByVal value As String)
-                Me("SiteURL") = value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("/NexusAPI/v0.1.0")> _
-        Public Property ApiPath() As String
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("/NexusAPI/v0.1.0")> _
+        Public ReadOnly Property ApiPath() As String
             Get
                 Return CType(Me("ApiPath"), String)
             End Get
-            Set(ByVal value As String)
-                Me("ApiPath") = value
-            End Set
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("https://api.openai.com")> _
+        Public ReadOnly Property AiApiUrl() As String
+            Get
+                Return CType(Me("AiApiUrl"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("")> _
+        Public ReadOnly Property OpenAiApiKey() As String
+            Get
+                Return CType(Me("OpenAiApiKey"), String)
+            End Get
         End Property
     End Class
 End Namespace
