@@ -327,7 +327,7 @@ public static class AssetManager
         if (Raylib.IsTextureValid(icon))
             clicked = rlImGui.ImageButtonSize($"##{item.Kind}_{item.Path}", icon, new Vector2(64, 64));
         else
-            clicked = ImGui.Button(GetFallbackLabel(item.Kind), new Vector2(64, 64));
+            clicked = ImGui.Button($"{GetFallbackLabel(item.Kind)}##{item.Path}", new Vector2(64, 64));
 
         // Dragging a script tile with the left button records its path. ConsumeDroppedScript then
         // hands the path over when the mouse is released.

@@ -35,7 +35,7 @@ namespace Nexus.Gui
             ImGui.BeginChild(
                 "ConsoleScroll",
                 size,
-                ImGuiChildFlags.None,
+                false,
                 ImGuiWindowFlags.HorizontalScrollbar
             );
 

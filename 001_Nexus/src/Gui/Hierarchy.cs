@@ -84,9 +84,18 @@ public class Hierarchy
         {
             // Only roots start a walk. Children are drawn recursively under their parent, so each
             // entity appears once.
-            if (IsRootEntity(entity))
+            if (entity && IsRootEntity(entity))
                 DrawEntityNode(entity, entities);
         }
+
+        // Releasing over empty space cancels the drag, so a stale name cannot parent on a later
+        // click. Checked once after all nodes, so the node under the mouse sees the release first.
+        if (!ImGui.IsMouseDown(ImGuiMouseButton.Left))
+            draggedEntityName = "";
+
+        // Drawn once per frame at the window's root, where its OpenPopup is issued too; drawn per
+        // node, every root node would draw the same modal again.
+        DrawRenamePopup();
 
         if (ImGui.Button("Add Actor"))
         {
@@ -347,10 +356,6 @@ public class Hierarchy
 
             ImGui.EndPopup();
         }
-
-        // Called once per drawn node, so the modal is drawn from inside the tree. BeginPopupModal
-        // returns true only in the scope where OpenPopup was issued.
-        DrawRenamePopup();
     }
 
     private static void DrawRenamePopup()
@@ -599,7 +604,7 @@ public class Hierarchy
         // The drop is detected on the hovered node during the release frame. Dropping onto the
         // source itself does nothing.
         if (!string.IsNullOrWhiteSpace(draggedEntityName) &&
-            ImGui.IsItemHovered() &&
+            ImGui.IsItemHovered(ImGuiHoveredFlags.AllowWhenBlockedByActiveItem) &&
             ImGui.IsMouseReleased(ImGuiMouseButton.Left))
         {
             if (draggedEntityName != targetName)
@@ -607,11 +612,6 @@ public class Hierarchy
 
             draggedEntityName = "";
         }
-
-        // Releasing over empty space cancels the drag, so a stale name cannot parent on a later
-        // click.
-        if (!ImGui.IsMouseDown(ImGuiMouseButton.Left))
-            draggedEntityName = "";
     }
 
     private static void SetParent(string childName, string parentName)
@@ -699,7 +699,7 @@ public class Hierarchy
     private static string GetParentName(Entity entity)
     {
         EnsureParentComponent(entity);
-        return entity.Get<ParentComponent>().ParentName;
+        return entity ? entity.Get<ParentComponent>().ParentName : "";
     }
 
     private static void EnsureParentComponent(Entity entity)

@@ -13,6 +13,7 @@ public class TopBar
     // ==========================================================
 
     private static bool shouldOpenProjectDialog = false;
+    public static bool QuitRequested = false;
     /// <summary>
     /// Set by the Load Project menu item and consumed once by OpenRequestedPopups, which opens the
     /// popup on the next pass outside the menu.
@@ -110,9 +111,9 @@ public class TopBar
         ImGui.Separator();
         if (ImGui.MenuItem("Quit"))
         {
-            // Only asks Raylib to close the window; the rest of this frame's ImGui calls still
-            // run, so EndMenu below must stay.
-            Raylib.CloseWindow();
+            // Only asks the frame loop to stop, as closing the window mid-frame crashes the draw
+            // calls after it; the rest of this frame's ImGui calls still run, so EndMenu must stay.
+            QuitRequested = true;
         }
         ImGui.EndMenu();
     }

@@ -23,7 +23,7 @@ public class Renderer
         Theme.Apply();
         ImGui.GetIO().ConfigFlags |= ImGuiConfigFlags.DockingEnable;
 
-        while (!Raylib.WindowShouldClose())
+        while (!Raylib.WindowShouldClose() && !TopBar.QuitRequested)
         {
             // Play state updates before the scene texture is rendered, so the frame matches the
             // current mode.
