@@ -138,7 +138,6 @@ Partial Public Class Form1
                         If CType(ctrl3, Object).GetType Is GetType(HeaderPanel) Then
                             For Each ctrl4 As Object In CType(ctrl3, HeaderPanel).ContainerPanel.Controls
 
-                                MsgBox(CType(ctrl4, Object).GetType.ToString)
                                 If CType(ctrl4, Object).GetType Is GetType(ListView) Then
                                     Dim lv As ListView = CType(ctrl4, ListView)
                                     If CType(lv.Tag, TagData).SectionClass = "Library" Then
@@ -185,7 +184,6 @@ Partial Public Class Form1
                                     ' sort by subclass
                                     Dim pnl As Panel = CType(ctrl4, Panel)
                                     If CType(pnl.Tag, TagData).SectionClass = "Information" Then
-                                        MsgBox(CType(pnl.Tag, TagData).SectionSubClass.ToString, MsgBoxStyle.Information, CType(pnl.Tag, TagData).SectionName)
                                         ' If it is a type of info we know how to display
                                         If CType(pnl.Tag, TagData).SectionSubClass = "HearingInfo" Then                      'If there is project info declared
                                             'Old HearingInfo section - maybe not needed

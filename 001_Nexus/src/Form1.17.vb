@@ -25,7 +25,7 @@ Partial Public Class Form1
                 ' Participants are replaced only when the fetched project has metadata; otherwise
                 ' the old participant info is kept.
                 If latest.metadata IsNot Nothing Then
-                    td = EditTagData(td, "participantInfo", latest.metadata.Participants)
+                    td = EditTagData(td, "ParticipantInfo", latest.metadata.Participants)
                 End If
                 Dim tlp = td.tlp
                 ' The panel's Tag is updated before RefreshControl so the refresh reads the new
@@ -67,7 +67,10 @@ Partial Public Class Form1
         Dim cms As New ContextMenuStrip()
         Dim mi As New ToolStripMenuItem("Manage participants…")
         AddHandler mi.Click, Async Sub(menusender, menuEventArgs)
-
+                                 Dim editor As New ParticipantEditor(proj)
+                                 If editor.ShowDialog() <> DialogResult.OK Then Exit Sub
+                                 proj.metadata.Participants = editor.WorkingParticipants
+                                 If Await UpdateProject(proj, td.projectId) Then RefreshControl(td.tlp) Else TimedMessage(Status_Main, "Participants were not updated.", 10000)
                              End Sub
         cms.Items.Add(mi)
 
@@ -88,8 +91,11 @@ Partial Public Class Form1
 
         Dim cms As New ContextMenuStrip()
         Dim mi As New ToolStripMenuItem("Manage glossary…")
-        AddHandler mi.Click, Sub(menusender, menuEventArgs)
-
+        AddHandler mi.Click, Async Sub(menusender, menuEventArgs)
+                                 Dim editor As New GlossaryEditor(proj)
+                                 If editor.ShowDialog() <> DialogResult.OK Then Exit Sub
+                                 proj.metadata.Glossary = editor.ResultGlossary
+                                 If Await UpdateProject(proj, td.projectId) Then RefreshControl(td.tlp) Else TimedMessage(Status_Main, "Glossary was not updated.", 10000)
                              End Sub
         cms.Items.Add(mi)
         cms.Show(view, e.Location)

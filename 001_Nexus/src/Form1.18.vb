@@ -215,7 +215,7 @@ Partial Public Class Form1
             newSortOrder = If(Comparer_.Order = SortOrder.Ascending, SortOrder.Descending, SortOrder.Ascending)
         End If
         ' Set the ListViewItemSorter property
-        lv.ListViewItemSorter = New ListViewItemComparer(NexusColumnInfo.Index, newSortOrder, CType(NexusColumnInfo.Type, ListViewItemComparer.ValueType))
+        lv.ListViewItemSorter = New ListViewItemComparer(e.Column, newSortOrder, CType(NexusColumnInfo.Type, ListViewItemComparer.ValueType))
         ' This keeps the ListView's Sorting in step with the
         ' new comparer's order, which the next click reads
         ' back to decide the toggle.

@@ -182,6 +182,25 @@ Namespace Nexus
             AddHandler userListView.SelectedIndexChanged, Sub()
                                                               editUserButton.Enabled = userListView.SelectedItems.Count = 1
                                                           End Sub
+            AddHandler deleteUserButton.Click, Async Sub()
+                                                   ' Confirm, delete through the API, then reload the tab as opening it does.
+                                                   If userListView.SelectedItems.Count <> 1 Then
+                                                       MessageBox.Show("Please select a user to delete.")
+                                                       Return
+                                                   End If
+                                                   Dim doomedUser = CType(userListView.SelectedItems(0).Tag, User)
+                                                   If MsgBox($"Are you sure you want to delete {doomedUser.username}?", MsgBoxStyle.YesNo, "Confirm deletion") <> MsgBoxResult.Yes Then Return
+                                                   Try
+                                                       Dim client As New HttpClient()
+                                                       client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+                                                       Dim response As HttpResponseMessage = Await client.DeleteAsync($"{SiteURL}{ApiPath}/users/{doomedUser.userId}")
+                                                       TimedMessage(Status_Main, If(response.IsSuccessStatusCode, $"User {doomedUser.username} deleted.", $"Server Error: {response.ReasonPhrase}"), 10000)
+                                                   Catch ex As Exception
+                                                       TimedMessage(Status_Main, $"Error: {ex.Message}", 10000)
+                                                   End Try
+                                                   Tabs_Container.TabPages.Remove(userTab)
+                                                   OpenUserManagementMenu()
+                                               End Sub
             AddHandler userListView.ColumnClick, AddressOf SourceLV_Resort
 
             AddHandler userListView.DoubleClick, AddressOf userEditor.apb

@@ -242,6 +242,24 @@ Partial Public Class Form1
                     Dim bundle As SystemPromptsBundle = TryCast(pvBundle.ValueJson, SystemPromptsBundle)
                     If IsValidPrompts(bundle) Then promptsForJob = bundle.Prompts
                 End If
+                ' A valid bundle is kept as the last known good values, the backstop below for a
+                ' later run whose fetch fails.
+                If promptsForJob IsNot Nothing Then
+                    With promptsForJob
+                        LKGV_Transcription_EN_UnilingualConfirmed = .Transcription_EN_UnilingualConfirmed
+                        LKGV_Transcription_EN_UnilingualDominant = .Transcription_EN_UnilingualDominant
+                        LKGV_Transcription_EN_BilingualActive = .Transcription_EN_BilingualActive
+                        LKGV_Transcription_FR_UnilingualConfirmed = .Transcription_FR_UnilingualConfirmed
+                        LKGV_Transcription_FR_UnilingualDominant = .Transcription_FR_UnilingualDominant
+                        LKGV_Transcription_FR_BilingualActive = .Transcription_FR_BilingualActive
+                        LKGV_BeautyPass_IA = .PhaseIA_Cleanup
+                        LKGV_BeautyPass_IB = .PhaseIB_Entities
+                        LKGV_BeautyPass = .PhaseI_Proofing
+                        LKGV_AuditPass = .PhaseII_Auditing
+                        LKGV_MarkupPass = .PhaseIII_Markup
+                        LKGV_FormattingPass = .PhaseIV_RtfFormatting
+                    End With
+                End If
             Catch
             End Try
 

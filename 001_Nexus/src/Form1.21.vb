@@ -148,7 +148,7 @@ Partial Public Class Form1
 
                     ' Add the prompt
                     content.Add(New StringContent(transcriptionPrompt), "prompt")
-                    Dim response As HttpResponseMessage = Await client.PostAsync("https://api.openai.com/v1/audio/transcriptions", content)
+                    Dim response As HttpResponseMessage = Await client.PostAsync(My.Settings.AiApiUrl & "/v1/audio/transcriptions", content)
                     ' The error body is thrown so the Catch below puts the service's own message
                     ' in the dialog.
                     If Not response.IsSuccessStatusCode Then
@@ -268,7 +268,7 @@ Partial Public Class Form1
 
                 Dim c As New StringContent(bodyRTF.ToString(), Encoding.UTF8, "application/json")
 
-                Dim rResponse As HttpResponseMessage = Await client.PostAsync("https://api.openai.com/v1/responses", c)
+                Dim rResponse As HttpResponseMessage = Await client.PostAsync(My.Settings.AiApiUrl & "/v1/responses", c)
 
                 Dim rString As String = Await rResponse.Content.ReadAsStringAsync()
 

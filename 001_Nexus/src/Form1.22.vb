@@ -128,7 +128,7 @@ Partial Public Class Form1
 
                 Dim contentHttp As New StringContent(payload.ToString(), Encoding.UTF8, "application/json")
                 Dim response As HttpResponseMessage =
-                    Await client.PostAsync("https://api.openai.com/v1/responses",
+                    Await client.PostAsync(My.Settings.AiApiUrl & "/v1/responses",
                                            contentHttp)
 
                 Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()

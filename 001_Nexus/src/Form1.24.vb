@@ -77,7 +77,7 @@ Partial Public Class Form1
             ' Hearing details are shown in the table layout panel, so that panel is refreshed
             ' instead of a list view.
             Dim tlp = taggedData.tlp
-            tlp.Tag = taggedData
+            tlp.Tag = EditTagData(tlp.Tag, "project", Project)
             RefreshControl(tlp)
         Else
             TimedMessage(Status_Main, "Hearing Info was not updated.", 10000)
@@ -106,7 +106,7 @@ Partial Public Class Form1
         Dim Updated = Await UpdateMetadataTask
         If Updated Then
             Dim tlp = taggedData.tlp
-            tlp.Tag = taggedData
+            tlp.Tag = EditTagData(tlp.Tag, "project", Project)
             RefreshControl(tlp)
         Else
             TimedMessage(Status_Main, "Info was not updated.", 10000)
@@ -159,6 +159,31 @@ Partial Public Class Form1
         Else
             TimedMessage(Status_Main, "Spelling List was not updated.", 10000)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Deletes the selected spellings, or flips Confirmed on the one selected, finding entries as
+    ''' EditSpelling_Click does, then saves the project and redraws the list.
+    ''' </summary>
+    Private Async Sub DeleteSpelling_Click(sender As Object, e As EventArgs)
+        Dim ListView = DirectCast(DirectCast(DirectCast(sender, ToolStripMenuItem).Owner, ContextMenuStrip).Tag, TagData).ListView
+        Dim tag = DirectCast(ListView.Tag, TagData)
+        For Each item As ListViewItem In ListView.SelectedItems
+            Dim s = DirectCast(item.Tag, Spellings)
+            tag.project.metadata.SpellingList.RemoveAll(Function(x) x.Spelling = s.Spelling AndAlso x.SubmittedBy = s.SubmittedBy AndAlso x.SubmittedAt = s.SubmittedAt)
+        Next
+        If Await UpdateProject(tag.project, tag.projectId) Then RefreshControl(ListView) Else TimedMessage(Status_Main, "Spelling List was not updated.", 10000)
+    End Sub
+
+    Private Async Sub ConfirmSpelling_Click(sender As Object, e As EventArgs)
+        Dim ListView = DirectCast(DirectCast(DirectCast(sender, ToolStripMenuItem).Owner, ContextMenuStrip).Tag, TagData).ListView
+        Dim tag = DirectCast(ListView.Tag, TagData)
+        Dim s = DirectCast(ListView.SelectedItems(0).Tag, Spellings)
+        Dim confirmed = Not s.Confirmed
+        For Each x In tag.project.metadata.SpellingList.Where(Function(y) y.Spelling = s.Spelling AndAlso y.SubmittedBy = s.SubmittedBy AndAlso y.SubmittedAt = s.SubmittedAt)
+            x.Confirmed = confirmed
+        Next
+        If Await UpdateProject(tag.project, tag.projectId) Then RefreshControl(ListView) Else TimedMessage(Status_Main, "Spelling List was not updated.", 10000)
     End Sub
 End Class
 End Namespace

@@ -311,7 +311,7 @@ Partial Public Class Form1
         For Each item As ListViewItem In ListView.SelectedItems
             ' As elsewhere, each row's Tag is a TagData that carries its NFile.
             Dim file As NFile = CType(item.Tag, TagData).file
-            Dim fileId As Integer = file.fileId
+            Dim fileId As String = file.fileId
 
             ' Delete the file from the database and storage
             Dim result As Boolean = Await DeleteFile(projectId, fileId)

@@ -23,7 +23,8 @@ Partial Public Class Form1
         End Try
         Dim topIndex As Integer = 0
 
-        If lv.Items.Count > 0 Then
+        ' TopItem exists only in List and Details views; the SmallIcon spelling list has none.
+        If lv.Items.Count > 0 AndAlso (lv.View = View.List Or lv.View = View.Details) Then
             topIndex = lv.TopItem.Index
         End If
 
@@ -96,7 +97,7 @@ Partial Public Class Form1
         Try
             ' The old top row is restored only while it still exists. If setting it fails, the
             ' view scrolls to the last row instead.
-            If lv.Items.Count > 0 AndAlso topIndex >= 0 AndAlso topIndex < lv.Items.Count Then
+            If lv.Items.Count > 0 AndAlso topIndex >= 0 AndAlso topIndex < lv.Items.Count AndAlso (lv.View = View.List Or lv.View = View.Details) Then
                 lv.TopItem = lv.Items(topIndex)
             End If
         Catch ex As ArgumentOutOfRangeException

@@ -35,7 +35,7 @@ Partial Public Class Form1
                 MainForm.AddNotification(New QNote(ToolTipIcon.Info, "File Resoration", $"Restored {restoredFilesCount} of {totalFiles} file(s)", 5000, False))
             Else
                 ' This branch runs only when totalFiles is 1, so index 0 always exists.
-                MainForm.AddNotification(New QNote(ToolTipIcon.Info, "File Resoration", $"{restoredFiles(0).logical_file_name} was restored.", 5000, False))
+                MainForm.AddNotification(New QNote(ToolTipIcon.Info, "File Resoration", $"{restoredFiles(0).physical_file_name} was restored.", 5000, False))
             End If
             'Refresh recycle bin contents listview items
             Dim currentCursor As Cursor = MainForm.Cursor
@@ -96,7 +96,7 @@ Partial Public Class Form1
                     MainForm.AddNotification(New QNote(ToolTipIcon.Info, "Permanent Deletion", $"Permanently deleted {deletedFilesCount} of {totalFiles} file(s)", 5000, False))
                 Else
                     ' This branch runs only when totalFiles is 1, so index 0 always exists.
-                    MainForm.AddNotification(New QNote(ToolTipIcon.Info, "Permanent Deletion", $"{deletedFiles(0).logical_file_name} was permanently deleted.", 5000, False))
+                    MainForm.AddNotification(New QNote(ToolTipIcon.Info, "Permanent Deletion", $"{deletedFiles(0).physical_file_name} was permanently deleted.", 5000, False))
                 End If
                 'Refresh recycle bin contents listview items
                 Dim currentCursor As Cursor = MainForm.Cursor

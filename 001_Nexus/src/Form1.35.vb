@@ -42,7 +42,6 @@ Partial Public Class Form1
                 client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
                 Dim json As String = JsonConvert.SerializeObject(updatedUser)
                 Dim content As New StringContent(json, Encoding.UTF8, "application/json")
-                MsgBox(json)
                 ' Adjust the URL as needed for your API
                 Dim response As HttpResponseMessage = Await client.PutAsync($"{apa.SiteURL}{apa.ApiPath}/users/{selectedUser.userId}", content)
                 If response.IsSuccessStatusCode Then
@@ -74,7 +73,8 @@ Partial Public Class Form1
                     aoy.Items.Clear()
 
                     For Each userEntry As User In users
-
+                        ' As on opening the tab, entries with a userId below 1 are never listed.
+                        If userEntry.userId < 1 Then Continue For
                         ' Create ListViewItem for each user
                         Dim listItem As New ListViewItem(userEntry.username)
                         ' Admins get every user. Managers get only entries whose role string is

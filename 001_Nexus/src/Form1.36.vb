@@ -227,7 +227,7 @@ Public Class ClosableTabControl
                             Dim tlp As TableLayoutPanel = CType(tabPage.Tag, Form1.TagData).tlp
                             Dim oMenuItem As ToolStripMenuItem = New ToolStripMenuItem("Refresh")
                             AddHandler oMenuItem.Click, Sub(csender As Object, ce As EventArgs)
-                                                            Form1.RefreshControl(tlp)
+                                                            CType(FindForm(), Form1).RefreshControl(tlp)
                                                         End Sub
                             contextmenu.Items.Add(oMenuItem)
                             contextmenu.Show(Me, e.Location)

@@ -204,6 +204,7 @@ Partial Public Class Form1
                 End If
                 Dim copyItem As New ToolStripMenuItem("Copy To Clipboard")
                 AddHandler copyItem.Click, Sub()
+                                               If ins <> "" Then Clipboard.SetText(ins, TextDataFormat.Rtf)
                                            End Sub
                 GenericInfoMenu.Items.Add(copyItem)
                 ' The menu opens at the screen cursor position, not at a point relative to the
@@ -333,7 +334,8 @@ Partial Public Class Form1
                     Case "AudioVideo"
                         ' Each ColumnInfo carries a fixed index and a value type for
                         ' ListViewItemComparer. When Assigned To is left out for other roles,
-                        ' Duration sits in position 1 but still carries index 2.
+                        ' Duration sits in position 1 but still carries index 2, so sorting
+                        ' goes by the clicked column's position.
                         lv.Columns.Add(New ColumnHeader With {.Name = "Filename", .Text = "File Name", .Width = 300, .Tag = New ColumnInfo(0, ListViewItemComparer.ValueType.StringValue)})
                         If MyRole = Roles.Manager Or MyRole = Roles.Admin Then
                             lv.Columns.Add(New ColumnHeader With {.Name = "AssignedTo", .Text = "Assigned To", .Width = 125, .Tag = New ColumnInfo(1, ListViewItemComparer.ValueType.StringValue)})
@@ -396,7 +398,6 @@ Partial Public Class Form1
                 AddHandler lv.DragEnter, AddressOf listView_DragEnter
                 AddHandler lv.DragOver, AddressOf listView_DragOver
                 AddHandler lv.DragDrop, AddressOf listView_DragDrop
-                AddHandler lv.MouseUp, AddressOf listView_MouseClick
                 AddHandler lv.ItemActivate, AddressOf ListView_ItemActivate
 
                 ' Items whose TagData.CatchAll is a Color use that color on odd rows and a 10
@@ -411,18 +412,18 @@ Partial Public Class Form1
 
                                                 If CType(i.Tag, TagData).CatchAll.GetType Is GetType(System.Drawing.Color) Then
                                                     If lvae.ItemIndex Mod 2 = 1 Then
-                                                        i.BackColor = CType(i.Tag, TagData).CatchAll
+                                                        If i.BackColor <> CType(i.Tag, TagData).CatchAll Then i.BackColor = CType(i.Tag, TagData).CatchAll
                                                         i.UseItemStyleForSubItems = True
-                                                    Else
+                                                    ElseIf i.BackColor <> DarkenColor(CType(i.Tag, TagData).CatchAll, 0.1F) Then
                                                         i.BackColor = DarkenColor(CType(i.Tag, TagData).CatchAll, 0.1F)
                                                         i.UseItemStyleForSubItems = True
                                                     End If
                                                 End If
                                             Else
                                                 If lvae.ItemIndex Mod 2 = 1 Then
-                                                    lvae.Item.BackColor = Color.FromArgb(220, 220, 220)
+                                                    If lvae.Item.BackColor <> Color.FromArgb(220, 220, 220) Then lvae.Item.BackColor = Color.FromArgb(220, 220, 220)
                                                     lvae.Item.UseItemStyleForSubItems = True
-                                                Else
+                                                ElseIf lvae.Item.BackColor <> Color.FromArgb(255, 255, 255) Then
                                                     lvae.Item.BackColor = Color.FromArgb(255, 255, 255)
                                                     lvae.Item.UseItemStyleForSubItems = True
                                                 End If

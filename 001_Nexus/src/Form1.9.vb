@@ -154,6 +154,7 @@ Partial Public Class Form1
                     contextMenu.Items.Add(EditSpelling)
                     If MyRole = Roles.Admin OrElse MyRole = Roles.Manager Then
                         Dim DeleteSpelling As New System.Windows.Forms.ToolStripMenuItem("Delete Spelling")
+                        AddHandler DeleteSpelling.Click, AddressOf DeleteSpelling_Click
                         contextMenu.Items.Add(DeleteSpelling)
                     End If
                     ' Items in this list carry a Spellings object in Tag, unlike the file lists,
@@ -161,14 +162,17 @@ Partial Public Class Form1
                     ' Confirmed state.
                     If CType(clickedItem.SelectedItems(0).Tag, Spellings).Confirmed Then
                         Dim UnConfirmSpelling As New System.Windows.Forms.ToolStripMenuItem("Unconfirm Spelling")
+                        AddHandler UnConfirmSpelling.Click, AddressOf ConfirmSpelling_Click
                         contextMenu.Items.Add(UnConfirmSpelling)
                     Else
                         Dim UnConfirmSpelling As New System.Windows.Forms.ToolStripMenuItem("Confirm Spelling")
+                        AddHandler UnConfirmSpelling.Click, AddressOf ConfirmSpelling_Click
                         contextMenu.Items.Add(UnConfirmSpelling)
                     End If
                 ElseIf clickedItem.SelectedItems.Count > 1 Then
                     If MyRole = Roles.Admin OrElse MyRole = Roles.Manager Then
                         Dim DeleteSpelling As New System.Windows.Forms.ToolStripMenuItem("Delete Spelling")
+                        AddHandler DeleteSpelling.Click, AddressOf DeleteSpelling_Click
                         contextMenu.Items.Add(DeleteSpelling)
                     End If
                 End If

@@ -76,7 +76,7 @@ Do not output anything other than the transcript text and optional epilogue."
                 client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", OPENAI_API_KEY)
 
                 Dim content As New StringContent(requestData.ToString(), Encoding.UTF8, "application/json")
-                Dim response = Await client.PostAsync("https://api.openai.com/v1/responses", content)
+                Dim response = Await client.PostAsync(My.Settings.AiApiUrl & "/v1/responses", content)
 
                 Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
 
@@ -202,7 +202,7 @@ Do not output anything other than the transcript text."
                 client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", OPENAI_API_KEY)
 
                 Dim content As New StringContent(requestData.ToString(), Encoding.UTF8, "application/json")
-                Dim response = Await client.PostAsync("https://api.openai.com/v1/responses", content)
+                Dim response = Await client.PostAsync(My.Settings.AiApiUrl & "/v1/responses", content)
 
                 Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
 
@@ -269,10 +269,10 @@ Do not output anything other than the transcript text."
                 ReplaceToken(rtfLine, "ITALIC", Function(t) "\i " & t & "\i0 ")
 
             rtfLine =
-                ReplaceToken(rtfLine, "SUP", Function(t) "\super " & t & "\nosupersub")
+                ReplaceToken(rtfLine, "SUP", Function(t) "\super " & t & "\nosupersub ")
 
             rtfLine =
-                ReplaceToken(rtfLine, "SUB", Function(t) "\sub " & t & "\nosupersub")
+                ReplaceToken(rtfLine, "SUB", Function(t) "\sub " & t & "\nosupersub ")
 
             rtfLine = ReplaceLanguageTokens(rtfLine)
 

@@ -34,7 +34,11 @@ Partial Public Class Form1
     Private Const QuaraNoChunkStrideSeconds As Double = 600.0
     Private Const QuaraNoChunkOverlapSeconds As Double = 15.0
 
-    Dim testLayout As String
+    Dim testLayout As String = "{""Name"":""Default"",""Rows"":[" &
+        "{""cells"":[{""class"":""Information"",""subclass"":""HearingInfo"",""title"":""Hearing Info""},{""class"":""Information"",""subclass"":""Participants"",""title"":""Participants""},{""class"":""Information"",""subclass"":""GenericInfo"",""title"":""Information""}]}," &
+        "{""cells"":[{""class"":""Library"",""subclass"":""AudioVideo"",""title"":""Audio""},{""class"":""Library"",""subclass"":""Document"",""title"":""Documents""}]}," &
+        "{""cells"":[{""class"":""Library"",""subclass"":""Documentation"",""title"":""Documentation""},{""class"":""Library"",""subclass"":""Generic"",""title"":""Files""}]}," &
+        "{""cells"":[{""class"":""List"",""subclass"":""SpellingList"",""title"":""Spellings""},{""class"":""List"",""subclass"":""Glossary"",""title"":""Glossary""}]}]}"
     Dim testLayout2 As String
     Dim testLayout3 As String
     Dim testLayout4 As String
@@ -63,7 +67,7 @@ Partial Public Class Form1
     Public SiteURL As String = My.Settings.SiteURL
     Public ApiPath As String = My.Settings.ApiPath
     Public ServerTimeout As Integer
-    Friend OPENAI_API_KEY As String
+    Friend OPENAI_API_KEY As String = My.Settings.OpenAiApiKey
     Public DefaultListViewFont As New Font(FontFamily.GenericSansSerif, 12)
     Public DoubleClickAction As String = "Open"
     Public JobListDateFormat As DateDisplayFormats

@@ -692,7 +692,7 @@ Public Class GlossaryEditor
             New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", Form1.OPENAI_API_KEY)
 
             Using content As New StringContent(json, Encoding.UTF8, "application/json")
-                Dim response = Await client.PostAsync("https://api.openai.com/v1/chat/completions", content)
+                Dim response = Await client.PostAsync(My.Settings.AiApiUrl & "/v1/chat/completions", content)
 
                 ' A non-success status throws HttpRequestException here.
                 response.EnsureSuccessStatusCode()

@@ -35,7 +35,7 @@ Public Class GroupContainerControl
   Public Sub New(GroupKey As Date, users As List(Of User), projects As List(Of Project), GroupedBy As GroupByCriteria)
 
     Me.BorderStyle = BorderStyle.None
-    Me.Dock = DockStyle.Fill
+    Me.Dock = DockStyle.Top
     Me.AutoScroll = False
     Me.AutoSize = False
 
@@ -314,7 +314,7 @@ Public Class GroupContainerControl
   Public Sub New(groupKey As String, users As List(Of User), projects As List(Of Project), GroupedBy As GroupByCriteria)
 
     Me.BorderStyle = BorderStyle.None
-    Me.Dock = DockStyle.Fill
+    Me.Dock = DockStyle.Top
     Me.AutoScroll = False
     Me.AutoSize = False
 

@@ -832,7 +832,7 @@ SOURCE TEXT:
             New AuthenticationHeaderValue("Bearer", Form1.OPENAI_API_KEY)
 
             Dim response = Await client.PostAsync(
-            "https://api.openai.com/v1/chat/completions",
+            My.Settings.AiApiUrl & "/v1/chat/completions",
             New StringContent(payload, Encoding.UTF8, "application/json")
         )
             response.EnsureSuccessStatusCode()

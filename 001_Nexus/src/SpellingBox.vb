@@ -32,5 +32,9 @@ Public Class SpellingBox
         Me.DialogResult = DialogResult.OK
     End Sub
 
+    Private Sub btn_Cancel_Click(sender As Object, e As EventArgs) Handles btn_Cancel.Click
+        Me.DialogResult = DialogResult.Cancel
+    End Sub
+
 End Class
 End Namespace

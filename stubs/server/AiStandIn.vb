@@ -179,7 +179,8 @@ Public Class AiStandIn
             Next
         Next
         text = Regex.Replace(text, "\b(\w+)(?:\s+\1\b)+", "$1", RegexOptions.IgnoreCase)
-        text = Regex.Replace(text, "[ \t]+(" & LabelPattern & ")(?=\s|$)", vbLf & "$1")
+        ' A label that already starts its line stays whole: "THE CHAIR:" is not split before "CHAIR:".
+        text = Regex.Replace(text, "(?<!^[A-Z'\.\- ]*)[ \t]+(" & LabelPattern & ")(?=\s|$)", vbLf & "$1", RegexOptions.Multiline)
         Dim lines = text.Split(ControlChars.Lf).Select(Function(l) Regex.Replace(l, "[ \t]{2,}", " ").Trim()).Where(Function(l) l <> "")
         text = String.Join(vbLf, lines)
         Return Regex.Replace(text, "(^|[.?!]\s+|:\s+)([a-z])", Function(m) m.Groups(1).Value & m.Groups(2).Value.ToUpperInvariant(), RegexOptions.Multiline)

@@ -38,7 +38,9 @@ Friend Module ClientHarness
             AddHandler watcher.Tick, AddressOf AnswerDialogs
             watcher.Start()
         End If
-        Dim client As New Form1 With {.SiteURL = Server.SiteUrl, .ApiPath = Server.ApiPath}
+        ' The default instance, as the program starts it: the dialogs read the signed-in role through it (Form1.MyRole).
+        Dim client = Global.My.MyProject.Forms.Form1
+        client.SiteURL = Server.SiteUrl : client.ApiPath = Server.ApiPath
         client.Show()
         Pump(Function() Not String.IsNullOrEmpty(client.AppToken))
         Return client
