@@ -74,9 +74,9 @@ namespace Nexus.BoundarySystem
 
         private void HudUpdate()
         {
-            // HUD warnings are only shown on Seperate servers, and never while the session is
+            // HUD warnings are only shown on SyncedSectored servers, and never while the session is
             // paused or not ready.
-            if (!Main.ServerRunning || !MySession.Static.Ready || MySandboxGame.IsPaused || Config.ServerType != ServerType.Seperate) return;
+            if (!Main.ServerRunning || !MySession.Static.Ready || MySandboxGame.IsPaused || Config.ServerType != Server.ServerType.SyncedSectored) return;
             foreach (MyPlayer Player in MySession.Static.Players.GetOnlinePlayers())
             {
                 if(Player.Character == null || Player.Character.IsDead || Player.Character.MarkedForClose || Player.IsBot || Player.Id.SteamId == 0 || string.IsNullOrEmpty(Player.DisplayName))
@@ -360,8 +360,8 @@ namespace Nexus.BoundarySystem
 
 		private void ScanCharacters()
 		{
-            // Characters are only handed off on Seperate servers.
-            if (Config.ServerType != ServerType.Seperate) return;
+            // Characters are only handed off on SyncedSectored servers.
+            if (Config.ServerType != Server.ServerType.SyncedSectored) return;
 			foreach (MyCharacter character in MyEntities.GetEntities().OfType<MyCharacter>())
 			{
 				if (!character.InScene || character.MarkedForClose || character.IsDead || character.IsBot || string.IsNullOrEmpty(character.DisplayName) || !character.GetPlayerId(out var Identity) || Identity.SteamId == 0) continue;
@@ -454,7 +454,7 @@ namespace Nexus.BoundarySystem
 		}
 		private static void GenerateObjects(MyProceduralWorldGenerator __instance, ref List<MyObjectSeed> list, HashSet<MyObjectSeedParams> existingObjectsSeeds)
 		{
-			if (RegionHandler.ThisServer.SelectedServerType != ServerType.Seperate) return;
+			if (RegionHandler.ThisServer.SelectedServerType != Server.ServerType.SyncedSectored) return;
 
 			// Iterates backward so RemoveAt does not shift entries that are still to be checked.
 			for (int i = list.Count - 1; i >= 0; i--)

@@ -145,7 +145,7 @@ namespace Nexus.BoundarySystem
             if (RegionHandler.IsLobby)
                 return true;
 
-            if (Config.ServerType != Server.ServerType.Sectored)
+            if (Config.ServerType != Server.ServerType.SyncedSectored)
                 return true;
 
             var Sector = RegionHandler.GetSector(jumpTarget);

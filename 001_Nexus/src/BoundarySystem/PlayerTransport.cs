@@ -170,7 +170,7 @@ namespace Nexus.BoundarySystem
 				//Checks if identity exists and is not npc
 				if (!MySession.Static.Players.IsPlayerOnline(PlayerData[i].IdentityID) || MySession.Static.Players.IdentityIsNpc(PlayerData[i].IdentityID) || string.IsNullOrEmpty(PlayerData[i].PlayerName)) continue;
 				//Check if its a seamless transfer or torch mod based transfer
-				if (TargetServer.SelectedServerType == ServerType.Seperate && Config.ServerType == ServerType.Seperate && SeamlessClients.SeamlessController.IsPlayerRunningSeamlessClient(PlayerData[i].SteamID) && !RegionHandler.IsLobby && TargetServer.ServerID != RegionHandler.LobbySector.ServerID)
+				if (TargetServer.SelectedServerType == Server.ServerType.SyncedSectored && Config.ServerType == Server.ServerType.SyncedSectored && SeamlessClients.SeamlessController.IsPlayerRunningSeamlessClient(PlayerData[i].SteamID) && !RegionHandler.IsLobby && TargetServer.ServerID != RegionHandler.LobbySector.ServerID)
 				{
 					Log.Warn($"{PlayerData[i].PlayerName} Is running seamless client! Directing via seamless!");
 					SeamlessClient.Messages.TransferData transferData = new SeamlessClient.Messages.TransferData(Online.LobbyID, ServerIPResolver(TargetServer));

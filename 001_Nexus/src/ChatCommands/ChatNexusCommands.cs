@@ -34,8 +34,8 @@ namespace Nexus.ChatCommands
         [Permission(MyPromoteLevel.None)]
         public void GetSectors(bool AddGps = false)
         {
-            // Every sector command here does nothing unless this server is an Instance type.
-            if (Config.ServerType != Settings.ServerTypeEnum.Instance)
+            // Every sector command here does nothing unless this server is SyncedSectored.
+            if (Config.ServerType != Server.ServerType.SyncedSectored)
                 return;
 
             // Asking for GPS in the lobby sends nothing at all, not even the plain list.
@@ -84,7 +84,7 @@ namespace Nexus.ChatCommands
         [Permission(MyPromoteLevel.None)]
         public void GetSector(bool AddGps = false)
         {
-            if (Config.ServerType != Settings.ServerTypeEnum.Instance)
+            if (Config.ServerType != Server.ServerType.SyncedSectored)
                 return;
 
             // Finds the tree node whose data matches the sector at the player's position; a

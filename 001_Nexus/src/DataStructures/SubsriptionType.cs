@@ -141,7 +141,11 @@ namespace Nexus.DataStructures
             /// <summary>
             /// For the paypal logs
             /// </summary>
-            PayPal = 10320
+            PayPal = 10320,
+            /// <summary>
+            /// Frequent debug listings, left out of the debug log and never unsubscribed
+            /// </summary>
+            DebugList = 10330
 		}
     }
 }

@@ -78,6 +78,8 @@ namespace Nexus.PubSub
             PublishChannel((int)type, Data, ToServer);
         }
 
+        public static void Publish<T>(SubsriptionType.MessageType type, T Data, PacketPriority Priority, int ToServer = 0) => PublishChannel((int)type, Data, ToServer);
+
         /// <summary>
         /// Frames are sent in this order: topic, channel, sender, target, payload. Subscribers
         /// filter on the topic frame, for example target 3 and channel 10210 gives "3-10210".

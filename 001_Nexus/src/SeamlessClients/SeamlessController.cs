@@ -38,7 +38,7 @@ using VRage.ObjectBuilders;
 using Timer = System.Timers.Timer;
 using Nexus.Sync;
 using Nexus.SeamlessClients.SeamlessMessages;
-using Nexus.DataStructures.SubsriptionType;
+using static Nexus.DataStructures.SubsriptionType;
 using Type = System.Type;
 using Sandbox.Game.Replication;
 using System.Reflection;

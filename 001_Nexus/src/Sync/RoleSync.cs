@@ -213,6 +213,8 @@ namespace Nexus.Sync
                 return;
 
             var SenderID = MyEventContext.Current.Sender.Value;
+            // The sender's own kick by ValidationFailed below comes back through this suffix.
+            if (userId == SenderID) return;
 
             if (MySession.Static.IsUserAdmin(SenderID) == false || MySession.Static.IsUserModerator(SenderID) == false)
             {

@@ -87,7 +87,7 @@ namespace Nexus.Sync
                 ProcessServerStart(recieved);
                 recieved = null;
 
-                if (Config.ServerType == BoundarySystem.Server.ServerType.NonSyncedNonSectored || Config.ServerType == BoundarySystem.Server.ServerType.NonSyncedSectored)
+                if (Config.ServerType == BoundarySystem.Server.ServerType.NonSyncedNonSectored)
                 {
                     return;
                 }

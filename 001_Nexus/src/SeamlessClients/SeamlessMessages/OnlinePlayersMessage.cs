@@ -3,7 +3,7 @@ using Nexus.GridEntities;
 using System.Collections.Generic;
 using VRage.Game;
 using VRageMath;
-using Nexus.DataStructures.SubsriptionType;
+using static Nexus.DataStructures.SubsriptionType;
 using VRage.ObjectBuilders;
 using ProtoBuf;
 using Sandbox.Game.World;

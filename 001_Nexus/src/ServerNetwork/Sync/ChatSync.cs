@@ -1,5 +1,6 @@
 using NLog;
-using Nexus.BoundarySystem.Server;
+using Nexus;
+using static Nexus.BoundarySystem.Server;
 using Nexus.DataStructures;
 using Nexus.PubSub;
 using Nexus.Sync;
@@ -88,7 +89,7 @@ namespace ServerNetwork.Sync
 				var m = Utility.Deserialize<ChatSyncMessage>(Message.Data);
 
 				//apply intended messages to nodes only.
-				if (Config.ServerType != ServerType.SyncedNodeOnly && Config.ServerType != ServerType.SyncedNonSectored && Config.ServerType != ServerType.StartSyncedNonSectored && m.MessageChannel != (int)ChatChannel.GlobalScripted) return;
+				if (Config.ServerType != ServerType.SyncedNonSectored && Config.ServerType != ServerType.StartSyncedNonSectored && m.MessageChannel != (int)ChatChannel.GlobalScripted) return;
 
 				// Blocks the chat-received handler while the message is replayed, so a relayed
 				// message is not published back out again as a new local message.
@@ -111,7 +112,7 @@ namespace ServerNetwork.Sync
 			if (!ServerConfig.EnableChatSync) return;
 			if (!AllowChatSyncRequest) return;
 			//apply intended messages to nodes only.
-			if (Config.ServerType != ServerType.SyncedNodeOnly && Config.ServerType != ServerType.SyncedNonSectored && Config.ServerType != ServerType.StartSyncedNonSectored && msg.Channel != ChatChannel.GlobalScripted) return;
+			if (Config.ServerType != ServerType.SyncedNonSectored && Config.ServerType != ServerType.StartSyncedNonSectored && msg.Channel != ChatChannel.GlobalScripted) return;
 
 			// Skips messages with no player author and those from the bot name, so server and bot
 			// chat is never relayed.

@@ -391,7 +391,7 @@ namespace ServerNetwork.Sync
                     if (parameters.ClientSteamId != MyEventContext.Current.Sender.Value)
                     {
                         Log.Error("Failed to verify client!");
-                        ((MyMultiplayer.Static as MyMultiplayerServerBase).ValidationFailed(MyEventContext.Current.Sender.Value));
+                        (MyMultiplayer.Static as MyMultiplayerServerBase).ValidationFailed(MyEventContext.Current.Sender.Value);
                         return;
                     }
                 }
