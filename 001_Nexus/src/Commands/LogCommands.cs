@@ -97,7 +97,7 @@ namespace Nexus.Commands
             public int ServerID;
             [ProtoMember(20)]
             public byte[] LogFile;
-            [ProtoMember(25)]
+            [ProtoMember(25, IsRequired = true)]
             public bool RequestingLog = true;
             [ProtoMember(30)]
             public ulong ChannelID;

@@ -209,7 +209,8 @@ namespace Nexus.Sync
 
         private static void ClientKicked(ulong userId, bool kicked = true, bool add = true)
         {
-            if (AllowRequest == false || IsSynced == false)
+            // A kick of the sender itself is ValidationFailed's own kick; checking it again would recurse.
+            if (AllowRequest == false || IsSynced == false || userId == MyEventContext.Current.Sender.Value)
                 return;
 
             var SenderID = MyEventContext.Current.Sender.Value;
