@@ -271,9 +271,9 @@ Namespace Nexus
 
         ''' <summary>
         ''' Uploads one file through UploadFile with the status strip's upload bar showing its progress,
-        ''' then reloads the section's list as PropertiesItem_Click does.
+        ''' then reloads the section's list through RefreshControl.
         ''' </summary>
-        Private Async Function lv_uploadFile(projectId As Integer, lv As ListView, sectionName As String, users As List(Of User), file As FileInfo) As Task
+        Private Async Function lv_uploadFile(projectId As Integer, lv As ListView, sectionName As String, file As FileInfo) As Task
             Dim bar = TryCast(Status_Main.Items("tspb_Upload"), TextOverlayToolStripProgressBar)
             If bar IsNot Nothing Then bar.Subtitle = file.Name
             Dim uploaded = Await UploadFile(file, sectionName, projectId, Sub(sent, total) Status_Main.BeginInvoke(Sub()
@@ -283,12 +283,7 @@ Namespace Nexus
                 TimedMessage(Status_Main, $"{file.Name} failed to upload.", 10000)
                 Return
             End If
-            lv.Items.Clear()
-            For Each fileItem As NFile In Await FetchProjectFileList(projectId)
-                If fileItem.MetadataDictionary.ContainsKey("SectionName") AndAlso fileItem.MetadataDictionary("SectionName").ToString = sectionName Then
-                    Create_LVI(fileItem, lv, users)
-                End If
-            Next
+            RefreshControl(lv)
         End Function
 
         ''' <summary>

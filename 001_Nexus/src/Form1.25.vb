@@ -272,7 +272,7 @@ Partial Public Class Form1
                                         ' uploadQueue invokes it. Since the For Each variable is
                                         ' new on each pass, every closure keeps its own
                                         ' single_file.
-                                        Return lv_uploadFile(tag.projectId, ListView, tag.SectionName, tag.users, single_file)
+                                        Return lv_uploadFile(tag.projectId, ListView, tag.SectionName, single_file)
                                     End Function)
             Next
 

@@ -105,7 +105,7 @@ Partial Public Class Form1
             FileUploadCounter += 1
             uploadQueue.Enqueue(Function()
                                     Try
-                                        Return lv_uploadFile(tagInfo.projectId, lv, tagInfo.SectionName, tagInfo.users, f)
+                                        Return lv_uploadFile(tagInfo.projectId, lv, tagInfo.SectionName, f)
                                     Catch httpRequestException As HttpRequestException
                                         MessageBox.Show("File Failed to upload.")
                                         Return Nothing

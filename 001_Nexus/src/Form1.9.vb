@@ -297,7 +297,7 @@ Partial Public Class Form1
             For Each selectedFile As FileInfo In fileList
                 Dim totalFileSizeMB As Long = selectedFile.Length
                 i += 1
-                uploadQueue.Enqueue(Function() lv_uploadFile(td.projectId, TargetListView, td.SectionName, td.users, selectedFile))
+                uploadQueue.Enqueue(Function() lv_uploadFile(td.projectId, TargetListView, td.SectionName, selectedFile))
             Next
             AddHandler uploadQueue.QueueEmptied, Sub(sender1, eventArgs)
                                                  End Sub
