@@ -62,6 +62,16 @@ Friend Module ClientHarness
         Application.DoEvents()
     End Sub
 
+    ''' <summary>Every control of type T below root, depth first, that pred accepts.</summary>
+    Friend Function FindControls(Of T As Control)(root As Control, Optional pred As Func(Of T, Boolean) = Nothing) As List(Of T)
+        Dim found As New List(Of T)
+        For Each c As Control In root.Controls
+            If TypeOf c Is T AndAlso (pred Is Nothing OrElse pred(DirectCast(c, T))) Then found.Add(DirectCast(c, T))
+            found.AddRange(FindControls(c, pred))
+        Next
+        Return found
+    End Function
+
     Private Sub AnswerDialogs(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
             If TypeOf f Is Form1 OrElse seen.Contains(f) OrElse Not f.Visible Then Continue For

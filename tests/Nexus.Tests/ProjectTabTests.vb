@@ -15,15 +15,6 @@ Public Class ProjectTabTests
         Raise(c, method, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
     End Sub
 
-    Private Shared Function Find(Of T As Control)(root As Control, Optional pred As Func(Of T, Boolean) = Nothing) As List(Of T)
-        Dim found As New List(Of T)
-        For Each c As Control In root.Controls
-            If TypeOf c Is T AndAlso (pred Is Nothing OrElse pred(DirectCast(c, T))) Then found.Add(DirectCast(c, T))
-            found.AddRange(Find(Of T)(c, pred))
-        Next
-        Return found
-    End Function
-
     ''' <summary>The context menu shown last (the client shows them at the cursor and keeps no reference).</summary>
     Private Shared Function ShownMenu() As ContextMenuStrip
         Return ShownMenus().Last
@@ -74,8 +65,8 @@ Public Class ProjectTabTests
     ''' <summary>Answers the next Open/Save file dialog with path.</summary>
     Private Shared Sub AnswerFileDialog(path As String)
         OnDialog = Sub(f)
-                       Find(Of ComboBox)(f, Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).First.Text = path
-                       Find(Of Button)(f, Function(b) b.Text = "Open" OrElse b.Text = "Save").First.PerformClick()
+                       FindControls(Of ComboBox)(f, Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).First.Text = path
+                       FindControls(Of Button)(f, Function(b) b.Text = "Open" OrElse b.Text = "Save").First.PerformClick()
                    End Sub
     End Sub
 
@@ -84,7 +75,7 @@ Public Class ProjectTabTests
     End Function
 
     Private Shared Function Section(client As Form1, title As String) As ListView
-        Return Find(Of ListView)(Tab(client), Function(l) l.Name = title).Single
+        Return FindControls(Of ListView)(Tab(client), Function(l) l.Name = title).Single
     End Function
 
     Private Shared Function Names(lv As ListView) As String()
@@ -97,8 +88,8 @@ Public Class ProjectTabTests
 
     Private Shared Function OpenClassic(client As Form1, projectName As String) As TabPage
         Dim jobs = client.Tabs_Container.TabPages(0)
-        Pump(Function() Find(Of Label)(jobs, Function(l) l.Text = projectName).Any)
-        Raise(Find(Of Label)(jobs, Function(l) l.Text = projectName).First, "OnDoubleClick", EventArgs.Empty)
+        Pump(Function() FindControls(Of Label)(jobs, Function(l) l.Text = projectName).Any)
+        Raise(FindControls(Of Label)(jobs, Function(l) l.Text = projectName).First, "OnDoubleClick", EventArgs.Empty)
         Pump(Function() Tab(client).Text.Trim = projectName)
         Return Tab(client)
     End Function
@@ -123,7 +114,7 @@ Public Class ProjectTabTests
         Using client = SignIn("admin", "Admin#2026")
             ' A project without a named layout gets the built-in one, every section kind (the job list's Refresh menu brings it in).
             OwnProject(client, New JObject)
-            Assert.Equal(sections, Find(Of HeaderPanel)(Tab(client)).Select(Function(h) h.HeaderText).ToArray())
+            Assert.Equal(sections, FindControls(Of HeaderPanel)(Tab(client)).Select(Function(h) h.HeaderText).ToArray())
 
             Dim okafor = OpenClassic(client, "Okafor v. Halifax Port Authority")
             Assert.Equal({"hearing-day1.wav"}, Names(Section(client, "Audio")))
@@ -131,8 +122,8 @@ Public Class ProjectTabTests
             Assert.Contains("exhibit-list.txt", Names(Section(client, "Exhibits")))
             Assert.Contains("Okafor", Names(Section(client, "Spellings")))
             Assert.Contains("Halifax Port Authority", Names(Section(client, "Glossary")))
-            Assert.Contains(Find(Of Label)(okafor), Function(l) l.Text = "File Number: MRB-2026-0142")
-            Assert.Contains(Find(Of Label)(okafor), Function(l) l.Text.StartsWith("Luc Tremblay"))
+            Assert.Contains(FindControls(Of Label)(okafor), Function(l) l.Text = "File Number: MRB-2026-0142")
+            Assert.Contains(FindControls(Of Label)(okafor), Function(l) l.Text.StartsWith("Luc Tremblay"))
             Assert.Equal(3, client.Tabs_Container.TabPages.Count)
 
             ' Refresh from the tab's right-click menu and from the timer both re-read the files.
@@ -150,10 +141,10 @@ Public Class ProjectTabTests
         End Using
 
         Using client = SignIn("user", "User#2026", True)
-            Dim grid = Find(Of DataGridView)(client.Tabs_Container.TabPages(0), Function(g) g.Rows.Count > 0).First
+            Dim grid = FindControls(Of DataGridView)(client.Tabs_Container.TabPages(0), Function(g) g.Rows.Count > 0).First
             grid.CurrentCell = grid.Rows(0).Cells.Cast(Of DataGridViewCell).First(Function(c) c.Visible)
             Raise(grid, "OnCellMouseUp", New DataGridViewCellMouseEventArgs(0, 0, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)))
-            Pump(Function() client.Tabs_Container.TabPages.Count > 1 AndAlso Find(Of ListView)(Tab(client)).Any(Function(l) l.Items.Count > 0))
+            Pump(Function() client.Tabs_Container.TabPages.Count > 1 AndAlso FindControls(Of ListView)(Tab(client)).Any(Function(l) l.Items.Count > 0))
             Dim audio = Section(client, "Audio")
             Assert.Equal({"hearing-day1.wav"}, Names(audio))
             ' Without the Assigned To column, a click sorts by the clicked column's own position.
@@ -183,7 +174,7 @@ Public Class ProjectTabTests
             OpenClassic(client, "Okafor v. Halifax Port Authority")
             Dim lv = Section(client, "Transcripts")
             AnswerFileDialog(files(0))
-            Find(Of Button)(Find(Of HeaderPanel)(Tab(client), Function(h) h.HeaderText = "Transcripts").Single).Last.PerformClick()
+            FindControls(Of Button)(FindControls(Of HeaderPanel)(Tab(client), Function(h) h.HeaderText = "Transcripts").Single).Last.PerformClick()
             Pump(Function() Names(lv).Contains("up-button.txt"))
             Assert.Contains("up-button.txt", Names(lv))
             Assert.Equal(100, CType(client.Status_Main.Items("tspb_Upload"), TextOverlayToolStripProgressBar).Value)
@@ -339,7 +330,7 @@ Public Class ProjectTabTests
         Dim name = "Issue4 " & Guid.NewGuid.ToString("N").Substring(0, 8)
         Dim id = CInt(ServerJson(client, "/projects", "POST", New JObject From {{"projectName", name}, {"Client", "Issue4"}, {"DueDate", "2027-03-01T00:00:00"},
                                 {"Users", New JArray(New JObject From {{"UserId", 1}})}, {"Layout", New JObject}, {"metadata", metadata}})("projectId"))
-        Choose(RowMenu(Find(Of Panel)(client.Tabs_Container.TabPages(0), Function(p) p.ContextMenuStrip IsNot Nothing).First), "Refresh")
+        Choose(RowMenu(FindControls(Of Panel)(client.Tabs_Container.TabPages(0), Function(p) p.ContextMenuStrip IsNot Nothing).First), "Refresh")
         OpenClassic(client, name)
         Return id
     End Function
@@ -397,9 +388,9 @@ Public Class ProjectTabTests
             client.tmr_refresh.Stop()
             Dim id = OwnProject(client, JObject.Parse("{""HearingInfo"":{""FileNo"":""F-1"",""Description"":""First"",""Panel"":[{""Name"":""Luc Tremblay"",""Title"":""Chair""}]},""GenericInfo"":""{\\rtf1 Plain notes\\par}"",""Participants"":[],""ParticipantLayout"":{""CategoryOrder"":[""Panel""]},""Glossary"":[]}"))
             Dim page = Tab(client)
-            Dim panel = Function(kind As String) Find(Of Panel)(page, Function(p) p.GetType() Is GetType(Panel) AndAlso TypeOf p.Tag Is Form1.TagData AndAlso DirectCast(p.Tag, Form1.TagData).SectionSubClass = kind).Single
+            Dim panel = Function(kind As String) FindControls(Of Panel)(page, Function(p) p.GetType() Is GetType(Panel) AndAlso TypeOf p.Tag Is Form1.TagData AndAlso DirectCast(p.Tag, Form1.TagData).SectionSubClass = kind).Single
             ' Hearing info: expand, collapse, copy, edit.
-            Dim tree = Find(Of TreeView)(panel("HearingInfo")).Single
+            Dim tree = FindControls(Of TreeView)(panel("HearingInfo")).Single
             RightClick(panel("HearingInfo"), "OnMouseClick")
             Choose(ShownMenu(), "Expand All")
             Assert.True(tree.Nodes(0).IsExpanded)
@@ -415,12 +406,12 @@ Public Class ProjectTabTests
                        End Sub
             RightClick(tree, "OnMouseClick")
             Choose(ShownMenu(), "Edit Hearing Info")
-            Pump(Function() Find(Of Label)(panel("HearingInfo")).Any(Function(l) l.Text = "File Number: F-2"))
+            Pump(Function() FindControls(Of Label)(panel("HearingInfo")).Any(Function(l) l.Text = "File Number: F-2"))
             Assert.Equal("F-2", CStr(Metadata(client, id)("HearingInfo")("FileNo")))
-            Assert.Contains(Find(Of Label)(panel("HearingInfo")), Function(l) l.Text = "File Number: F-2")
+            Assert.Contains(FindControls(Of Label)(panel("HearingInfo")), Function(l) l.Text = "File Number: F-2")
 
             ' Generic information: copy, then edit.
-            Dim info = Find(Of RichTextBox)(panel("GenericInfo")).Single
+            Dim info = FindControls(Of RichTextBox)(panel("GenericInfo")).Single
             RightClick(info)
             Choose(ShownMenu(), "Copy To Clipboard")
             Assert.Contains("Plain notes", CStr(Clipboard.GetData(DataFormats.Rtf)))
@@ -430,7 +421,7 @@ Public Class ProjectTabTests
                        End Sub
             RightClick(info)
             Choose(ShownMenu(), "Edit Information")
-            Pump(Function() Find(Of RichTextBox)(panel("GenericInfo")).Any(Function(r) r.Text.Contains("Edited notes")))
+            Pump(Function() FindControls(Of RichTextBox)(panel("GenericInfo")).Any(Function(r) r.Text.Contains("Edited notes")))
             Assert.Contains("Edited notes", CStr(Metadata(client, id)("GenericInfo")))
 
             ' Participants and glossary editors, saved through the project and redrawn.
@@ -441,11 +432,11 @@ Public Class ProjectTabTests
                            Else
                                working.Add(New GlossaryEntry With {.Canonical = "Harbour master", .Active = True})
                            End If
-                           Find(Of Button)(f, Function(b) b.Text = "Save").Single.PerformClick()
+                           FindControls(Of Button)(f, Function(b) b.Text = "Save").Single.PerformClick()
                        End Sub
             RightClick(panel("Participants"), "OnMouseClick")
             Choose(ShownMenu(), "Manage participants…")
-            Pump(Function() Find(Of Label)(panel("Participants")).Any(Function(l) l.Text.StartsWith("Erik Lindqvist")))
+            Pump(Function() FindControls(Of Label)(panel("Participants")).Any(Function(l) l.Text.StartsWith("Erik Lindqvist")))
             Assert.Equal("Erik Lindqvist", CStr(Metadata(client, id)("Participants")(0)("Name")))
             RightClick(Section(client, "Glossary"))
             Choose(ShownMenu(), "Manage glossary…")
@@ -475,11 +466,11 @@ Public Class ProjectTabTests
             Raise(client.pb_MainMenu, "OnClick", EventArgs.Empty)
             Choose(ShownMenu(), "New Project")
             Dim jobs = client.Tabs_Container.TabPages(0)
-            Pump(Function() Find(Of Label)(jobs, Function(l) l.Text = name).Any)
+            Pump(Function() FindControls(Of Label)(jobs, Function(l) l.Text = name).Any)
             Assert.Equal("Standard Hearing", CStr(JObject.Parse(CStr(Project(client, name)("Layout")))("Name")))
 
             ' Classic: the row's own menu.
-            Dim row = Function() Find(Of Panel)(client.Tabs_Container.TabPages(0), Function(p) p.ContextMenuStrip IsNot Nothing AndAlso Find(Of Label)(p).Any(Function(l) l.Text = name)).Single
+            Dim row = Function() FindControls(Of Panel)(client.Tabs_Container.TabPages(0), Function(p) p.ContextMenuStrip IsNot Nothing AndAlso FindControls(Of Label)(p).Any(Function(l) l.Text = name)).Single
             Assert.Equal({"Active", "Restricted", "Archived", "Hidden"}, RowMenu(row()).Items.OfType(Of ToolStripMenuItem).Last.DropDownItems.Cast(Of ToolStripItem).Select(Function(i) i.Text))
             Choose(RowMenu(row()), "Status", "Restricted")
             Pump(Function() CStr(Project(client, name)("visibility")) = "Restricted")
@@ -497,10 +488,10 @@ Public Class ProjectTabTests
         Using client = SignIn("admin", "Admin#2026", True)
             Dim id = CInt(Project(client, name)("projectId"))
             ' Each client's group sits below the one before, none hidden under another.
-            Dim groups = Find(Of GroupContainerControl)(client.Tabs_Container.TabPages(0))
+            Dim groups = FindControls(Of GroupContainerControl)(client.Tabs_Container.TabPages(0))
             Assert.Equal(groups.Count, groups.Select(Function(g) g.Top).Distinct().Count())
             Dim openMenu = Function() As ContextMenuStrip
-                               Dim grid = Find(Of DataGridView)(client.Tabs_Container.TabPages(0), Function(g) g.Columns.Contains("ProjectId") AndAlso g.Rows.Cast(Of DataGridViewRow).Any(Function(r) CInt(r.Cells("ProjectId").Value) = id)).First
+                               Dim grid = FindControls(Of DataGridView)(client.Tabs_Container.TabPages(0), Function(g) g.Columns.Contains("ProjectId") AndAlso g.Rows.Cast(Of DataGridViewRow).Any(Function(r) CInt(r.Cells("ProjectId").Value) = id)).First
                                Dim index = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CInt(r.Cells("ProjectId").Value) = id).Index
                                Raise(grid, "OnCellMouseUp", New DataGridViewCellMouseEventArgs(0, index, 1, 1, New MouseEventArgs(MouseButtons.Right, 1, 1, 1, 0)))
                                Return ShownMenu()

@@ -23,12 +23,7 @@ Public Class QuaraNoTests
     End Function
 
     Private Shared Function Find(Of T As Control)(root As Control, Optional pred As Func(Of T, Boolean) = Nothing) As T
-        For Each c As Control In root.Controls
-            If TypeOf c Is T AndAlso (pred Is Nothing OrElse pred(DirectCast(c, T))) Then Return DirectCast(c, T)
-            Dim inner = Find(Of T)(c, pred)
-            If inner IsNot Nothing Then Return inner
-        Next
-        Return Nothing
+        Return FindControls(root, pred).FirstOrDefault()
     End Function
 
     Private failure As Exception

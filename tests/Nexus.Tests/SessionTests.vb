@@ -98,25 +98,14 @@ Public Class SessionTests
                 Assert.Equal("Save", restarted.DoubleClickAction)
                 Assert.Equal(FontFamily.GenericSerif.Name, restarted.DefaultListViewFont.Name)
                 LogIn(restarted, "admin", "Admin#2026")
-                Pump(Function() FindGroups(restarted).Count > 0)
-                Assert.NotEmpty(FindGroups(restarted))
+                Pump(Function() FindControls(Of GroupContainerControl)(restarted.Tabs_Container).Count > 0)
+                Assert.NotEmpty(FindControls(Of GroupContainerControl)(restarted.Tabs_Container))
             End Using
         Finally
             Registry.CurrentUser.DeleteSubKeyTree("Software\PelraFen\Nexus\Settings", False)
         End Try
     End Sub
 
-    Private Shared Function FindGroups(client As Form1) As List(Of GroupContainerControl)
-        Dim found As New List(Of GroupContainerControl)
-        Dim walk As Action(Of Control) = Sub(c)
-                                             If TypeOf c Is GroupContainerControl Then found.Add(CType(c, GroupContainerControl))
-                                             For Each child As Control In c.Controls
-                                                 walk(child)
-                                             Next
-                                         End Sub
-        walk(client.Tabs_Container)
-        Return found
-    End Function
 
     <Fact>
     Public Sub AboutShowsTheVersionAndTheChangeLog()
