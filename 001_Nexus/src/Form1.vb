@@ -63,7 +63,7 @@ Partial Public Class Form1
     Public LKGV_Transcription_FR_BilingualActive As String
     Public UpdateInProgress As Boolean
     Public RefreshInProgress As Boolean
-    Public RefreshInterval As Double
+    Public RefreshInterval As Double = 60000
     Public SiteURL As String = My.Settings.SiteURL
     Public ApiPath As String = My.Settings.ApiPath
     Public ServerTimeout As Integer

@@ -201,13 +201,13 @@ Public Class AiStandIn
         Next
         Dim notes As New List(Of String)
         For Each word In flagged.Take(25)
-            notes.Add($"AUDIT|Token={word}*|Reason=Proper noun not found in the participants or the spelling authority|Type=UnrecognizedProperNoun|Severity=Medium")
+            notes.Add($"AUDIT|Token={word}|Reason=Proper noun not found in the participants or the spelling authority|Type=UnrecognizedProperNoun|Severity=Medium")
         Next
         If notes.Count = 0 Then
             Dim longest = Regex.Matches(transcript, "\b[\p{L}]{4,}\b").Cast(Of Match)().Select(Function(m) m.Value).OrderByDescending(Function(w) w.Length).FirstOrDefault()
             If longest Is Nothing Then Return transcript
             flagged.Add(longest)
-            notes.Add($"AUDIT|Token={longest}*|Reason=Longest word in the passage; check it against the audio|Type=PossibleMishearing|Severity=Low")
+            notes.Add($"AUDIT|Token={longest}|Reason=Longest word in the passage; check it against the audio|Type=PossibleMishearing|Severity=Low")
         End If
         Dim text As String = transcript
         For Each word In flagged.Take(25)

@@ -125,6 +125,8 @@ Public Class ProjectTabTests
             Assert.Contains(FindControls(Of Label)(okafor), Function(l) l.Text = "File Number: MRB-2026-0142")
             Assert.Contains(FindControls(Of Label)(okafor), Function(l) l.Text.StartsWith("Luc Tremblay"))
             Assert.Equal(3, client.Tabs_Container.TabPages.Count)
+            ' The timer leaves a tab alone for a minute after it opens (the start interval).
+            Assert.True(CType(okafor.Tag, Form1.TagData).NextRefresh > Now.AddSeconds(50))
 
             ' Refresh from the tab's right-click menu and from the timer both re-read the files.
             Dim audio = Section(client, "Audio")

@@ -167,7 +167,7 @@ Public Class QuaraNoTests
 
                 ' View Transcript: the audit list jumps to a flagged word, Verify Spelling clears its
                 ' asterisk, and closing saves the edit after the question is answered Yes.
-                Dim token As String = Nothing, selected As String = Nothing, rows As Integer, editable As Boolean, copied As String = Nothing
+                Dim token As String = Nothing, selected As String = Nothing, rows As Integer, editable As Boolean, verifyEnabled As Boolean, copied As String = Nothing
                 OnDialog = Sub(f) Steps(f, Sub()
                     Dim v = DirectCast(f, QuaraNoTranscriptViewer)
                     rows = v.lvAuditNotes.Items.Count
@@ -178,7 +178,13 @@ Public Class QuaraNoTests
                     row.Selected = True
                     GetType(ListView).GetMethod("OnItemActivate", Hidden).Invoke(v.lvAuditNotes, {EventArgs.Empty})
                     selected = v.rtbTranscript.SelectedText
+                    ' A right-click on the row opens the audit menu, as a user opens it.
+                    Dim spot = row.Bounds.Location + New Size(2, 2)
+                    GetType(Control).GetMethod("OnMouseDown", Hidden).Invoke(v.lvAuditNotes, {New MouseEventArgs(MouseButtons.Right, 1, spot.X, spot.Y, 0)})
+                    v.cmsAuditNotes.Show(v.lvAuditNotes, spot)
+                    verifyEnabled = v.mnuVerifySpelling.Enabled
                     v.mnuVerifySpelling.PerformClick()
+                    v.cmsAuditNotes.Close()
                     v.btnCopyToClipboard.PerformClick()
                     copied = v.btnCopyToClipboard.Text
                     Answers.Enqueue(DialogResult.Yes)
@@ -189,6 +195,7 @@ Public Class QuaraNoTests
                 Assert.Equal(auditRows, rows)
                 Assert.True(editable)
                 Assert.Equal(token & "*", selected)
+                Assert.True(verifyEnabled)
                 Assert.Equal("Copied!", copied)
                 Assert.Contains(Messages, Function(m) m.Contains("Transcript has been modified"))
                 Dim saved = CStr(ServerMetadata(client, name)("BeautifiedRTF"))

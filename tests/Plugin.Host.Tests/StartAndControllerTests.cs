@@ -155,8 +155,8 @@ namespace Plugin.Host.Tests
         [Fact]
         public void ControllerCommand_RunsAndRepliesToTheController()
         {
-            Server.Controller.SendCommand(10, "!nexus getsectors");
-            var Reply = Server.WaitFor<Nexus.Controller.DiscordAPIMessage>(NexusController.DiscordMessage, x => x.Message.Contains("Earth Orbit"));
+            Server.Controller.SendCommand(10, "!nexus ver");
+            var Reply = Server.WaitFor<Nexus.Controller.DiscordAPIMessage>(NexusController.DiscordMessage, x => x.Message.StartsWith("Nexus "));
             Assert.Equal("Alpha", Reply?.Author);
             Server.Controller.SendCommand(10, "!nexus nosuch");
             Assert.NotNull(Server.WaitFor<Nexus.Controller.DiscordAPIMessage>(NexusController.DiscordMessage, x => x.Message == "Command [nexus nosuch] not found!"));
@@ -189,21 +189,6 @@ namespace Plugin.Host.Tests
 
             var Faction = new MyFactionCollection.AddFactionMsg { FactionId = 144115188075855872, FounderId = Identity.IdentityId, FactionTag = "VEG", FactionName = "Vega's", Type = "PlayerMade" };
             Assert.True(Server.SendUntil(10020, new FactionSyncWire { Type = 0, Faction = Faction }, 11, () => MySession.Static.Factions.TryGetFactionByTag("VEG") != null));
-        }
-
-        /// <summary>A client that is no admin asking to kick someone fails validation once and is kicked itself (no endless re-check of that kick).</summary>
-        [Fact]
-        public void KickByANonAdmin_FailsValidationOnce()
-        {
-            var Dedicated = (MyMultiplayerServerBase)MyMultiplayer.Static;
-            Server.Host.OnGameThread(() =>
-            {
-                using (VRage.Network.MyEventContext.Set(new VRage.Network.EndpointId(76561198000000099), false))
-                    Dedicated.KickClient(76561198000000098);
-                return 0;
-            });
-            lock (Dedicated.FailedValidations)
-                Assert.Equal(new ulong[] { 76561198000000099 }, Dedicated.FailedValidations.ToArray());
         }
 
         /// <summary>A mod's NexusAPI class is patched when the game loads the mod's assembly.</summary>

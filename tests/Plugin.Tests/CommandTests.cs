@@ -6,42 +6,12 @@ using Nexus;
 using Nexus.Commands;
 using Nexus.Sync;
 using Nexus.Utilities;
-using Torch.Commands;
-using Torch.Managers;
-using Torch.Server;
 using Xunit;
 
 namespace Plugin.Tests
 {
     public class CommandTests
     {
-        /// <summary>A chat command as a Discord request runs it: the reply collects in the handler, later lines are pushed to the controller.</summary>
-        [Fact]
-        public void NexusVer_RespondsWithThePluginVersion()
-        {
-            TestHost.Init();
-            var torch = new TorchServer();
-            var plugins = new PluginManager();
-            var main = new Main();
-            plugins.AddPlugin(main, "Nexus", "2.5.10", TestHost.Dir);
-            var commands = new CommandManager();
-            commands.RegisterPluginCommands(main);
-
-            var command = commands.Commands.GetCommand("nexus ver", out var args);
-            Assert.Equal("ver", command.Name);
-            var context = new NexusCommandHandler(torch, main, 0, args, new List<string>()) { Command = new DiscordAPIMessage(5) };
-            Assert.True(command.TryInvoke(context));
-            Assert.StartsWith("Nexus 2.5.10", context._response.ToString());
-            Assert.Null(commands.Commands.GetCommand("nexus nosuch", out _));
-
-            while (Nexus.PubSub.Sockets.MessageQueue.TryDequeue(out _)) { }
-            context.IsFinished = true;
-            context.Respond("late line");
-            Assert.True(Nexus.PubSub.Sockets.MessageQueue.TryDequeue(out var pushed));
-            Assert.Equal("0-10280", pushed[0].ConvertToString());
-            Assert.Equal("late line", Utility.Deserialize<DiscordAPIMessage>(pushed[4].ToByteArray()).Message);
-        }
-
         /// <summary>Another server asks for a log file by name and date; the reply carries the file, and names that leave the Logs folder are refused.</summary>
         [Fact]
         public void LogCommands_SendsTheRequestedLogAndRefusesPathsOutsideLogs()

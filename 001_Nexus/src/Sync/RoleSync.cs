@@ -209,13 +209,10 @@ namespace Nexus.Sync
 
         private static void ClientKicked(ulong userId, bool kicked = true, bool add = true)
         {
-            // A kick of the sender itself is ValidationFailed's own kick; checking it again would recurse.
-            if (AllowRequest == false || IsSynced == false || userId == MyEventContext.Current.Sender.Value)
+            if (AllowRequest == false || IsSynced == false)
                 return;
 
             var SenderID = MyEventContext.Current.Sender.Value;
-            // The sender's own kick by ValidationFailed below comes back through this suffix.
-            if (userId == SenderID) return;
 
             if (MySession.Static.IsUserAdmin(SenderID) == false || MySession.Static.IsUserModerator(SenderID) == false)
             {

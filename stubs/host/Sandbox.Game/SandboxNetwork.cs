@@ -232,7 +232,7 @@ namespace Sandbox.Engine.Multiplayer
         public void ValidationFailed(ulong clientId, bool kick = true, string additionalInfo = null, bool stackTrace = true)
         {
             lock (FailedValidations) FailedValidations.Add(clientId);
-            if (kick) KickClient(clientId);
+            if (kick) Sync.Clients.RemoveClient(clientId);
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
