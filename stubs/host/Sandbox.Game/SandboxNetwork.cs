@@ -222,7 +222,6 @@ namespace Sandbox.Engine.Multiplayer
 
     public abstract class MyMultiplayerServerBase : MyMultiplayerBase
     {
-        public readonly List<ulong> FailedValidations = new List<ulong>();
         public readonly List<object> CreatedReplicables = new List<object>();
 
         protected MyMultiplayerServerBase(MyReplicationServer replicationServer) { ReplicationLayer = replicationServer; }
@@ -231,7 +230,6 @@ namespace Sandbox.Engine.Multiplayer
 
         public void ValidationFailed(ulong clientId, bool kick = true, string additionalInfo = null, bool stackTrace = true)
         {
-            lock (FailedValidations) FailedValidations.Add(clientId);
             if (kick) Sync.Clients.RemoveClient(clientId);
         }
 

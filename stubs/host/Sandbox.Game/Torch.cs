@@ -291,24 +291,16 @@ namespace Torch.Managers.PatchManager
             return context;
         }
 
-        /// <summary>Applies every prefix and suffix not yet applied; returns how many were applied.</summary>
-        public int Commit()
+        /// <summary>Applies every prefix and suffix not yet applied.</summary>
+        public void Commit()
         {
-            int count = 0;
             foreach (var pattern in m_contexts.SelectMany(c => c.Patterns.Values))
             {
                 foreach (var prefix in pattern.Prefixes.Where(m_applied.Add))
-                {
                     m_harmony.Patch(pattern.Target, prefix: new HarmonyMethod(prefix));
-                    count++;
-                }
                 foreach (var suffix in pattern.Suffixes.Where(m_applied.Add))
-                {
                     m_harmony.Patch(pattern.Target, postfix: new HarmonyMethod(suffix));
-                    count++;
-                }
             }
-            return count;
         }
     }
 }
