@@ -93,9 +93,8 @@ namespace Nexus.BoundarySystem
             // False means no border is within the warning distance, so nothing is shown this tick.
             if (!GetDistanceToNearestBoundary(PlayerPosition, out double RemainingDistance, out Sector NextSector)) return;
 
-			// The join check uses the player's current sector server, while the warning text names
-			// NextSector's server.
-			if (OnlineServerSync.CanJoin(PlayerSector.ServerID, Player.Id.SteamId, out OnlineServerSync.FailedJoinMessage Message))
+			// The join check and the warning text both use NextSector's server.
+			if (OnlineServerSync.CanJoin(NextSector.ServerID, Player.Id.SteamId, out OnlineServerSync.FailedJoinMessage Message))
 			{
                 string Text = $"You will transfer to {NextSector.Name} sector in {Math.Round(RemainingDistance,2)}m!";
                 // Shown 25 ms shorter than the 1000 ms interval so each notice fades before the
@@ -398,7 +397,7 @@ namespace Nexus.BoundarySystem
 			if(ents.OfType<MyCubeGrid>().Count() > 0) return;
 
 			//Send the character to its sector
-			if (OnlineServerSync.IsServerOnline(EntitySector.ServerID))
+			if (Character.GetPlayerId(out var Identity) && OnlineServerSync.CanJoin(EntitySector.ServerID, Identity.SteamId, out OnlineServerSync.FailedJoinMessage Message))
 			{
 				
 				// The local character is closed right after the transfer request, so it never
@@ -416,7 +415,7 @@ namespace Nexus.BoundarySystem
 				Sector Parent = RegionHandler.GetParentSector(EntitySector);
 				if (Parent != null && ClosestSector.Equals(Parent))
 				{
-					DirectionalVector = Vector3D.Normalize(ClosestSector.GetCenter() - CharacterPosition);
+					DirectionalVector = -Vector3D.Normalize(EntitySector.GetCenter() - CharacterPosition);
 				}
 				else
 					DirectionalVector = Vector3D.Normalize(ClosestSector.GetCenter() - CharacterPosition);
@@ -440,9 +439,9 @@ namespace Nexus.BoundarySystem
 
 		public static bool IsGridStation(MyCubeGrid BiggestGrid)
 		{
-			// Static grids return false here before the economy lookup, so only non-static grids
+			// Non-static grids return false here before the economy lookup, so only static grids
 			// can be treated as stations.
-			if (BiggestGrid.IsStatic) return false;
+			if (!BiggestGrid.IsStatic) return false;
 			// Economy session is fetched lazily in case this runs before ServerInitilized has set
 			// it.
 			if (EconSession == null)
