@@ -190,14 +190,15 @@ namespace Nexus.BoundarySystem
 
             // Ownership is captured before the grids are closed, because BiggestGrid cannot be
             // read afterwards. An owner ID of 0 counts as unowned and is skipped.
+            long BackupOwner = 0;
             if (BiggestGrid.BigOwners.Count > 0 && BiggestGrid.BigOwners[0] != 0)
             {
                 if (MySession.Static.Players.TryGetPlayerId(BiggestGrid.BigOwners[0], out MyPlayer.PlayerId playerid))
                     BigOwner = playerid.SteamId;
 
-                // CubeGridBuilders is still the empty initial list at this point; it is only
-                // filled from GetGridBuilderAndClose below.
-                Nexus.API.PluginDependencyManager.GridBackupInvoke(CubeGridBuilders, BiggestGrid.BigOwners[0]);
+                // CubeGridBuilders is only filled from GetGridBuilderAndClose below, so the
+                // backup is taken once the builders exist.
+                BackupOwner = BiggestGrid.BigOwners[0];
             }
 
             // Velocities must be read before GetGridBuilderAndClose closes the grids and their
@@ -209,6 +210,9 @@ namespace Nexus.BoundarySystem
 
             AllPlayers = Result.AllPlayers;
             CubeGridBuilders = Result.CubeGridBuilders;
+
+            if (BackupOwner != 0)
+                Nexus.API.PluginDependencyManager.GridBackupInvoke(CubeGridBuilders, BackupOwner);
 
             List<PlayerSector> TransporList = new List<PlayerSector>();
 
@@ -263,9 +267,9 @@ namespace Nexus.BoundarySystem
             MatrixD referenceMatrix = MatrixD.Identity;
             MatrixD rotationMatrix = MatrixD.Identity;
 
-            // Several loop iterations update the shared max and matrices without a lock, so the
-            // chosen reference grid can vary when block counts are close.
-            Parallel.ForEach(CubeGridBuilders, (grid) =>
+            // The loop runs in order, so the first grid with the highest block count is the
+            // reference.
+            foreach (var grid in CubeGridBuilders)
             {
                 if (grid.CubeBlocks.Count > maxBlockCount)
                 {
@@ -275,9 +279,10 @@ namespace Nexus.BoundarySystem
                     referenceMatrix = grid.PositionAndOrientation.Value.GetMatrix();
                     rotationMatrix = ParallelSpawner.FindRotationMatrix(grid);
                 }
-            });
+            }
 
             MyEntities.IgnoreMemoryLimits = true;
+            bool scaleVelocity = CubeGridBuilders.Any(g => g.PositionAndOrientation.HasValue);
 
             Parallel.ForEach(CubeGridBuilders, (grid) =>
             {
@@ -287,13 +292,15 @@ namespace Nexus.BoundarySystem
                     MatrixD transform = gridMatrix * MatrixD.Invert(referenceMatrix) * rotationMatrix;
 
                     grid.PositionAndOrientation = new MyPositionAndOrientation(transform * targetMatrix);
-                    Velocity *= Forward;
                 }
                 else
                 {
                     grid.PositionAndOrientation = new MyPositionAndOrientation(targetMatrix);
                 }
             });
+
+            if (scaleVelocity)
+                Velocity *= Forward;
         }
 
         private void UpdateGridOwnerShip(ref List<MyObjectBuilder_CubeGrid> Grids)
@@ -478,7 +485,7 @@ namespace Nexus.BoundarySystem
         {
             // Only reached on same-server moves. Script is set only if CanTransfer found it, so a
             // name that failed to resolve leaves Script null here.
-            if (string.IsNullOrEmpty(ScriptName))
+            if (string.IsNullOrEmpty(ScriptName) || Script == null)
                 return;
 
             Script.InvokeMethod("GateOutput", ref AllGrids, ref AllPlayers, out bool Result);
