@@ -35,6 +35,12 @@ namespace Plugin.Tests
             Assert.True(RegionHandler.IsOnThisServer(new Vector3D(10000, 0, 0)));
             Assert.False(RegionHandler.IsOnThisServer(new Vector3D(50000, 0, 0)));
             Assert.Equal("B", RegionHandler.GetNearestSectorOnThisServer(new Vector3D(1e6, 0, 0)).Name);
+
+            // Radii count in km here too: 60 km out, 5 km B is farther than the edge of 250 km C.
+            var servers = new List<Server> { new Server { ServerID = 10 }, new Server { ServerID = 2 }, new Server { ServerID = 3 } };
+            RegionHandler.SetupRegions(new List<Sector> { TestHost.Sector("General", 2, SectorTypes.GeneralSpaceSector, 0, 10000), TestHost.Sector("Lobby", 3, SectorTypes.LobbyServer, 0, 1),
+                TestHost.Sector("B", 10, SectorTypes.NormalSector, 0, 5), TestHost.Sector("C", 10, SectorTypes.NormalSector, 300000, 250) }, servers);
+            Assert.Equal("C", RegionHandler.GetNearestSectorOnThisServer(new Vector3D(60000, 0, 0)).Name);
         }
 
         [Fact]

@@ -285,7 +285,7 @@ namespace Nexus.BoundarySystem
 
 
         /// <summary>
-        /// Ranks this server's sectors by distance from centre minus Radius, cast to float. A
+        /// Ranks this server's sectors by distance from centre minus Radius * 1000, cast to float. A
         /// single candidate is returned without ranking.
         /// </summary>
         public static Sector GetNearestSectorOnThisServer(Vector3D Pos)
@@ -296,7 +296,7 @@ namespace Nexus.BoundarySystem
 
             if (PossibleSectors.Count() == 1)
                 return PossibleSectors.First();
-            return PossibleSectors.MinBy(i => (float)(Vector3D.Distance(Pos, i.GetCenter()) - i.Radius));
+            return PossibleSectors.MinBy(i => (float)(Vector3D.Distance(Pos, i.GetCenter()) - i.Radius * 1000));
 
         }
     }
