@@ -24,9 +24,20 @@ namespace Nexus.ChatCommands
         [Permission(MyPromoteLevel.Admin)]
         public void GetGridID()
         {
-            // Assumes at least one grid is found; an empty list throws at index 0, and console
-            // callers have no Character.
+            // Needs a player and at least one grid found; otherwise it replies and returns.
+            if (Context.Player == null)
+            {
+                Context.Respond("This command must be run by a player.");
+                return;
+            }
+
             List<MyCubeGrid> myGridList = GridUtilities.FindGridList(null, Context.Player.Character as MyCharacter, true);
+            if (myGridList.Count == 0)
+            {
+                Context.Respond("No grid found.");
+                return;
+            }
+
             MyCubeGrid myCubeGrid = myGridList[0];
 
             // Keeps the grid with most blocks; on a tie the earlier one wins.
