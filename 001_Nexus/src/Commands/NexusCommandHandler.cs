@@ -80,7 +80,7 @@ namespace Nexus.Commands
         /// <summary>
         /// Wether or not to send the message as an embed
         /// </summary>
-        [ProtoMember(40)]
+        [ProtoMember(40, IsRequired = true)]
         public bool Embeded = true;
         /// <summary>
         /// The title of the embed or the author. 
