@@ -3,6 +3,8 @@ using System.Linq;
 using System.Text;
 using NetMQ;
 using Nexus;
+using Nexus.Commands;
+using Nexus.DataStructures;
 using Nexus.PubSub;
 using Nexus.Sync;
 using Nexus.Utilities;
@@ -37,6 +39,16 @@ namespace Plugin.Tests
         public void ServerStartMessage_ChecksTheMinimumControllerVersion(string version, bool passes)
         {
             Assert.Equal(passes, new ServerStartMessage { ControllerVersion = version }.CheckMinimumControllerVersion());
+        }
+
+        /// <summary>Flags whose default is true still arrive false: a player out of a seat, a plain chat line to Discord.</summary>
+        [Fact]
+        public void Wire_KeepsFalseFlagsThatDefaultToTrue()
+        {
+            Assert.False(Utility.Deserialize<PlayerItem>(Utility.Serialize(new PlayerItem { IsInSeat = false })).IsInSeat);
+            var chat = new DiscordAPIMessage();
+            chat.CreateChatMessage("Vega", "hello");
+            Assert.False(Utility.Deserialize<DiscordAPIMessage>(Utility.Serialize(chat)).Embeded);
         }
 
         /// <summary>The plug-in receives "&lt;to&gt;-&lt;channel&gt;" topics from the controller and publishes five frames.</summary>

@@ -43,7 +43,7 @@ namespace Nexus.DataStructures
         public Vector3D Position { get; private set; }
 
 
-        [ProtoMember(12)]
+        [ProtoMember(12, IsRequired = true)]
         public bool IsInSeat = true;
 
 
@@ -163,9 +163,11 @@ namespace Nexus.DataStructures
         {
             var Identity = MySession.Static.Players.CreateNewIdentity(PlayerName, null, null, false, false);
 
+            bool addedClient = false;
             if (!Sandbox.Game.Multiplayer.Sync.Clients.TryGetClient(SteamID, out var client))
             {
                 client = Sandbox.Game.Multiplayer.Sync.Clients.AddClient(SteamID, PlayerName);
+                addedClient = true;
             }
 
             if (client == null)
@@ -177,7 +179,8 @@ namespace Nexus.DataStructures
             var Player = MySession.Static.Players.CreateNewPlayer(Identity, new MyPlayer.PlayerId(SteamID), PlayerName, true, true, true, false, "", "");
             
             IdentityID = Identity.IdentityId;
-            Sandbox.Game.Multiplayer.Sync.Clients.RemoveClient(SteamID); 
+            if (addedClient)
+                Sandbox.Game.Multiplayer.Sync.Clients.RemoveClient(SteamID); 
             Log.Error("CreatedNewPlayer!");
 
             return Identity;
