@@ -95,6 +95,11 @@ public class EditorTests : IDisposable
         Assert.Contains(SaveManager.GetProjects(), p => p.Path == path);
         Assert.False(SaveManager.LoadProject(Path.Combine(path, "missing")));
 
+        // A damaged scene file falls back to the scene kept in the project file.
+        File.WriteAllText(Path.Combine(path, "Scenes", "Main.NexusScene"), "{\"SceneEntities\": [");
+        Assert.True(SaveManager.LoadProject(path));
+        Assert.True(ParentManager.FindEntityByName("Hero"));
+
         string name = SaveManager.CurrentProject!.Name;
         SaveManager.CreateNewProject(SaveManager.CreateProjectData(name, "", "", ""));
         projectPaths.Add(SaveManager.CurrentProjectPath!);

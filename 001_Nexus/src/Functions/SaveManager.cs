@@ -162,7 +162,15 @@ public static class SaveManager
 			SaveCurrentProject();
 
 		string json = File.ReadAllText(scenePath);
-		ProjectSceneData? sceneData = JsonSerializer.Deserialize<ProjectSceneData>(json);
+		ProjectSceneData? sceneData;
+		try
+		{
+			sceneData = JsonSerializer.Deserialize<ProjectSceneData>(json);
+		}
+		catch (JsonException)
+		{
+			return false;
+		}
 		if (sceneData == null)
 			return false;
 
