@@ -135,6 +135,12 @@ public static class ActorEditor
             // A blank name is stored as "Entity", so the actor always keeps a name that can be
             // looked up.
             string newName = string.IsNullOrWhiteSpace(name) ? "Entity" : name;
+
+            // A name already used by another entity is not applied, so its children keep their
+            // parent.
+            if (newName != oldName && System.Array.IndexOf(GetEntityNames(), newName) >= 0)
+                return;
+
             entity.Set(newName);
             ParentManager.RenameParentReferences(oldName, newName);
             SaveManager.SaveCurrentProject();

@@ -59,6 +59,14 @@ public static class Properties
              // A blank name falls back to "Entity" so parent references never point at an empty
              // name.
              string newName = string.IsNullOrWhiteSpace(name) ? "Entity" : name;
+
+             // A name already used by another entity is not applied, so its children keep their
+             // parent.
+             if (newName != oldName && System.Array.IndexOf(GetEntityNames(), newName) >= 0)
+             {
+                 return;
+             }
+
              entity.Set(newName);
              // Parent links are matched by name, so children of the old name are moved to the new
              // one.
