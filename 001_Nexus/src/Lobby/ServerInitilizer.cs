@@ -38,6 +38,7 @@ namespace Nexus.Lobby
         /// message was sent. A negative value means a redirect is pending.
         /// </summary>
         static Dictionary<ulong, int> OnlinePlayerTickCounter = new Dictionary<ulong, int>();
+        static readonly object CounterLock = new object();
         readonly Timer PlayerLobbyWatcher = new Timer(750);
 
         readonly SteamIntercept SteamReport;
@@ -150,6 +151,7 @@ namespace Nexus.Lobby
                 if (Message.Data == null || Message.Data.Count == 0)
                     return;
 
+                lock (CounterLock)
                 foreach (var Player in Message.Data)
                 {
                     // Only players currently online on this lobby are handled.
@@ -299,6 +301,8 @@ namespace Nexus.Lobby
                 var LocalOnlineCheck = new List<ulong>();
                 List<MyPlayer> MyPlayers = MySession.Static.Players.GetAllRealPlayers().ToList();
 
+                lock (CounterLock)
+                {
                 // With nobody online, every counter is dropped.
                 if (MyPlayers.Count == 0)
                 {
@@ -321,6 +325,7 @@ namespace Nexus.Lobby
                 var RemovedClients = OnlinePlayerTickCounter.Where(f => !LocalOnlineCheck.Contains(f.Key)).ToArray();
                 foreach (var Removed in RemovedClients)
                     OnlinePlayerTickCounter.Remove(Removed.Key);
+                }
 
 
                 // Nothing to publish when no players are online.
