@@ -66,7 +66,7 @@ namespace Nexus.Lobby
                 else
                 {
                     spawnTimer.targetPad.Spawn(playerSteamID, spawnTimer.playerID);
-                    queuedPlayers.Remove(playerSteamID);
+                    queuedPlayers.TryRemove(playerSteamID, out _);
                 }
             }
         }
@@ -77,7 +77,7 @@ namespace Nexus.Lobby
             // panel was pressed.
             if (queuedPlayers.ContainsKey(SteamID))
             {
-                queuedPlayers.Remove(SteamID);
+                queuedPlayers.TryRemove(SteamID, out _);
                 MyVisualScriptLogicProvider.ShowNotification($"Spawning Canceled!", 2000, "Red", playerID);
             }
             else

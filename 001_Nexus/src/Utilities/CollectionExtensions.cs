@@ -41,8 +41,6 @@ namespace Nexus.Utilities
             }
         }
 
-        public static bool Remove<TKey, TValue>(this ConcurrentDictionary<TKey, TValue> Dictionary, TKey Key) => Dictionary.TryRemove(Key, out _);
-
         public static void Deconstruct<TKey, TValue>(this KeyValuePair<TKey, TValue> Pair, out TKey Key, out TValue Value)
         {
             Key = Pair.Key;

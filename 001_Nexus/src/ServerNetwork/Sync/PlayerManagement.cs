@@ -282,7 +282,7 @@ namespace ServerNetwork.Sync
                 else
                 {
                     Log.Fatal($"PlayerDictionary has user {ID.SteamId} however IdentityDictionary didnt. Attempting to remove exsisting user from PlayerDictionary to force recreate!");
-                    m_PlayerIdentityIds.Remove(ID);
+                    m_PlayerIdentityIds.TryRemove(ID, out _);
                     return false;
                 }
             }
