@@ -39,7 +39,9 @@ namespace Nexus.PubSub
         {
             PubSyncIP= PubIP;
             _ThisServerID = ThisServerID;
+            StopTask = false;
             var RunTask = new Task(() => InitilizePublisher());
+            RunTask.ContinueWith(t => Log.Fatal(t.Exception, "Publisher task failed! Queued messages will not be sent!"), TaskContinuationOptions.OnlyOnFaulted);
             RunTask.Start();
         }
 
