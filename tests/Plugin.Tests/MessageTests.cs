@@ -63,6 +63,12 @@ namespace Plugin.Tests
             Assert.Equal(new[] { 10280, 0, id }, new[] { received.TopicType, received.FromServerID, received.ToServerID });
             Assert.Equal(new byte[] { 7, 8 }, received.Data);
 
+            // A channel given up and claimed again hears the controller again.
+            SubscriptionRecieved.UnSubscribeChannel(10280);
+            Message again = null;
+            SubscriptionRecieved.SubscribeToChannel(10280, m => again = m);
+            Assert.True(TestHost.SendUntil(id, 10280, 0, new byte[] { 9 }, () => again != null));
+
             Sockets.PublishChannel(10110, "hello", 4);
             var sent = TestHost.Receive("4-10110");
             Assert.NotNull(sent);

@@ -69,7 +69,11 @@ namespace Nexus.PubSub
 
             if (message != null)
             {
-                if (ActionHandler.TryGetValue(message.TopicType, out var Handler))
+                Action<Message> Handler;
+                bool Found;
+                lock (ActionHandler)
+                    Found = ActionHandler.TryGetValue(message.TopicType, out Handler);
+                if (Found)
                 {
                     try
                     {
@@ -132,6 +136,7 @@ namespace Nexus.PubSub
         /// </summary>
         public static void SubscribeToChannel(int Channel, Action<Message> Callback)
         {
+            lock (ActionHandler)
             if (ActionHandler.ContainsKey(Channel))
             {
                 Log.Fatal($"ChannelID {Channel} has already been claimed! Please use a different channelID!");
@@ -149,8 +154,11 @@ namespace Nexus.PubSub
                     Log.Info("Subscribing to Channel " + ServerChannelString);
                 }
 
-                Subscriber.Subscribe(GlobalChannelString);
-                Subscriber.Subscribe(ServerChannelString);
+                Poller.Run(() =>
+                {
+                    Subscriber.Subscribe(GlobalChannelString);
+                    Subscriber.Subscribe(ServerChannelString);
+                });
             }
         }
 
@@ -160,10 +168,11 @@ namespace Nexus.PubSub
         }
 
         /// <summary>
-        /// Only the socket subscriptions are removed here.
+        /// The handler and the socket subscriptions are removed here.
         /// </summary>
         public static void UnSubscribeChannel(int Channel)
         {
+            lock (ActionHandler)
             if (!ActionHandler.ContainsKey(Channel))
             {
                 Log.Fatal($"This channelID {Channel} has already been removed or wasnt initilized!");
@@ -173,6 +182,7 @@ namespace Nexus.PubSub
                 var GlobalChannelString = $"0-{Channel}";
                 var ServerChannelString = $"{Configs.ServerID}-{Channel}";
 
+                ActionHandler.Remove(Channel);
                 Subscriber.Unsubscribe(GlobalChannelString);
                 Subscriber.Unsubscribe(ServerChannelString);
             }
