@@ -27,7 +27,7 @@ public static class EditorCamera
   /// The first Update rebuilds Target from yaw and pitch, so the initial Target only lasts until
   /// then.
   /// </summary>
-  private static float yaw = -MathF.PI / 4.0f;
+  private static float yaw = -3.0f * MathF.PI / 4.0f;
   private static float pitch = -0.35f;
   private static bool wasLooking;
 
