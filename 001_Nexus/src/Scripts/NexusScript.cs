@@ -133,14 +133,14 @@ namespace Nexus.Scripts
 
         /// <summary>
         /// Takes over the other script's source, write time and custom data only when its write
-        /// time is earlier than this one's, and then recompiles. Otherwise it returns true and
+        /// time is later than this one's, and then recompiles. Otherwise it returns true and
         /// changes nothing. Both LastWriteTime values must be non-null or .Value throws, and
         /// exceptions from CompileScript are not caught here.
         /// </summary>
         public bool Update(NexusScript Script)
         {
 
-            if (DateTime.Compare(Script.LastWriteTime.Value, LastWriteTime.Value) < 0)
+            if (DateTime.Compare(Script.LastWriteTime.Value, LastWriteTime.Value) > 0)
             {
                 SourceCode = Script.SourceCode;
 
