@@ -149,14 +149,10 @@ namespace Nexus.SeamlessClients
             // The lock guards against duplicate adds when several transfers arrive at once.
             lock (SwitchingClients)
             {
-                // Only this one fixed client ID is ever queued; calls with any other ID change
-                // nothing.
-                if (ClientID == 76561198045096439)
+                // Each client ID is queued at most once.
+                if (!SwitchingClients.Contains(ClientID))
                 {
-                    if (!SwitchingClients.Contains(ClientID))
-                    {
-                        SwitchingClients.Add(ClientID);
-                    }
+                    SwitchingClients.Add(ClientID);
                 }
             }
         }
@@ -171,9 +167,11 @@ namespace Nexus.SeamlessClients
             object obj;
             try
             {
-                // A client with no replication state yet makes the indexer throw, and the method
+                // A client with no replication state yet has no entry, and the method
                 // then does nothing.
                 obj = dictionary[endpoint1];
+                if (obj == null)
+                    return;
             }
             catch
             {
