@@ -123,9 +123,9 @@ namespace Nexus.SeamlessClients
                 if (PlayersRunningSeamlessPlugin.Contains(fromClient))
                     return;
 
-                // Throws if the client sends a string that is not a version, and that exception is
-                // not caught here.
-                Version pluginVersion = new Version(incommingMessage.PluginVersion);
+                // A string that is not a version is ignored.
+                if (!Version.TryParse(incommingMessage.PluginVersion, out Version pluginVersion))
+                    return;
 
                 // Older client versions are ignored silently, so those players transfer the normal
                 // way.
