@@ -291,6 +291,8 @@ namespace ServerNetwork.Sync
                 // Set before any game call so the FactionCreationFinished postfix on this server
                 // sees the flag and does not publish the replayed creation back to the network.
                 IgnoreFactionCreate = true;
+                try
+                {
                 var exsitingTags = MySession.Static.Factions.TryGetFactionById(Faction.FactionId);
                 if (exsitingTags != null)
                 {
@@ -312,7 +314,11 @@ namespace ServerNetwork.Sync
                 // the same call to clients.
                 FactionSync.SetDefaultFactionStates.Invoke(null, new object[] { Faction.FactionId });
                 Events.RaiseStaticEvent(FactionSync.SetDefaultFactionStates, Faction.FactionId, default, null);
-                IgnoreFactionCreate = false;
+                }
+                finally
+                {
+                    IgnoreFactionCreate = false;
+                }
             }, nameof(CreateNewFaction));
         }
 
@@ -323,8 +329,14 @@ namespace ServerNetwork.Sync
         public void ChangeFactionState()
         {
             IgnoreStateChange = true;
-            Events.RaiseStaticEvent(FactionSync.FacStateChangeSuccess, ChangeEnum, FromFactionID, ToFactionID, PlayerID, SenderID, default, null);
-            IgnoreStateChange = false;
+            try
+            {
+                Events.RaiseStaticEvent(FactionSync.FacStateChangeSuccess, ChangeEnum, FromFactionID, ToFactionID, PlayerID, SenderID, default, null);
+            }
+            finally
+            {
+                IgnoreStateChange = false;
+            }
         }
 
         /// <summary>
@@ -338,24 +350,42 @@ namespace ServerNetwork.Sync
                 IgnoreDiscoveredFaction = true;
                 // Called by reflection on the collection instance, because AddDiscoveredFaction is
                 // an instance method, unlike the static event targets.
-                FactionSync.DiscoveredFaction.Invoke(MySession.Static.Factions, new object[] { new MyPlayer.PlayerId(PlayerSteamID, PlayerSerialID), FactionID, TriggerEvent });
-                IgnoreDiscoveredFaction = false;
+                try
+                {
+                    FactionSync.DiscoveredFaction.Invoke(MySession.Static.Factions, new object[] { new MyPlayer.PlayerId(PlayerSteamID, PlayerSerialID), FactionID, TriggerEvent });
+                }
+                finally
+                {
+                    IgnoreDiscoveredFaction = false;
+                }
             }, nameof(DiscoverNewFaction));
         }
 
         public void BroadcastAutoAcceptChange()
         {
             IgnoreAutoAcceptCrap = true;
-            Events.RaiseStaticEvent(FactionSync.AutoAcceptCrap, FactionID, AutoAcceptMember, AutoAcceptPeace, default, null);
-            IgnoreAutoAcceptCrap = false;
+            try
+            {
+                Events.RaiseStaticEvent(FactionSync.AutoAcceptCrap, FactionID, AutoAcceptMember, AutoAcceptPeace, default, null);
+            }
+            finally
+            {
+                IgnoreAutoAcceptCrap = false;
+            }
         }
 
         public void BroadcastFactionEdit()
         {
             Log.Info("Hit Faction Edit");
             IgnoreFactionEdit = true;
-            Events.RaiseStaticEvent(FactionSync.FactionEditCrap, Faction, SenderID, default, null);
-            IgnoreFactionEdit = false;
+            try
+            {
+                Events.RaiseStaticEvent(FactionSync.FactionEditCrap, Faction, SenderID, default, null);
+            }
+            finally
+            {
+                IgnoreFactionEdit = false;
+            }
         }
 
         public static void InitilizeEvents()
