@@ -71,6 +71,9 @@ namespace ServerNetwork.Sync
         /// </summary>
         private static bool AllowIdentityRequest = false;
 
+        private static readonly object ApplyLock = new object();
+        private static int ApplyingMessages = 0;
+
         public override void PatchCompenents()
         {
             ApplyPlayerIDPatch();
@@ -139,23 +142,38 @@ namespace ServerNetwork.Sync
         {
             PlayerSyncMessage m = Utility.Deserialize<PlayerSyncMessage>(Message);
             // Cleared for the whole await, so other local joins during that window are not
-            // published either. An exception in the switch leaves it false until the next message
-            // completes.
-            AllowRequest = false;
-
-            switch (m.Type)
+            // published either. It is set again only once every message being applied completes.
+            lock (ApplyLock)
             {
-                case PlayerSyncMessage.PlayerSyncType.PlayerJoined:
-                    await CreateNewPlayer(m.PlayerID);
-                    break;
-                case PlayerSyncMessage.PlayerSyncType.IdentityCreated:
-                    await CreateIdentity(m.Identity);
-                    break;
-                default:
-                    break;
+                ApplyingMessages++;
+                AllowRequest = false;
             }
 
-            AllowRequest = true;
+            try
+            {
+                switch (m.Type)
+                {
+                    case PlayerSyncMessage.PlayerSyncType.PlayerJoined:
+                        await CreateNewPlayer(m.PlayerID);
+                        break;
+                    case PlayerSyncMessage.PlayerSyncType.IdentityCreated:
+                        await CreateIdentity(m.Identity);
+                        break;
+                    default:
+                        break;
+                }
+            }
+            finally
+            {
+                lock (ApplyLock)
+                {
+                    ApplyingMessages--;
+                    if (ApplyingMessages == 0)
+                    {
+                        AllowRequest = true;
+                    }
+                }
+            }
         }
 
         private static async Task CreateNewPlayer(NewPlayerIDMessage message)
@@ -451,6 +469,8 @@ namespace ServerNetwork.Sync
             // Offsets the SteamID into a separate id range, for example SteamID 5 gives
             // 100000000000000005. A SteamID above about 9.12e18 minus the offset overflows the
             // ulong sum or the Int64 conversion and throws.
+            // Only serial 0 maps one to one to a SteamID; other serials use the game's own ids.
+            if (playerId.SerialId != 0) { return true; }
             long num1 = Convert.ToInt64(playerId.SteamId + 100_000_000_000_000_000ul);
 
             __result = (MyIdentity)info.Invoke(new object[] { identityName, num1, modelName, null });
