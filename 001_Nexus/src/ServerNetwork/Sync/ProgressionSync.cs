@@ -36,9 +36,11 @@ namespace ServerNetwork.Sync
         public static void ApplyMessage(byte[] Message)
         {
             ProgressionSyncMessage m = Utility.Deserialize<ProgressionSyncMessage>(Message);
-            // Stays true if the handler throws, which turns off all later progression publishing
-            // on this server.
+            // Reset in the finally block, so a handler that throws does not turn off later
+            // progression publishing on this server.
             IgnoreAll = true;
+            try
+            {
 
             Log.Warn($"Progression Update!");
 
@@ -59,8 +61,12 @@ namespace ServerNetwork.Sync
                     break;
             }
 
-            // ApplyMessage is not awaited, so the replays run before this reset.
-            IgnoreAll = false;
+            }
+            finally
+            {
+                // ApplyMessage is not awaited, so the replays run before this reset.
+                IgnoreAll = false;
+            }
         }
 
         private static void Sub_MessageRecievedEvent(Message Message)
