@@ -74,6 +74,8 @@ namespace Nexus.Sync
             MyAPIGateway.Utilities.InvokeOnGameThread(() =>
             {
                 AllowRequest = false;
+                try
+                {
                 switch (m.MessageType)
                 {
                     case RolySyncMessage.PromoteLevelChanged:
@@ -100,9 +102,12 @@ namespace Nexus.Sync
                         Events.RaiseStaticEvent<AdminSettingsEnum, ulong>(AdminSettingsChangedClient, m.NewAdminSettings, m.SteamID);
                         break;
                 }
-                // If a case throws, this line is skipped and AllowRequest stays false, so local
-                // changes stop being broadcast.
+                }
+                finally
+                {
+                // Runs even if a case throws, so local changes keep being broadcast.
                 AllowRequest = true;
+                }
 
             }, "ModAPI");
         }
