@@ -167,14 +167,14 @@ namespace Nexus.Sync
             Master.ScriptManagerData = Local.ScriptManagerData; //Server
             Master.Gps = Local.Gps;
 
-            // A default empty banking system is used if the local session has none; the loop keeps
+            // A default empty banking system is used if the controller checkpoint has none; the loop keeps
             // the last one found.
             var bankingSystem = new VRage.Game.ObjectBuilders.Components.BankingAndCurrency.MyObjectBuilder_BankingSystem();
-            for (int i = 0; i < Local.SessionComponents.Count(); i++)
+            for (int i = 0; i < Master.SessionComponents.Count(); i++)
             {
-                if (Config.DebugMode) Log.Info($"Merging: {Local.SessionComponents[i].GetType().ToString()}");
+                if (Config.DebugMode) Log.Info($"Merging: {Master.SessionComponents[i].GetType().ToString()}");
 
-                if (Local.SessionComponents[i] is VRage.Game.ObjectBuilders.Components.BankingAndCurrency.MyObjectBuilder_BankingSystem local)
+                if (Master.SessionComponents[i] is VRage.Game.ObjectBuilders.Components.BankingAndCurrency.MyObjectBuilder_BankingSystem local)
                 {
                     bankingSystem = local;
                 }
@@ -328,9 +328,9 @@ namespace Nexus.Sync
                     if (!recieved.TryGetCompressedData(out byte[] uncompressed))
                     {
                         Log.Fatal($"An error occured while de-compressing recieved sandbox file from controller!");
-                        // A decompression failure still releases the loader, which then starts
-                        // without controller data.
-                        AllowRequest = true;
+                        // A decompression failure keeps the loader waiting, so the request is sent
+                        // again.
+                        AllowRequest = false;
                         return;
                     }
                     RecievedCheckpointData = uncompressed;
