@@ -77,8 +77,8 @@ namespace Nexus.PubSub
                 {
                     try
                     {
-                        if (Configs.DebugMode && message.TopicType != (int)SubsriptionType.MessageType.DebugList && message.TopicType != 10180
-                            && message.TopicType != 10210 && message.TopicType != 10260)
+                        if (Configs.DebugMode && message.TopicType != (int)SubsriptionType.MessageType.DebugList && message.TopicType != (int)SubsriptionType.MessageType.LobbyOnlinePlayerSync
+                            && message.TopicType != (int)SubsriptionType.MessageType.OnlineServerSync && message.TopicType != (int)SubsriptionType.MessageType.SunRotationSync)
                             Log.Info($"Recieved Data from {message.FromServerID} on channel {message.TopicType}. TargetServer: {message.ToServerID}");
 
                         Handler(message);
@@ -196,7 +196,7 @@ namespace Nexus.PubSub
         {
             foreach(var item in ActionHandler)
             {
-                if (item.Key == 10220 || item.Key == 10210 || item.Key == (int)SubsriptionType.MessageType.DebugList || item.Key == 10300)
+                if (item.Key == (int)SubsriptionType.MessageType.LobbySpawnPad || item.Key == (int)SubsriptionType.MessageType.OnlineServerSync || item.Key == (int)SubsriptionType.MessageType.DebugList || item.Key == (int)SubsriptionType.MessageType.PlanetSync)
                 {
                     //dont unsub these.
                 }
