@@ -39,7 +39,7 @@ namespace Nexus.BoundarySystem
 		/// </summary>
 		private const Int32 ScanWarningLimit = 10;
 		private static readonly Logger Log = LogManager.GetCurrentClassLogger();
-		private static Stopwatch S = new Stopwatch();
+		private static Stopwatch UpdateStopwatch = new Stopwatch();
 		private static MySessionComponentEconomy EconSession;
         public static readonly int HudTimerInterval = 1000;
 		private const string font = "White";
@@ -183,12 +183,12 @@ namespace Nexus.BoundarySystem
         {
 			if (RegionHandler.IsLobby) return;
 
-			S.Restart();
+			UpdateStopwatch.Restart();
             HudUpdate();
 			GridUpdate();
-			S.Stop();
-			if (Config.DebugMode && S.Elapsed > TimeSpan.FromSeconds(1))
-				Log.Warn($"Nexus Elapsed update time: {S.Elapsed}");
+			UpdateStopwatch.Stop();
+			if (Config.DebugMode && UpdateStopwatch.Elapsed > TimeSpan.FromSeconds(1))
+				Log.Warn($"Nexus Elapsed update time: {UpdateStopwatch.Elapsed}");
 		}
         #region GridAndCharacterScan
         public void GridUpdate()

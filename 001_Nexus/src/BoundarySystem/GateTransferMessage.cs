@@ -393,13 +393,13 @@ namespace Nexus.BoundarySystem
                         // the old one.
                         foreach (var x in Cockpit.ComponentContainer.Components)
                         {
-                            if (x.Component is MyObjectBuilder_HierarchyComponentBase cc)
+                            if (x.Component is MyObjectBuilder_HierarchyComponentBase hierarchy)
                             {
-                                var pp = (MyObjectBuilder_Character)cc.Children.FirstOrDefault(child => child is MyObjectBuilder_Character);
+                                var seatedCharacter = (MyObjectBuilder_Character)hierarchy.Children.FirstOrDefault(child => child is MyObjectBuilder_Character);
 
-                                if (pp != null)
+                                if (seatedCharacter != null)
                                 {
-                                    pp.OwningPlayerIdentityId = NewPlayerItem.IdentityID;
+                                    seatedCharacter.OwningPlayerIdentityId = NewPlayerItem.IdentityID;
                                 }
                             }
                         }

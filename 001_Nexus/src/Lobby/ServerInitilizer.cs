@@ -309,14 +309,14 @@ namespace Nexus.Lobby
                     OnlinePlayerTickCounter.Clear();
                 }
 
-                foreach (MyPlayer ET in MyPlayers)
+                foreach (MyPlayer SessionPlayer in MyPlayers)
                 {
-                    LocalOnlineCheck.Add(ET.Id.SteamId);
+                    LocalOnlineCheck.Add(SessionPlayer.Id.SteamId);
 
-                    UpdateDictionaries(ET.Id.SteamId);
+                    UpdateDictionaries(SessionPlayer.Id.SteamId);
 
 
-                    PlayerData Player = new PlayerData(ET.Id.SteamId, ET.DisplayName);
+                    PlayerData Player = new PlayerData(SessionPlayer.Id.SteamId, SessionPlayer.DisplayName);
 
                     Players.Add(Player);
                 }

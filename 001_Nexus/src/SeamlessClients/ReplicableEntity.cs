@@ -161,23 +161,23 @@ namespace Nexus.SeamlessClients
         {
             // The endpoint uses index 0 so it matches the key the replication server keeps for
             // this client.
-            Endpoint endpoint1 = new Endpoint(ClientID, byte.MinValue);
+            Endpoint endpoint = new Endpoint(ClientID, byte.MinValue);
             MyReplicationServer instance = (MyReplicationServer)MyMultiplayer.ReplicationLayer;
             IDictionary dictionary = (IDictionary)ClientStates.GetValue(instance);
-            object obj;
+            object clientState;
             try
             {
                 // A client with no replication state yet has no entry, and the method
                 // then does nothing.
-                obj = dictionary[endpoint1];
-                if (obj == null)
+                clientState = dictionary[endpoint];
+                if (clientState == null)
                     return;
             }
             catch
             {
                 return;
             }
-            var Reps = (VRage.Collections.MyConcurrentDictionary<IMyReplicable, MyReplicableClientData>)ClientReplicables.GetValue(obj);
+            var Reps = (VRage.Collections.MyConcurrentDictionary<IMyReplicable, MyReplicableClientData>)ClientReplicables.GetValue(clientState);
 
             // Keys are copied first because RemoveForClient changes the dictionary being read,
             // which would break enumeration.
@@ -189,8 +189,8 @@ namespace Nexus.SeamlessClients
             {
                 // Each replicable is removed, then forced again, so the client receives it fresh.
                 // Five entities mean ten invocations.
-                RemoveForClient.Invoke(instance, new[] { rep, obj, true });
-                ForceReplicateForClient.Invoke(instance, new object[] { rep, endpoint1 });
+                RemoveForClient.Invoke(instance, new[] { rep, clientState, true });
+                ForceReplicateForClient.Invoke(instance, new object[] { rep, endpoint });
             }
                 
             Log.Info($"Forced Replicated {list.Count} entities");

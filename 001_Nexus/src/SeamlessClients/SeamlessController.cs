@@ -186,9 +186,9 @@ namespace Nexus.SeamlessClients
 
                 // ScenarioEditMode stays on only when it was set and the session was not loaded as
                 // a mission.
-                bool flag = checkpoint.Settings.ScenarioEditMode && !MySession.Static.LoadedAsMission;
+                bool scenarioEditMode = checkpoint.Settings.ScenarioEditMode && !MySession.Static.LoadedAsMission;
                 checkpoint.CharacterToolbar = null;
-                checkpoint.Settings.ScenarioEditMode = flag;
+                checkpoint.Settings.ScenarioEditMode = scenarioEditMode;
                 checkpoint.Gps.Dictionary.Clear();
                 foreach (MyObjectBuilder_Identity identity in checkpoint.Identities)
                 {

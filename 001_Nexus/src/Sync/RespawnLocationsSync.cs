@@ -179,10 +179,10 @@ public class RespawnLocationsSync : ComponentBase
     {
         // Serial id 0 picks the player's main character slot, matching PlayerSerialId in the
         // request below.
-        var P = new MyPlayer.PlayerId(PlayerID, 0);
+        var playerId = new MyPlayer.PlayerId(PlayerID, 0);
 
-        var Identity = MySession.Static.Players.TryGetPlayerIdentity(P);
-        var Player = MySession.Static.Players.GetPlayerById(P);
+        var Identity = MySession.Static.Players.TryGetPlayerIdentity(playerId);
+        var Player = MySession.Static.Players.GetPlayerById(playerId);
         if(Identity is null || Player is null) return false;
        
         string characterName = null;
@@ -226,17 +226,15 @@ public class RespawnLocationsSync : ComponentBase
     
     }
     
-    private static void SpawnAt(MyIdentity P, ulong ID, MatrixD worldMatrix, Vector3 velocity, VRage.Game.Entity.MyEntity spawnedBy, MyBotDefinition botDefinition = null, bool findFreePlace = true, string modelName = null, Color? color = null)
+    private static void SpawnAt(MyIdentity identity, ulong ID, MatrixD worldMatrix, Vector3 velocity, VRage.Game.Entity.MyEntity spawnedBy, MyBotDefinition botDefinition = null, bool findFreePlace = true, string modelName = null, Color? color = null)
     {
-        MyIdentity identity = P;
-        MatrixD worldMatrix2 = worldMatrix;
         string displayName = identity.DisplayName;
         string model = modelName ?? identity.Model;
         Vector3? color2 = ((!color.HasValue) ? ((Vector3?)null) : ((Vector3?)color.Value.ToVector3()));
         bool kickTemporary = true;
         long identityId = identity.IdentityId;
         CharacterUtilities.ClearSavedCharacters(identity.IdentityId);
-        MyCharacter myCharacter = MyCharacter.CreateCharacter(worldMatrix2, velocity, displayName, model, color2, botDefinition, false, false, (MyCockpit)null, kickTemporary, identityId, true);
+        MyCharacter myCharacter = MyCharacter.CreateCharacter(worldMatrix, velocity, displayName, model, color2, botDefinition, false, false, (MyCockpit)null, kickTemporary, identityId, true);
         if (findFreePlace)
         {
             // The radius is half the model's bounding-box diagonal, scaled by 0.9 so the search is

@@ -284,16 +284,16 @@ namespace ServerNetwork.Sync
             if (m_PlayerIdentityIds.ContainsKey(ID))
             {
                 //If playerDictionary has the user check if identitydictionary has user!
-                long iid = m_PlayerIdentityIds[ID];
-                if (m_IdentityPlayerIds.ContainsKey(iid))
+                long identityId = m_PlayerIdentityIds[ID];
+                if (m_IdentityPlayerIds.ContainsKey(identityId))
                 {
-                    MyPlayer.PlayerId lID = m_IdentityPlayerIds[iid];
-                    if (lID != ID)
+                    MyPlayer.PlayerId mappedPlayerId = m_IdentityPlayerIds[identityId];
+                    if (mappedPlayerId != ID)
                     {
-                        Log.Fatal($"{ID.SteamId} doesnt match {lID.SteamId} from the IdentityDictionary! Resetting!");
+                        Log.Fatal($"{ID.SteamId} doesnt match {mappedPlayerId.SteamId} from the IdentityDictionary! Resetting!");
                         // Rebinds the identity to the incoming PlayerId before returning false, so
                         // the rebuild runs against a corrected map.
-                        m_IdentityPlayerIds[iid] = ID;
+                        m_IdentityPlayerIds[identityId] = ID;
                         return false;
                     }
                 }
@@ -312,8 +312,8 @@ namespace ServerNetwork.Sync
                     Log.Fatal($"PlayerDictionary didnt have user {ID.SteamId}. However Identity Dictionary did. Attempting to Remove Exsisting player from IdentityDictionary!");
                     // ContainsValue just matched, so FirstOrDefault finds a real key and never the
                     // default 0.
-                    long xIid = m_IdentityPlayerIds.FirstOrDefault(x => x.Value == ID).Key;
-                    m_IdentityPlayerIds.Remove(xIid);
+                    long staleIdentityId = m_IdentityPlayerIds.FirstOrDefault(x => x.Value == ID).Key;
+                    m_IdentityPlayerIds.Remove(staleIdentityId);
                 }
                 else
                 {
@@ -471,9 +471,9 @@ namespace ServerNetwork.Sync
             // ulong sum or the Int64 conversion and throws.
             // Only serial 0 maps one to one to a SteamID; other serials use the game's own ids.
             if (playerId.SerialId != 0) { return true; }
-            long num1 = Convert.ToInt64(playerId.SteamId + 100_000_000_000_000_000ul);
+            long identityId = Convert.ToInt64(playerId.SteamId + 100_000_000_000_000_000ul);
 
-            __result = (MyIdentity)info.Invoke(new object[] { identityName, num1, modelName, null });
+            __result = (MyIdentity)info.Invoke(new object[] { identityName, identityId, modelName, null });
             AfterCreateIdentity.Invoke(MySession.Static.Players, new object[] { __result, false, true });
 
             // Returning false skips the original CreateNewIdentity; __result is the value
