@@ -68,7 +68,7 @@ public static class ParentManager
         foreach (Entity entity in EditorVariables.world.GetEntities())
         {
             // Itself is left out, since a self-parent makes WouldCreateCycle return true anyway.
-            if (!entity || entity.Equals((object)child))
+            if (!entity || entity.Equals(child))
             {
                 continue;
             }
@@ -90,7 +90,7 @@ public static class ParentManager
         string parentName = GetEntityName(parent);
         foreach (Entity entity in EditorVariables.world.GetEntities())
         {
-            if (!entity || entity.Equals((object)parent))
+            if (!entity || entity.Equals(parent))
             {
                 continue;
             }

@@ -263,7 +263,7 @@ namespace Nexus.Functions
 
             // An unresolved name gives a table with valid = false that is never tracked. It stays
             // a placeholder even if an entity with that name appears later.
-            if ((bool)entity)
+            if (entity)
             {
                 PopulateEntityTable(entityTable, entity);
                 entityReferences.Add(new LuaEntityReference
@@ -458,7 +458,7 @@ namespace Nexus.Functions
             {
                 // A reference whose entity has been destroyed keeps its last values and is no
                 // longer written.
-                if ((bool)reference.Entity)
+                if (reference.Entity)
                     PopulateEntityTable(reference.Table, reference.Entity);
             }
         }
@@ -467,7 +467,7 @@ namespace Nexus.Functions
         {
             foreach (LuaEntityReference reference in instance.EntityReferences)
             {
-                if ((bool)reference.Entity)
+                if (reference.Entity)
                     ApplyEntityTableToEntity(reference.Entity, reference.Table);
             }
         }
