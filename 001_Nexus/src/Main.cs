@@ -108,7 +108,7 @@ namespace Nexus
                 Log.Error("YOU ARE WIPING ALL GRIDS ON SERVER STARTUP THAT ARE NOT IN THE CORRECT SECTOR!");
             }
 
-            //Initilze ZeroNET CLient Connection
+            //Initilze NetMQ CLient Connection
             Subscriber = new SubscriptionRecieved();
             // The Subscriber is created before the components start. Any SubscribeToChannel call
             // made during their startup then has a socket to subscribe on.
