@@ -8,24 +8,24 @@ Namespace Nexus
         Inherits Form
 
         Partial Friend NotInheritable Class ProjectStatusScope
-            Public ajz As ProjectMenuScope
-            Public ajy As TagData
+            Public MenuScope As ProjectMenuScope
+            Public ProjectTag As TagData
 
             Friend Async Sub ArchiveProject()
                 Dim modifier As String = "Archived"
                 ' No request is sent unless the user confirms with Yes.
                 Dim choice = MsgBox("If you archive this project, you will require an Administrator to reactivate it." & vbCrLf & vbCrLf & "Are you sure?", vbYesNo, "Warning")
                 If choice = vbYes Then
-                    Dim stopped = Await ajz.MainForm.UpdateProjectVisibility(modifier, ajy.projectId)
+                    Dim stopped = Await MenuScope.MainForm.UpdateProjectVisibility(modifier, ProjectTag.projectId)
                     ' Tabs are reloaded and the message shown only when the update returns True.
                     ' Otherwise nothing is reported here.
                     If stopped = True Then
-                        ajz.MainForm.TimedMessage(ajz.MainForm.Status_Main, "Project status changed to 'Archived'.", 5000)
-                        For Each t As ClosableTabPage In ajz.MainForm.Tabs_Container.TabPages
+                        MenuScope.MainForm.TimedMessage(MenuScope.MainForm.Status_Main, "Project status changed to 'Archived'.", 5000)
+                        For Each t As ClosableTabPage In MenuScope.MainForm.Tabs_Container.TabPages
                             ' Same tab rule as after a save: each page must carry a TagData, and
                             ' only projectId 0 pages are refetched.
                             If DirectCast(t.Tag, TagData).projectId = 0 Then
-                                Dim pageCurrent As ClosableTabPage = Await ajz.MainForm.FetchAndPopulateProjects(t)
+                                Await MenuScope.MainForm.FetchAndPopulateProjects(t)
                             End If
                         Next
                     End If
@@ -40,12 +40,12 @@ Namespace Nexus
                 Dim modifier As String = "Hidden"
                 Dim choice = MsgBox("All project-related files will be permanently deleted!" & vbCrLf & vbCrLf & "Are you sure?", vbYesNo, "Warning")
                 If choice = vbYes Then
-                    Dim stopped = Await ajz.MainForm.UpdateProjectVisibility(modifier, ajy.projectId)
+                    Dim stopped = Await MenuScope.MainForm.UpdateProjectVisibility(modifier, ProjectTag.projectId)
                     If stopped = True Then
-                        ajz.MainForm.TimedMessage(ajz.MainForm.Status_Main, "Project status changed to 'Hidden'.", 5000)
-                        For Each t As ClosableTabPage In ajz.MainForm.Tabs_Container.TabPages
+                        MenuScope.MainForm.TimedMessage(MenuScope.MainForm.Status_Main, "Project status changed to 'Hidden'.", 5000)
+                        For Each t As ClosableTabPage In MenuScope.MainForm.Tabs_Container.TabPages
                             If DirectCast(t.Tag, TagData).projectId = 0 Then
-                                Dim pageCurrent As ClosableTabPage = Await ajz.MainForm.FetchAndPopulateProjects(t)
+                                Await MenuScope.MainForm.FetchAndPopulateProjects(t)
                             End If
                         Next
                     End If
@@ -70,13 +70,12 @@ Namespace Nexus
             End Sub
 
             Friend Async Sub ShowProperties(ByVal sender As Object, ByVal e As System.EventArgs)
-                Dim pageDetails = Await ParentScope.ajz.MainForm.FetchProjectDetails(ProjectTag.projectId)
-                Dim projectDetails As Project = pageDetails
+                Dim projectDetails As Project = Await ParentScope.MenuScope.MainForm.FetchProjectDetails(ProjectTag.projectId)
                 Dim myMetadata As ProjectMetadata = projectDetails.metadata
-                Dim editprops = New HearingPropertiesBox(projectDetails, ParentScope.ajz.Users, EditorAccess)
+                Dim editprops = New HearingPropertiesBox(projectDetails, ParentScope.MenuScope.Users, EditorAccess)
                 ' Invoke runs the dialog on the thread that owns MainForm and returns only after
                 ' it closes, so DialogResult is already set when checked below.
-                ParentScope.ajz.MainForm.Invoke(New Action(AddressOf editprops.ShowDialog))
+                ParentScope.MenuScope.MainForm.Invoke(New Action(AddressOf editprops.ShowDialog))
                 If editprops.DialogResult = DialogResult.OK Then
                     Dim hearingInformation = editprops.ProjectDetails
                     ' Default empty metadata
@@ -116,7 +115,7 @@ Namespace Nexus
                     ' ProjectTag.projectId.
                     Dim pid = projectCreation.projectId
                     Try
-                        Dim token = ParentScope.ajz.MainForm.SavedToken
+                        Dim token = ParentScope.MenuScope.MainForm.SavedToken
                         Dim client As New HttpClient()
                         client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
                         ' Include writes every property Nothing as an explicit JSON null instead
@@ -130,27 +129,27 @@ Namespace Nexus
                         Dim content As New StringContent(jsonContent, Encoding.UTF8, "application/json")
 
                         ' Send the PUT request with Bearer token
-                        Dim response As HttpResponseMessage = Await client.PutAsync($"{ParentScope.ajz.MainForm.SiteURL}{ParentScope.ajz.MainForm.ApiPath}/projects/{pid}", content)
+                        Dim response As HttpResponseMessage = Await client.PutAsync($"{ParentScope.MenuScope.MainForm.SiteURL}{ParentScope.MenuScope.MainForm.ApiPath}/projects/{pid}", content)
 
                         ' Handle the response
                         If response.IsSuccessStatusCode Then
-                            ParentScope.ajz.MainForm.TimedMessage(ParentScope.ajz.MainForm.Status_Main, "Project saved successfully!", 10000)
-                            For Each t As ClosableTabPage In ParentScope.ajz.MainForm.Tabs_Container.TabPages
+                            ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, "Project saved successfully!", 10000)
+                            For Each t As ClosableTabPage In ParentScope.MenuScope.MainForm.Tabs_Container.TabPages
                                 ' Every tab page must be a ClosableTabPage whose Tag is a TagData.
                                 ' Any other Tag fails the cast, and a Nothing Tag fails on
                                 ' projectId. Only pages with projectId 0 are reloaded.
                                 If DirectCast(t.Tag, TagData).projectId = 0 Then
-                                    Dim pageCurrent As ClosableTabPage = Await ParentScope.ajz.MainForm.FetchAndPopulateProjects(t)
+                                    Await ParentScope.MenuScope.MainForm.FetchAndPopulateProjects(t)
                                 End If
                             Next
                         Else
                             ' Only the reason phrase is shown. The response body is not read.
-                            ParentScope.ajz.MainForm.TimedMessage(ParentScope.ajz.MainForm.Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
+                            ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
                         End If
                     Catch ex As Exception
                         ' Only serialization and the request are inside this Try. Failures in
                         ' fetching details or showing the dialog are not handled here.
-                        ParentScope.ajz.MainForm.TimedMessage(ParentScope.ajz.MainForm.Status_Main, $"Error {ex.Message}", 10000)
+                        ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, $"Error {ex.Message}", 10000)
                     End Try
                 End If
             End Sub
@@ -176,14 +175,14 @@ Namespace Nexus
             End Sub
 
             Friend Sub ShowProjectMenu(pid As Integer)
-                Dim handlers As New db(Nothing)
-                handlers.ala = Me
-                handlers.aky = pid
+                Dim handlers As New ProjectMenuHandlers(Nothing)
+                handlers.MenuScope = Me
+                handlers.ProjectId = pid
                 ' The flag starts True and is cleared only for Admin and Manager. It is set before
                 ' the menu is shown, so no handler can read the initial value.
-                handlers.akz = True
+                handlers.PropertiesReadOnly = True
                 If MainForm.MyRole = Roles.Admin OrElse MainForm.MyRole = Roles.Manager Then
-                    handlers.akz = False
+                    handlers.PropertiesReadOnly = False
                 End If
                 Dim menu As New ContextMenuStrip()
                 Dim recording As New ToolStripMenuItem("Refresh")
@@ -193,14 +192,14 @@ Namespace Nexus
                 Dim status As New ToolStripMenuItem("Status")
                 Dim active As New ToolStripMenuItem("Active")
                 AddHandler recording.Click, AddressOf RefreshProjectsMenu_Click
-                AddHandler active.Click, AddressOf handlers.alb
+                AddHandler active.Click, AddressOf handlers.ActiveStatus_Click
                 Dim stopped As New ToolStripMenuItem("Restricted")
-                AddHandler stopped.Click, AddressOf handlers.ald
+                AddHandler stopped.Click, AddressOf handlers.RestrictedStatus_Click
                 Dim archived As New ToolStripMenuItem("Archived")
-                AddHandler archived.Click, AddressOf handlers.alf
+                AddHandler archived.Click, AddressOf handlers.ArchivedStatus_Click
                 Dim hidden As New ToolStripMenuItem("Hidden")
-                AddHandler hidden.Click, AddressOf handlers.alh
-                AddHandler properties.Click, AddressOf handlers.alj
+                AddHandler hidden.Click, AddressOf handlers.HiddenStatus_Click
+                AddHandler properties.Click, AddressOf handlers.Properties_Click
 
                 ' Manager gets three status choices, and Admin also gets Hidden. Any other role
                 ' gets no Status submenu, only Refresh and Properties. The Hidden item is always
@@ -229,14 +228,14 @@ Namespace Nexus
             ''' handler and its own set of handlers.
             ''' </summary>
             Friend Sub ShowProjectGroupMenu(pid As Integer)
-                Dim handlers As New dd(Nothing)
-                handlers.alp = Me
-                handlers.aln = pid
-                handlers.alo = True
+                Dim handlers As New ProjectGroupMenuHandlers(Nothing)
+                handlers.MenuScope = Me
+                handlers.ProjectId = pid
+                handlers.PropertiesReadOnly = True
                 ' The flag starts True and is cleared only for Admin and Manager, as in
                 ' ShowProjectMenu.
                 If MainForm.MyRole = Roles.Admin OrElse MainForm.MyRole = Roles.Manager Then
-                    handlers.alo = False
+                    handlers.PropertiesReadOnly = False
                 End If
                 Dim menu As New ContextMenuStrip()
                 Dim recording As New ToolStripMenuItem("Refresh")
@@ -246,14 +245,14 @@ Namespace Nexus
                 Dim status As New ToolStripMenuItem("Status")
                 Dim active As New ToolStripMenuItem("Active")
                 AddHandler recording.Click, AddressOf RefreshProjectsMenu_Click
-                AddHandler active.Click, AddressOf handlers.alq
+                AddHandler active.Click, AddressOf handlers.ActiveStatus_Click
                 Dim stopped As New ToolStripMenuItem("Restricted")
-                AddHandler stopped.Click, AddressOf handlers.als
+                AddHandler stopped.Click, AddressOf handlers.RestrictedStatus_Click
                 Dim archived As New ToolStripMenuItem("Archived")
-                AddHandler archived.Click, AddressOf handlers.alu
+                AddHandler archived.Click, AddressOf handlers.ArchivedStatus_Click
                 Dim hidden As New ToolStripMenuItem("Hidden")
-                AddHandler hidden.Click, AddressOf handlers.alw
-                AddHandler properties.Click, AddressOf handlers.aly
+                AddHandler hidden.Click, AddressOf handlers.HiddenStatus_Click
+                AddHandler properties.Click, AddressOf handlers.Properties_Click
 
                 Select Case MainForm.MyRole
                     Case Roles.Manager
@@ -279,84 +278,84 @@ Namespace Nexus
             End Sub
         End Class
 
-        ' Handlers of the project menu for one project: aky is its id, akz the read-only flag for
-        ' Properties. Archive, Hide and Properties go through the scopes above.
-        Friend NotInheritable Class db
-            Public ala As ProjectMenuScope
-            Public aky As Integer
-            Public akz As Boolean
+        ' Handlers of the project menu for one project: ProjectId is its id, PropertiesReadOnly the
+        ' read-only flag for Properties. Archive, Hide and Properties go through the scopes above.
+        Friend NotInheritable Class ProjectMenuHandlers
+            Public MenuScope As ProjectMenuScope
+            Public ProjectId As Integer
+            Public PropertiesReadOnly As Boolean
 
-            Public Sub New(other As db)
+            Public Sub New(other As ProjectMenuHandlers)
                 If other IsNot Nothing Then
-                    ala = other.ala
-                    aky = other.aky
-                    akz = other.akz
+                    MenuScope = other.MenuScope
+                    ProjectId = other.ProjectId
+                    PropertiesReadOnly = other.PropertiesReadOnly
                 End If
             End Sub
 
             Private Function StatusScope() As ProjectStatusScope
-                Return New ProjectStatusScope With {.ajz = ala, .ajy = New TagData With {.projectId = aky}}
+                Return New ProjectStatusScope With {.MenuScope = MenuScope, .ProjectTag = New TagData With {.projectId = ProjectId}}
             End Function
 
-            Friend Sub alb(sender As Object, e As EventArgs)
-                ala.MainForm.SetProjectActive(aky)
+            Friend Sub ActiveStatus_Click(sender As Object, e As EventArgs)
+                MenuScope.MainForm.SetProjectActive(ProjectId)
             End Sub
 
-            Friend Sub ald(sender As Object, e As EventArgs)
-                ala.MainForm.SetProjectRestricted(aky)
+            Friend Sub RestrictedStatus_Click(sender As Object, e As EventArgs)
+                MenuScope.MainForm.SetProjectRestricted(ProjectId)
             End Sub
 
-            Friend Sub alf(sender As Object, e As EventArgs)
+            Friend Sub ArchivedStatus_Click(sender As Object, e As EventArgs)
                 StatusScope().ArchiveProject()
             End Sub
 
-            Friend Sub alh(sender As Object, e As EventArgs)
+            Friend Sub HiddenStatus_Click(sender As Object, e As EventArgs)
                 StatusScope().HideProject()
             End Sub
 
-            Friend Sub alj(sender As Object, e As EventArgs)
+            Friend Sub Properties_Click(sender As Object, e As EventArgs)
                 Dim parent As ProjectStatusScope = StatusScope()
-                Dim scope As New ProjectPropertiesScope(Nothing) With {.ProjectTag = parent.ajy, .EditorAccess = akz, .ParentScope = parent}
+                Dim scope As New ProjectPropertiesScope(Nothing) With {.ProjectTag = parent.ProjectTag, .EditorAccess = PropertiesReadOnly, .ParentScope = parent}
                 scope.ShowProperties(sender, e)
             End Sub
         End Class
 
-        ' The group menu's handlers: the same jobs as db, under their own field names.
-        Friend NotInheritable Class dd
-            Public alp As ProjectMenuScope
-            Public aln As Integer
-            Public alo As Boolean
+        ' The group menu's handlers: the same jobs as ProjectMenuHandlers.
+        Friend NotInheritable Class ProjectGroupMenuHandlers
+            Public MenuScope As ProjectMenuScope
+            Public ProjectId As Integer
+            Public PropertiesReadOnly As Boolean
 
-            Public Sub New(other As dd)
+            Public Sub New(other As ProjectGroupMenuHandlers)
                 If other IsNot Nothing Then
-                    alp = other.alp
-                    aln = other.aln
-                    alo = other.alo
+                    MenuScope = other.MenuScope
+                    ProjectId = other.ProjectId
+                    PropertiesReadOnly = other.PropertiesReadOnly
                 End If
             End Sub
 
-            Private Function Handlers() As db
-                Return New db(Nothing) With {.ala = alp, .aky = aln, .akz = alo}
+            Private Function Handlers() As ProjectMenuHandlers
+                Return New ProjectMenuHandlers(Nothing) With {.MenuScope = MenuScope, .ProjectId = ProjectId, .PropertiesReadOnly = PropertiesReadOnly}
             End Function
 
-            Friend Sub alq(sender As Object, e As EventArgs)
-                Handlers().alb(sender, e)
+            Friend Sub ActiveStatus_Click(sender As Object, e As EventArgs)
+                Handlers().ActiveStatus_Click(sender, e)
             End Sub
 
-            Friend Sub als(sender As Object, e As EventArgs)
-                Handlers().ald(sender, e)
+            Friend Sub RestrictedStatus_Click(sender As Object, e As EventArgs)
+                Handlers().RestrictedStatus_Click(sender, e)
             End Sub
 
-            Friend Sub alu(sender As Object, e As EventArgs)
-                Handlers().alf(sender, e)
+            Friend Sub ArchivedStatus_Click(sender As Object, e As EventArgs)
+                Handlers().ArchivedStatus_Click(sender, e)
             End Sub
 
-            Friend Sub alw(sender As Object, e As EventArgs)
-                Handlers().alh(sender, e)
+            Friend Sub HiddenStatus_Click(sender As Object, e As EventArgs)
+                Handlers().HiddenStatus_Click(sender, e)
             End Sub
 
-            Friend Sub aly(sender As Object, e As EventArgs)
-                Handlers().alj(sender, e)
+            Friend Sub Properties_Click(sender As Object, e As EventArgs)
+                Handlers().Properties_Click(sender, e)
             End Sub
         End Class
 

@@ -180,7 +180,7 @@ Partial Public Class Form1
 
         ' Assign the context menu to the ListView
         resulttree.ContextMenuStrip = menu
-        Dim bin As New dt(Nothing) With {.MainForm = Me, .RecycleBinItemsListview = resulttree, .RecycleBinContents = RecycleBinContents}
+        Dim bin As New RecycleBinScope(Nothing) With {.MainForm = Me, .RecycleBinItemsListview = resulttree, .RecycleBinContents = RecycleBinContents}
         AddHandler SendToBackendMenuItem.Click, AddressOf bin.RestoreSelectedFilesButton_Click
         AddHandler SendToBackendAndDeleteMenuItem.Click, AddressOf bin.DeleteSelectedRecycleBinFilesButton_Click
 

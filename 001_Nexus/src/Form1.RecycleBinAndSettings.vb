@@ -4,7 +4,7 @@ Namespace Nexus
 Partial Public Class Form1
     Inherits Form
 
-    Partial Friend NotInheritable Class dt
+    Partial Friend NotInheritable Class RecycleBinScope
         Friend Async Sub RestoreSelectedFilesButton_Click(sender As Object, e As EventArgs)
             Dim restoredFiles As New List(Of RecycleBinContent)
             For Each selectedItem As Object In RecycleBinItemsListview.SelectedItems
@@ -151,7 +151,7 @@ Partial Public Class Form1
 
     End Class
 
-    Friend NotInheritable Class dw
+    Friend NotInheritable Class SettingsScope
         Public ReopenCloseButton As Button
         Public ReopenPanel As Panel
         Public NewProjectCloseButton As Button
@@ -170,7 +170,7 @@ Partial Public Class Form1
         ''' Copies the control references from source. MainForm is not copied, and a Nothing source
         ''' leaves every field Nothing.
         ''' </summary>
-        Public Sub New(source As dw)
+        Public Sub New(source As SettingsScope)
             If source IsNot Nothing Then
                 ReopenCloseButton = source.ReopenCloseButton
                 ReopenPanel = source.ReopenPanel
@@ -337,13 +337,13 @@ Partial Public Class Form1
 
     End Class
 
-    Partial Friend NotInheritable Class dt
+    Partial Friend NotInheritable Class RecycleBinScope
         Public RecycleBinItemsListview As ListView
         Public RecycleBinContents As List(Of RecycleBinContent)
         Public RestoreSelectedFilesButton As Button
         Public MainForm As Form1
 
-        Public Sub New(source As dt)
+        Public Sub New(source As RecycleBinScope)
             If source IsNot Nothing Then
                 RecycleBinItemsListview = source.RecycleBinItemsListview
                 RecycleBinContents = source.RecycleBinContents

@@ -212,7 +212,7 @@ Partial Public Class Form1
         cmb_DateFormat.Width = settings_grp.Width - cmb_DateFormat.Left - 16
         cmb_DateFormat.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
 
-        Dim settings As New dw(Nothing) With {.MainForm = Me, .ReopenPanel = button_pnl, .ReopenCloseButton = btn_SaveSettings, .NewProjectGroupBox = settings_grp, .NewProjectCloseButton = btn_DefaultSaveLocation, .SettingsFolderTextBox = txt_DefaultSaveLocation, .SettingsSelectFontButton = btn_DefaultFont, .SettingsRefreshCycleNumeric = nud_RefreshInterval, .SettingsServerTimeoutNumeric = nud_ServerTimeout, .SettingsDoubleClickActionCombobox = cmb_DoubleClickAction, .SettingsJobListDateStyle = cmb_DateFormat, .SettingsJobListStyle = cmb_JobListStyle, .SettingsUseProjectSubfolderCheckbox = chk_UseSubfolders}
+        Dim settings As New SettingsScope(Nothing) With {.MainForm = Me, .ReopenPanel = button_pnl, .ReopenCloseButton = btn_SaveSettings, .NewProjectGroupBox = settings_grp, .NewProjectCloseButton = btn_DefaultSaveLocation, .SettingsFolderTextBox = txt_DefaultSaveLocation, .SettingsSelectFontButton = btn_DefaultFont, .SettingsRefreshCycleNumeric = nud_RefreshInterval, .SettingsServerTimeoutNumeric = nud_ServerTimeout, .SettingsDoubleClickActionCombobox = cmb_DoubleClickAction, .SettingsJobListDateStyle = cmb_DateFormat, .SettingsJobListStyle = cmb_JobListStyle, .SettingsUseProjectSubfolderCheckbox = chk_UseSubfolders}
         AddHandler button_pnl.Resize, AddressOf settings.ReopenCloseButton_Click
         AddHandler settings_grp.Resize, AddressOf settings.CreateGroupBox_SizeChanged
 
@@ -288,7 +288,7 @@ Partial Public Class Form1
             ' Determine whether to give user uploading rights.
             If MyRole = Roles.User Then
 
-                If CType(lv.Tag, Object).GetType Is GetType(TagData) Then
+                If lv.Tag.GetType Is GetType(TagData) Then
                     Dim sectionTag As TagData = CType(lv.Tag, TagData)
                     ' Check for user permissions
                     If sectionTag.SectionSubClass = "Document" Or sectionTag.SectionSubClass = "Generic" Then
@@ -317,7 +317,7 @@ Partial Public Class Form1
 
             If lv.SelectedItems.Count > 0 Then
 
-                If CType(lv.Tag, Object).GetType Is GetType(TagData) Then
+                If lv.Tag.GetType Is GetType(TagData) Then
                     If CType(lv.Tag, TagData).SectionSubClass = "AudioVideo" Then
 
                         If MyRole = Roles.Admin OrElse MyRole = Roles.Manager Then
@@ -326,8 +326,8 @@ Partial Public Class Form1
                             ' AudioVideo section, and only to Admin or Manager.
                             If lv.SelectedItems.Count = 1 Then
                                 Dim lvQuaraNoItem As New ToolStripMenuItem("Send to QUARANO (Rough Draft)")
-                                Dim quaraNoScope As New dz With {.apg = lv, .aph = Me}
-                                AddHandler lvQuaraNoItem.Click, AddressOf quaraNoScope.api
+                                Dim quaraNoScope As New FileListScope With {.FileListView = lv, .MainForm = Me}
+                                AddHandler lvQuaraNoItem.Click, AddressOf quaraNoScope.SendToQuaraNo_Click
                                 lvContext.Items.Add(lvQuaraNoItem)
                             End If
 
@@ -365,18 +365,18 @@ Partial Public Class Form1
                 ' Each item's Tag must be a TagData holding an NFile, because its metadata decides
                 ' the entries below.
                 Dim selectedFile As NFile = CType(lvItem.Tag, Form1.TagData).file
-                Dim fileScope As New eb With {.apk = selectedFile, .apl = New dz With {.apg = lv, .aph = Me}}
+                Dim fileScope As New SelectedFileScope With {.SelectedFile = selectedFile, .ListScope = New FileListScope With {.FileListView = lv, .MainForm = Me}}
 
                 If selectedFile.MetadataDictionary.ContainsKey("Notes") Then
 
                     lvContext.Items.Add(New ToolStripSeparator)
 
                     Dim lvCopyNotesItem As New ToolStripMenuItem("Copy Notes to Clipboard")
-                    AddHandler lvCopyNotesItem.Click, AddressOf fileScope.apm
+                    AddHandler lvCopyNotesItem.Click, AddressOf fileScope.CopyNotes_Click
                     lvContext.Items.Add(lvCopyNotesItem)
 
                     Dim lvCopyNotesWTimecodesItem As New ToolStripMenuItem("Copy Notes w/Timecodes")
-                    AddHandler lvCopyNotesWTimecodesItem.Click, AddressOf fileScope.apo
+                    AddHandler lvCopyNotesWTimecodesItem.Click, AddressOf fileScope.CopyNotesWithTimecodes_Click
                     lvContext.Items.Add(lvCopyNotesWTimecodesItem)
 
                 End If
@@ -385,7 +385,7 @@ Partial Public Class Form1
 
                 If selectedFile.MetadataDictionary.ContainsKey("BeautifiedRTF") AndAlso selectedFile.MetadataDictionary("BeautifiedRTF") IsNot Nothing Then
                     Dim lvReadTranscriptItem As New ToolStripMenuItem("View Transcript")
-                    AddHandler lvReadTranscriptItem.Click, AddressOf fileScope.apq
+                    AddHandler lvReadTranscriptItem.Click, AddressOf fileScope.ViewTranscript_Click
                     lvContext.Items.Add(lvReadTranscriptItem)
 
 

@@ -7,23 +7,23 @@ Namespace Nexus
 Partial Public Class Form1
     Inherits Form
 
-    Partial Friend NotInheritable Class dx
-        Public aoy As ListView
-        Public apa As Form1
+    Partial Friend NotInheritable Class UserEditorScope
+        Public UserListView As ListView
+        Public MainForm As Form1
 
-        Friend Async Sub apb(sender As Object, e As EventArgs)
+        Friend Async Sub EditUser_Click(sender As Object, e As EventArgs)
             ' Exactly one user must be selected; a multi-selection is rejected just like an empty
             ' one.
-            If aoy.SelectedItems.Count <> 1 Then
+            If UserListView.SelectedItems.Count <> 1 Then
                 MessageBox.Show("Please select a user to edit.")
                 Return
             End If
             ' TryCast yields Nothing when the Tag holds something other than a User.
-            Dim selectedUser = TryCast(aoy.SelectedItems(0).Tag, User)
+            Dim selectedUser = TryCast(UserListView.SelectedItems(0).Tag, User)
             Dim editUser As UserCreation = selectedUser.CastAsUserCreation
 
             If selectedUser Is Nothing Then
-                apa.TimedMessage(apa.Status_Main, $"Selected user could not be found.", 10000)
+                MainForm.TimedMessage(MainForm.Status_Main, $"Selected user could not be found.", 10000)
                 Return
             End If
             ' Open a UsersForm modal with the user's current info
@@ -37,28 +37,28 @@ Partial Public Class Form1
             Dim updatedUser As UserCreation = editForm.UserInfo
             Try
                 ' Send PUT request to update user
-                Dim token As String = apa.SavedToken
+                Dim token As String = MainForm.SavedToken
                 Dim client As New HttpClient()
                 client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
                 Dim json As String = JsonConvert.SerializeObject(updatedUser)
                 Dim content As New StringContent(json, Encoding.UTF8, "application/json")
                 ' Adjust the URL as needed for your API
-                Dim response As HttpResponseMessage = Await client.PutAsync($"{apa.SiteURL}{apa.ApiPath}/users/{selectedUser.userId}", content)
+                Dim response As HttpResponseMessage = Await client.PutAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users/{selectedUser.userId}", content)
                 If response.IsSuccessStatusCode Then
-                    apa.TimedMessage(apa.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
+                    MainForm.TimedMessage(MainForm.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
                 Else
-                    apa.TimedMessage(apa.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
+                    MainForm.TimedMessage(MainForm.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
                 End If
             Catch ex As Exception
-                apa.TimedMessage(apa.Status_Main, $"Error: {ex.Message}", 10000)
+                MainForm.TimedMessage(MainForm.Status_Main, $"Error: {ex.Message}", 10000)
             End Try
 
             ' This reload runs whether the PUT succeeded, returned an error status or threw, so
             ' the list always shows what the server holds after the attempt.
             Try
                 Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", apa.SavedToken)
-                Dim response As HttpResponseMessage = Await client.GetAsync($"{apa.SiteURL}{apa.ApiPath}/users")
+                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", MainForm.SavedToken)
+                Dim response As HttpResponseMessage = Await client.GetAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users")
                 If response.IsSuccessStatusCode Then
                     ' Read the JSON response content as a string
                     Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
@@ -67,10 +67,10 @@ Partial Public Class Form1
                     Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(jsonResponse)
 
                     ' Suspend ListView UI updates during the bulk insert
-                    aoy.SuspendLayout()
+                    UserListView.SuspendLayout()
                     ' Items are cleared before rebuilding, so any earlier Tag references are
                     ' dropped. If the role is neither Admin nor Manager, the list stays empty.
-                    aoy.Items.Clear()
+                    UserListView.Items.Clear()
 
                     For Each userEntry As User In users
                         ' As on opening the tab, entries with a userId below 1 are never listed.
@@ -80,7 +80,7 @@ Partial Public Class Form1
                         ' Admins get every user. Managers get only entries whose role string is
                         ' exactly "User". The column order below must match the ListView's column
                         ' headers.
-                        If apa.MyRole = Roles.Admin Then
+                        If MainForm.MyRole = Roles.Admin Then
                             listItem.SubItems.Add(userEntry.DisplayName)
                             listItem.SubItems.Add(userEntry.email)
                             ' Users without a "shortcode" metadata key show "N/A" rather than
@@ -92,9 +92,9 @@ Partial Public Class Form1
                             ' The edit handlers read this Tag back with TryCast, so it must stay a
                             ' User object.
                             listItem.Tag = userEntry ' Store User object in Tag property
-                            aoy.Items.Add(listItem)
+                            UserListView.Items.Add(listItem)
                         Else
-                            If apa.MyRole = Roles.Manager Then
+                            If MainForm.MyRole = Roles.Manager Then
                                 If userEntry.role = "User" Then
                                     listItem.SubItems.Add(userEntry.DisplayName)
                                     listItem.SubItems.Add(userEntry.email)
@@ -103,7 +103,7 @@ Partial Public Class Form1
                                     listItem.SubItems.Add(userEntry.status)
                                     listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
                                     listItem.Tag = userEntry ' Store User object in Tag property
-                                    aoy.Items.Add(listItem)
+                                    UserListView.Items.Add(listItem)
                                 End If
                             End If
                         End If
@@ -111,30 +111,30 @@ Partial Public Class Form1
                     Next
 
                     ' Resume ListView UI updates
-                    aoy.ResumeLayout()
+                    UserListView.ResumeLayout()
                 Else
-                    apa.TimedMessage(apa.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
+                    MainForm.TimedMessage(MainForm.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
                 End If
             Catch ex As Exception
-                apa.TimedMessage(apa.Status_Main, $"An error occurred {ex.Message}", 10000)
+                MainForm.TimedMessage(MainForm.Status_Main, $"An error occurred {ex.Message}", 10000)
             End Try
         End Sub
     End Class
-    Partial Friend NotInheritable Class dx
+    Partial Friend NotInheritable Class UserEditorScope
         ''' <summary>
-        ''' This follows apb step for step, so any change to the save or reload flow has to be made
-        ''' in both handlers.
+        ''' This follows EditUser_Click step for step, so any change to the save or reload flow has
+        ''' to be made in both handlers.
         ''' </summary>
-        Friend Async Sub apd(sender As Object, e As EventArgs)
-            If aoy.SelectedItems.Count <> 1 Then
+        Friend Async Sub EditUserUnfiltered_Click(sender As Object, e As EventArgs)
+            If UserListView.SelectedItems.Count <> 1 Then
                 MessageBox.Show("Please select a user to edit.")
                 Return
             End If
-            Dim selectedUser = TryCast(aoy.SelectedItems(0).Tag, User)
+            Dim selectedUser = TryCast(UserListView.SelectedItems(0).Tag, User)
             Dim editUser As UserCreation = selectedUser.CastAsUserCreation
 
             If selectedUser Is Nothing Then
-                apa.TimedMessage(apa.Status_Main, $"Selected user could not be found.", 10000)
+                MainForm.TimedMessage(MainForm.Status_Main, $"Selected user could not be found.", 10000)
                 Return
             End If
             ' Open a UsersForm modal with the user's current info
@@ -146,27 +146,27 @@ Partial Public Class Form1
             Dim updatedUser As UserCreation = editForm.UserInfo
             Try
                 ' Send PUT request to update user
-                Dim token As String = apa.SavedToken
+                Dim token As String = MainForm.SavedToken
                 Dim client As New HttpClient()
                 client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
                 Dim json As String = JsonConvert.SerializeObject(updatedUser)
                 Dim content As New StringContent(json, Encoding.UTF8, "application/json")
                 ' Adjust the URL as needed for your API
-                Dim response As HttpResponseMessage = Await client.PutAsync($"{apa.SiteURL}{apa.ApiPath}/users/{selectedUser.userId}", content)
+                Dim response As HttpResponseMessage = Await client.PutAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users/{selectedUser.userId}", content)
                 If response.IsSuccessStatusCode Then
-                    apa.TimedMessage(apa.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
+                    MainForm.TimedMessage(MainForm.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
                 Else
-                    apa.TimedMessage(apa.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
+                    MainForm.TimedMessage(MainForm.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
                 End If
             Catch ex As Exception
-                apa.TimedMessage(apa.Status_Main, $"Error: {ex.Message}", 10000)
+                MainForm.TimedMessage(MainForm.Status_Main, $"Error: {ex.Message}", 10000)
             End Try
 
-            ' The reload runs even after a failed save, as in apb.
+            ' The reload runs even after a failed save, as in EditUser_Click.
             Try
                 Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", apa.SavedToken)
-                Dim response As HttpResponseMessage = Await client.GetAsync($"{apa.SiteURL}{apa.ApiPath}/users")
+                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", MainForm.SavedToken)
+                Dim response As HttpResponseMessage = Await client.GetAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users")
                 If response.IsSuccessStatusCode Then
                     ' Read the JSON response content as a string
                     Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
@@ -175,16 +175,16 @@ Partial Public Class Form1
                     Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(jsonResponse)
 
                     ' Suspend ListView UI updates during the bulk insert
-                    aoy.SuspendLayout()
+                    UserListView.SuspendLayout()
                     ' Clearing first means a user or role that no longer qualifies disappears from
                     ' the list.
-                    aoy.Items.Clear()
+                    UserListView.Items.Clear()
 
                     For Each userEntry As User In users
 
                         ' Create ListViewItem for each user
                         Dim listItem As New ListViewItem(userEntry.username)
-                        If apa.MyRole = Roles.Admin Then
+                        If MainForm.MyRole = Roles.Admin Then
                             listItem.SubItems.Add(userEntry.DisplayName)
                             listItem.SubItems.Add(userEntry.email)
                             listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
@@ -192,9 +192,9 @@ Partial Public Class Form1
                             listItem.SubItems.Add(userEntry.status)
                             listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
                             listItem.Tag = userEntry ' Store User object in Tag property
-                            aoy.Items.Add(listItem)
+                            UserListView.Items.Add(listItem)
                         Else
-                            If apa.MyRole = Roles.Manager Then
+                            If MainForm.MyRole = Roles.Manager Then
                                 ' The filter compares the role name as a plain string, so the
                                 ' server's spelling of "User" must match.
                                 If userEntry.role = "User" Then
@@ -205,7 +205,7 @@ Partial Public Class Form1
                                     listItem.SubItems.Add(userEntry.status)
                                     listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
                                     listItem.Tag = userEntry ' Store User object in Tag property
-                                    aoy.Items.Add(listItem)
+                                    UserListView.Items.Add(listItem)
                                 End If
                             End If
                         End If
@@ -213,75 +213,75 @@ Partial Public Class Form1
                     Next
 
                     ' Resume ListView UI updates
-                    aoy.ResumeLayout()
+                    UserListView.ResumeLayout()
                 Else
-                    apa.TimedMessage(apa.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
+                    MainForm.TimedMessage(MainForm.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
                 End If
             Catch ex As Exception
-                apa.TimedMessage(apa.Status_Main, $"An error occurred {ex.Message}", 10000)
+                MainForm.TimedMessage(MainForm.Status_Main, $"An error occurred {ex.Message}", 10000)
             End Try
         End Sub
     End Class
-    Friend NotInheritable Class dy
-        Public ape As Action(Of Long, Long)
-        Friend Sub apf(sender As Object, e As HttpProgressEventArgs)
-            ' Forwards progress counts to ape, for example 512 of 2048 bytes. ape must be assigned
-            ' before this handler is attached.
-            ape(e.BytesTransferred, e.TotalBytes.Value)
+    Friend NotInheritable Class HttpProgressForwarder
+        Public OnProgress As Action(Of Long, Long)
+        Friend Sub HttpProgress_Changed(sender As Object, e As HttpProgressEventArgs)
+            ' Forwards progress counts to OnProgress, for example 512 of 2048 bytes. OnProgress must
+            ' be assigned before this handler is attached.
+            OnProgress(e.BytesTransferred, e.TotalBytes.Value)
         End Sub
     End Class
-    Friend NotInheritable Class dz
-        Public apg As ListView
-        Public aph As Form1
+    Friend NotInheritable Class FileListScope
+        Public FileListView As ListView
+        Public MainForm As Form1
 
-        Friend Sub api(sender As Object, e As EventArgs)
-            apj()
+        Friend Sub SendToQuaraNo_Click(sender As Object, e As EventArgs)
+            SendToQuaraNo()
         End Sub
 
-        Friend Async Sub apj()
+        Friend Async Sub SendToQuaraNo()
             ' Only the first selected item is used, and its Tag must be a TagData.
-            Dim selectedFile As NFile = CType(apg.SelectedItems(0).Tag, TagData).file
+            Dim selectedFile As NFile = CType(FileListView.SelectedItems(0).Tag, TagData).file
             ' Because this is an Async Sub, the click handler returns at the first await while the
             ' send continues.
-            Await aph.SendToQuaraNo_RoughDraft(selectedFile, apg)
+            Await MainForm.SendToQuaraNo_RoughDraft(selectedFile, FileListView)
         End Sub
     End Class
-    Friend NotInheritable Class eb
-        Public apk As NFile
-        Public apl As dz
+    Friend NotInheritable Class SelectedFileScope
+        Public SelectedFile As NFile
+        Public ListScope As FileListScope
 
-        Friend Sub apm(sender As Object, e As EventArgs)
-            apn()
+        Friend Sub CopyNotes_Click(sender As Object, e As EventArgs)
+            CopyNotes()
         End Sub
 
-        Friend Sub apn()
+        Friend Sub CopyNotes()
             ' The "Notes" metadata holds a JSON LogBookSend. This copy passes False as the second
-            ' argument, whereas app passes True; otherwise they are the same.
-            Dim lbd As LogBookSend = JsonConvert.DeserializeObject(Of LogBookSend)(apk.MetadataDictionary("Notes"))
-            apl.aph.CopyToClipboardFromLogBookSend(lbd, False, lbd.SpeakerBolding)
+            ' argument, whereas CopyNotesWithTimecodes passes True; otherwise they are the same.
+            Dim lbd As LogBookSend = JsonConvert.DeserializeObject(Of LogBookSend)(SelectedFile.MetadataDictionary("Notes"))
+            ListScope.MainForm.CopyToClipboardFromLogBookSend(lbd, False, lbd.SpeakerBolding)
         End Sub
 
-        Friend Sub apo(sender As Object, e As EventArgs)
-            app()
+        Friend Sub CopyNotesWithTimecodes_Click(sender As Object, e As EventArgs)
+            CopyNotesWithTimecodes()
         End Sub
 
-        Friend Sub app()
-            Dim lbd As LogBookSend = JsonConvert.DeserializeObject(Of LogBookSend)(apk.MetadataDictionary("Notes"))
-            apl.aph.CopyToClipboardFromLogBookSend(lbd, True, lbd.SpeakerBolding)
+        Friend Sub CopyNotesWithTimecodes()
+            Dim lbd As LogBookSend = JsonConvert.DeserializeObject(Of LogBookSend)(SelectedFile.MetadataDictionary("Notes"))
+            ListScope.MainForm.CopyToClipboardFromLogBookSend(lbd, True, lbd.SpeakerBolding)
         End Sub
 
-        Friend Sub apq(sender As Object, e As EventArgs)
-            apr()
+        Friend Sub ViewTranscript_Click(sender As Object, e As EventArgs)
+            ViewTranscript()
         End Sub
 
-        Friend Sub apr()
-            Dim ctv As New QuaraNoTranscriptViewer(apk) ' Create an instance of the QuaraNoTranscriptViewer form
+        Friend Sub ViewTranscript()
+            Dim ctv As New QuaraNoTranscriptViewer(SelectedFile) ' Create an instance of the QuaraNoTranscriptViewer form
             ctv.Text = "RichText View (Audited)" ' Set the form title
             ' AuditNotes are optional. When the key is missing, null or whitespace, the viewer
             ' opens without them.
-            If apk.MetadataDictionary.ContainsKey("AuditNotes") Then
-                If Not String.IsNullOrWhiteSpace(apk.MetadataDictionary("AuditNotes")?.ToString) Then
-                    Dim auditnotes = JsonConvert.DeserializeObject(Of List(Of AuditEntry))(apk.MetadataDictionary("AuditNotes").ToString)
+            If SelectedFile.MetadataDictionary.ContainsKey("AuditNotes") Then
+                If Not String.IsNullOrWhiteSpace(SelectedFile.MetadataDictionary("AuditNotes")?.ToString) Then
+                    Dim auditnotes = JsonConvert.DeserializeObject(Of List(Of AuditEntry))(SelectedFile.MetadataDictionary("AuditNotes").ToString)
                     ctv.SetAuditNotes(auditnotes)
                 End If
             End If
@@ -289,36 +289,36 @@ Partial Public Class Form1
             ' Any exception while loading the RTF switches to the plain-text audit. The title is
             ' changed and the viewer cleared first, so no partial RTF remains.
             Try
-                ctv.LoadRTF(apk.MetadataDictionary("BeautifiedRTF").ToString) 'Try LoadingRTF
+                ctv.LoadRTF(SelectedFile.MetadataDictionary("BeautifiedRTF").ToString) 'Try LoadingRTF
             Catch ex As Exception
                 ctv.Text = "PlainText View (Audited)" ' Set the form title
                 ctv.Clear()
-                ctv.LoadTxt(apk.MetadataDictionary("AuditPlain").ToString)
+                ctv.LoadTxt(SelectedFile.MetadataDictionary("AuditPlain").ToString)
             End Try
-            ' The viewer is modal and owned by the Form1 instance held in dz.
-            ctv.ShowDialog(apl.aph) ' Show the form as a dialog
+            ' The viewer is modal and owned by the Form1 instance held in FileListScope.
+            ctv.ShowDialog(ListScope.MainForm) ' Show the form as a dialog
         End Sub
 
     End Class
 
-    Friend NotInheritable Class ec
-        Public aps As System.Text.StringBuilder
-        Friend Sub apt(sender As Object, e As DataReceivedEventArgs)
+    Friend NotInheritable Class OutputLineCollector
+        Public Lines As System.Text.StringBuilder
+        Friend Sub Output_DataReceived(sender As Object, e As DataReceivedEventArgs)
             ' A Process raises this event with Data = Nothing when the output stream closes; that
             ' end signal is skipped rather than appended.
             If e.Data IsNot Nothing Then
-                aps.AppendLine(e.Data)
+                Lines.AppendLine(e.Data)
             End If
         End Sub
 
     End Class
 
-    Friend NotInheritable Class ed
-        Public apu As System.Text.StringBuilder
-        Friend Sub apv(sender As Object, e As DataReceivedEventArgs)
-            ' As in ec, the Nothing that marks end of stream is not appended.
+    Friend NotInheritable Class ErrorLineCollector
+        Public Lines As System.Text.StringBuilder
+        Friend Sub Error_DataReceived(sender As Object, e As DataReceivedEventArgs)
+            ' As in OutputLineCollector, the Nothing that marks end of stream is not appended.
             If e.Data IsNot Nothing Then
-                apu.AppendLine(e.Data)
+                Lines.AppendLine(e.Data)
             End If
         End Sub
 

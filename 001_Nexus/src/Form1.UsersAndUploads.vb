@@ -167,8 +167,8 @@ Namespace Nexus
             .BackColor = AppTheme.BackColor(AppTheme.ThemeRole.Panel),
             .ForeColor = AppTheme.ForeColor(AppTheme.ThemeRole.Text)
         }
-            Dim userEditor As New dx With {.aoy = userListView, .apa = Me}
-            AddHandler editUserButton.Click, AddressOf userEditor.apb
+            Dim userEditor As New UserEditorScope With {.UserListView = userListView, .MainForm = Me}
+            AddHandler editUserButton.Click, AddressOf userEditor.EditUser_Click
             ' Nothing is selected yet, so this starts disabled; the handler below keeps edit
             ' enabled only while exactly one row is selected.
             editUserButton.Enabled = userListView.SelectedItems.Count = 1
@@ -203,7 +203,7 @@ Namespace Nexus
                                                End Sub
             AddHandler userListView.ColumnClick, AddressOf SourceLV_Resort
 
-            AddHandler userListView.DoubleClick, AddressOf userEditor.apb
+            AddHandler userListView.DoubleClick, AddressOf userEditor.EditUser_Click
 
             ' Rows start sorted by username, ascending, as plain strings.
             userListView.ListViewItemSorter = New ListViewItemComparer(0, SortOrder.Ascending, ListViewItemComparer.ValueType.StringValue, Nothing, Nothing)
