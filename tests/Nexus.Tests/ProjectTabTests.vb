@@ -163,7 +163,7 @@ Public Class ProjectTabTests
 
     <Fact>
     Public Sub FilesUploadByHeaderButtonMenuAndDropWithinTheRules()
-        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "issue4-" & Guid.NewGuid.ToString("N"))).FullName
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "projecttab-" & Guid.NewGuid.ToString("N"))).FullName
         Dim files = {"up-button.txt", "up-menu.txt", "up-drop.txt"}.Select(Function(n) Path.Combine(dir, n)).ToArray()
         For Each f In files
             File.WriteAllText(f, "uploaded " & f)
@@ -230,7 +230,7 @@ Public Class ProjectTabTests
 
     <Fact>
     Public Sub FilesSaveOpenEditSortCopyNotesAndDelete()
-        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "issue4-" & Guid.NewGuid.ToString("N"))).FullName
+        Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "projecttab-" & Guid.NewGuid.ToString("N"))).FullName
         Dim tag = Guid.NewGuid.ToString("N").Substring(0, 6)
         Using client = SignIn("admin", "Admin#2026")
             client.DefaultSaveLocation = dir
@@ -329,8 +329,8 @@ Public Class ProjectTabTests
 
     ''' <summary>Creates a project on the server (its layout unnamed, so the built-in one applies), reloads the job list and opens it.</summary>
     Private Shared Function OwnProject(client As Form1, metadata As JObject) As Integer
-        Dim name = "Issue4 " & Guid.NewGuid.ToString("N").Substring(0, 8)
-        Dim id = CInt(ServerJson(client, "/projects", "POST", New JObject From {{"projectName", name}, {"Client", "Issue4"}, {"DueDate", "2027-03-01T00:00:00"},
+        Dim name = "ProjectTab " & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim id = CInt(ServerJson(client, "/projects", "POST", New JObject From {{"projectName", name}, {"Client", "ProjectTab"}, {"DueDate", "2027-03-01T00:00:00"},
                                 {"Users", New JArray(New JObject From {{"UserId", 1}})}, {"Layout", New JObject}, {"metadata", metadata}})("projectId"))
         Choose(RowMenu(FindControls(Of Panel)(client.Tabs_Container.TabPages(0), Function(p) p.ContextMenuStrip IsNot Nothing).First), "Refresh")
         OpenClassic(client, name)
@@ -454,12 +454,12 @@ Public Class ProjectTabTests
 
     <Fact>
     Public Sub NewProjectAndProjectMenusInBothViews()
-        Dim name = "Issue4 new " & Guid.NewGuid.ToString("N").Substring(0, 6)
+        Dim name = "ProjectTab new " & Guid.NewGuid.ToString("N").Substring(0, 6)
         Using client = SignIn("admin", "Admin#2026")
             OnDialog = Sub(f)
                            Dim box = DirectCast(f, HearingPropertiesBox)
                            box.txt_ProjectName.Text = name
-                           box.cmb_Client.Text = "Issue4 Client"
+                           box.cmb_Client.Text = "ProjectTab Client"
                            box.cmb_Language.Text = "English"
                            box.cmb_Status.Text = "Not started"
                            box.btn_OK.PerformClick()
@@ -524,11 +524,11 @@ Public Class ProjectTabTests
     <Fact>
     Public Sub DownloadPathsStayInTheirFolderAndNamesLoseForbiddenCharacters()
         Dim resolve = Function(folder As String, name As String) CStr(GetType(Form1).GetMethod("ResolveDownloadPath", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {folder, name}))
-        Dim base = Path.Combine(Path.GetTempPath(), "issue4-base")
+        Dim base = Path.Combine(Path.GetTempPath(), "projecttab-base")
         Assert.Equal(Path.Combine(base, "a.txt"), resolve(base, "a.txt"))
         Assert.Equal(Path.Combine(base, "a.txt"), resolve(base & Path.DirectorySeparatorChar, "a.txt"))
         Assert.Null(resolve(base, Path.Combine("..", "a.txt")))
-        Assert.Null(resolve(base, Path.Combine("..", "issue4-base2", "a.txt")))
+        Assert.Null(resolve(base, Path.Combine("..", "projecttab-base2", "a.txt")))
         Assert.Null(resolve(base, Path.GetFullPath(Path.Combine(base, "..", "a.txt"))))
         Using client As New Form1
             Assert.Equal("(A／B) x：y？ ＜1＞ " & ChrW(&HFF02) & "q" & ChrW(&HFF02) & " ＊ ｜ ＼ ＆ ok", client.SanitizeForFileName("(A/B) x:y? <1> ""q"" * | \ & ok"))
