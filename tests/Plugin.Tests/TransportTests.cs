@@ -7,6 +7,8 @@ using Nexus.Sync;
 using Sandbox;
 using Sandbox.Common.ObjectBuilders;
 using Sandbox.Game.Entities;
+using Sandbox.Game.Entities.Character;
+using Sandbox.Game.World;
 using VRage;
 using VRage.Game;
 using VRageMath;
@@ -51,6 +53,24 @@ namespace Plugin.Tests
             var gear = copy.GetBlocks().Select(b => b.GetObjectBuilder()).OfType<MyObjectBuilder_LandingGear>().Single();
             Assert.True(gear.AutoLock && !gear.IsLocked && gear.AttachedEntityId == null);
             Assert.Single(copy.GetFatBlocks().OfType<MyCockpit>());
+        }
+    }
+
+    public class EntityScannerTests
+    {
+        /// <summary>A character that walks into the sector of a server that is full is pushed back, not closed and handed over.</summary>
+        [Fact]
+        public void CharacterScanned_KeepsACharacterTheTargetServerCannotTake()
+        {
+            TestHost.SetupRegions();
+            TestHost.Network();
+            var identity = MySession.Static.Players.CreateNewIdentity("Wanderer");
+            MySession.Static.Players.CreateNewPlayer(identity, new MyPlayer.PlayerId(76561198000000077), "Wanderer", true, true, true);
+            OnlineServerSync.UpdateServer(new OnlineServer { ServerID = 2, MaxPlayers = 1, Players = { new OnlinePlayer(1, "One", 11, 2) } });
+            var character = MyCharacter.CreateCharacter(MatrixD.CreateTranslation(new Vector3D(-60000, 0, 0)), Vector3.Zero, "Wanderer", null, null, null, identityId: identity.IdentityId);
+
+            new EntityScanner().CharacterScanned(character);
+            Assert.False(character.Closed);
         }
     }
 
