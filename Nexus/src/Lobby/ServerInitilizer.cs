@@ -303,28 +303,28 @@ namespace Nexus.Lobby
 
                 lock (CounterLock)
                 {
-                // With nobody online, every counter is dropped.
-                if (MyPlayers.Count == 0)
-                {
-                    OnlinePlayerTickCounter.Clear();
-                }
+                    // With nobody online, every counter is dropped.
+                    if (MyPlayers.Count == 0)
+                    {
+                        OnlinePlayerTickCounter.Clear();
+                    }
 
-                foreach (MyPlayer SessionPlayer in MyPlayers)
-                {
-                    LocalOnlineCheck.Add(SessionPlayer.Id.SteamId);
+                    foreach (MyPlayer SessionPlayer in MyPlayers)
+                    {
+                        LocalOnlineCheck.Add(SessionPlayer.Id.SteamId);
 
-                    UpdateDictionaries(SessionPlayer.Id.SteamId);
+                        UpdateDictionaries(SessionPlayer.Id.SteamId);
 
 
-                    PlayerData Player = new PlayerData(SessionPlayer.Id.SteamId, SessionPlayer.DisplayName);
+                        PlayerData Player = new PlayerData(SessionPlayer.Id.SteamId, SessionPlayer.DisplayName);
 
-                    Players.Add(Player);
-                }
+                        Players.Add(Player);
+                    }
 
-                // In the case of a client leaving.
-                var RemovedClients = OnlinePlayerTickCounter.Where(f => !LocalOnlineCheck.Contains(f.Key)).ToArray();
-                foreach (var Removed in RemovedClients)
-                    OnlinePlayerTickCounter.Remove(Removed.Key);
+                    // In the case of a client leaving.
+                    var RemovedClients = OnlinePlayerTickCounter.Where(f => !LocalOnlineCheck.Contains(f.Key)).ToArray();
+                    foreach (var Removed in RemovedClients)
+                        OnlinePlayerTickCounter.Remove(Removed.Key);
                 }
 
 

@@ -76,37 +76,37 @@ namespace Nexus.Sync
                 AllowRequest = false;
                 try
                 {
-                switch (m.MessageType)
-                {
-                    case RolySyncMessage.PromoteLevelChanged:
-                        MySession.Static.SetUserPromoteLevel(m.SteamID, m.PromoteLevel);
-                        Events.RaiseStaticEvent<ulong, MyPromoteLevel>(PromoteLevelSet, m.SteamID, m.PromoteLevel);
-                        break;
-                    case RolySyncMessage.ClientBanned:
-                        var BannedList = (MyConcurrentHashSet<ulong>)BannedClients.GetValue(MyMultiplayer.Static);
-                        // BanClient is only called when the ban state would change, which avoids
-                        // repeat bans and extra broadcasts.
-                        if ((m.Banned == true && BannedList.Contains(m.SteamID) == false) || ( m.Banned == false && BannedList.Contains(m.SteamID) == true)) 
-                        {
-                            MyMultiplayer.Static.BanClient(m.SteamID, m.Banned);
-                        }
-                        break;
-                    case RolySyncMessage.ClientKicked:
-                        MyMultiplayer.Static.KickClient(m.SteamID, m.kicked, m.Add);
-                        break;
-                    case RolySyncMessage.PlayerMuted:
-                        SetPlayerMuted.Invoke(null, new object[] { m.SteamID, m.Muted });
-                        break;
-                    case RolySyncMessage.AdminSettingsChanged:
-                        MySession.Static.RemoteAdminSettings[m.SteamID] = m.NewAdminSettings;
-                        Events.RaiseStaticEvent<AdminSettingsEnum, ulong>(AdminSettingsChangedClient, m.NewAdminSettings, m.SteamID);
-                        break;
-                }
+                    switch (m.MessageType)
+                    {
+                        case RolySyncMessage.PromoteLevelChanged:
+                            MySession.Static.SetUserPromoteLevel(m.SteamID, m.PromoteLevel);
+                            Events.RaiseStaticEvent<ulong, MyPromoteLevel>(PromoteLevelSet, m.SteamID, m.PromoteLevel);
+                            break;
+                        case RolySyncMessage.ClientBanned:
+                            var BannedList = (MyConcurrentHashSet<ulong>)BannedClients.GetValue(MyMultiplayer.Static);
+                            // BanClient is only called when the ban state would change, which avoids
+                            // repeat bans and extra broadcasts.
+                            if ((m.Banned == true && BannedList.Contains(m.SteamID) == false) || ( m.Banned == false && BannedList.Contains(m.SteamID) == true)) 
+                            {
+                                MyMultiplayer.Static.BanClient(m.SteamID, m.Banned);
+                            }
+                            break;
+                        case RolySyncMessage.ClientKicked:
+                            MyMultiplayer.Static.KickClient(m.SteamID, m.kicked, m.Add);
+                            break;
+                        case RolySyncMessage.PlayerMuted:
+                            SetPlayerMuted.Invoke(null, new object[] { m.SteamID, m.Muted });
+                            break;
+                        case RolySyncMessage.AdminSettingsChanged:
+                            MySession.Static.RemoteAdminSettings[m.SteamID] = m.NewAdminSettings;
+                            Events.RaiseStaticEvent<AdminSettingsEnum, ulong>(AdminSettingsChangedClient, m.NewAdminSettings, m.SteamID);
+                            break;
+                    }
                 }
                 finally
                 {
-                // Runs even if a case throws, so local changes keep being broadcast.
-                AllowRequest = true;
+                    // Runs even if a case throws, so local changes keep being broadcast.
+                    AllowRequest = true;
                 }
 
             }, "ModAPI");

@@ -293,27 +293,27 @@ namespace ServerNetwork.Sync
                 IgnoreFactionCreate = true;
                 try
                 {
-                var exsitingTags = MySession.Static.Factions.TryGetFactionById(Faction.FactionId);
-                if (exsitingTags != null)
-                {
-                    Log.Fatal($"Faction {exsitingTags.Tag}:{exsitingTags.FactionId} already exsists! Recieved: {Faction.FactionName}:{Faction.FactionId}. Is this desync?");
-                    // The flag is cleared on the early return as well, or every later local
-                    // faction creation would stay unpublished.
-                    IgnoreFactionCreate = false;
-                    return;
-                }
-                Faction.CreateFactionInternal();
-                // Marks the received id as used so this server's own id generator does not hand
-                // the same id to another entity.
-                MyEntityIdentifier.MarkIdUsed(Faction.FactionId);
-                // Replays the creation to connected clients through the game's
-                // CreateFactionSuccess event, since CreateFactionInternal only updates the
-                // server-side collection.
-                Events.RaiseStaticEvent(FactionSync.FactionCreate, Faction, default, null);
-                // Applies the default relations on this server; the event on the next line sends
-                // the same call to clients.
-                FactionSync.SetDefaultFactionStates.Invoke(null, new object[] { Faction.FactionId });
-                Events.RaiseStaticEvent(FactionSync.SetDefaultFactionStates, Faction.FactionId, default, null);
+                    var exsitingTags = MySession.Static.Factions.TryGetFactionById(Faction.FactionId);
+                    if (exsitingTags != null)
+                    {
+                        Log.Fatal($"Faction {exsitingTags.Tag}:{exsitingTags.FactionId} already exsists! Recieved: {Faction.FactionName}:{Faction.FactionId}. Is this desync?");
+                        // The flag is cleared on the early return as well, or every later local
+                        // faction creation would stay unpublished.
+                        IgnoreFactionCreate = false;
+                        return;
+                    }
+                    Faction.CreateFactionInternal();
+                    // Marks the received id as used so this server's own id generator does not hand
+                    // the same id to another entity.
+                    MyEntityIdentifier.MarkIdUsed(Faction.FactionId);
+                    // Replays the creation to connected clients through the game's
+                    // CreateFactionSuccess event, since CreateFactionInternal only updates the
+                    // server-side collection.
+                    Events.RaiseStaticEvent(FactionSync.FactionCreate, Faction, default, null);
+                    // Applies the default relations on this server; the event on the next line sends
+                    // the same call to clients.
+                    FactionSync.SetDefaultFactionStates.Invoke(null, new object[] { Faction.FactionId });
+                    Events.RaiseStaticEvent(FactionSync.SetDefaultFactionStates, Faction.FactionId, default, null);
                 }
                 finally
                 {

@@ -41,26 +41,24 @@ namespace ServerNetwork.Sync
             IgnoreAll = true;
             try
             {
+                Log.Warn($"Progression Update!");
 
-            Log.Warn($"Progression Update!");
+                switch (m.MessageType)
+                {
+                    case ProgressionSyncMessage.MType.ProgressionSucces:
+                        ResearchUpdated ProgressionSucces = m.ResearchUpdated;
+                        ProgressionSucces.InvokeMethod(UnlockResearch);
+                        break;
+                    case ProgressionSyncMessage.MType.ShareResearch:
+                        ResearchShared ShareResearch = m.ResearchShared;
+                        ShareResearch.InvokeMethod(ShareReseach);
+                        break;
 
-            switch (m.MessageType)
-            {
-                case ProgressionSyncMessage.MType.ProgressionSucces:
-                    ResearchUpdated ProgressionSucces = m.ResearchUpdated;
-                    ProgressionSucces.InvokeMethod(UnlockResearch);
-                    break;
-                case ProgressionSyncMessage.MType.ShareResearch:
-                    ResearchShared ShareResearch = m.ResearchShared;
-                    ShareResearch.InvokeMethod(ShareReseach);
-                    break;
-
-                case ProgressionSyncMessage.MType.ResetResearch:
-                    ResetResearch ResetResearch = m.ResetReseach;
-                    ResetResearch.InvokeMethod(ResetResearchMethod);
-                    break;
-            }
-
+                    case ProgressionSyncMessage.MType.ResetResearch:
+                        ResetResearch ResetResearch = m.ResetReseach;
+                        ResetResearch.InvokeMethod(ResetResearchMethod);
+                        break;
+                }
             }
             finally
             {
