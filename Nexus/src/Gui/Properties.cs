@@ -62,7 +62,7 @@ public static class Properties
 
              // A name already used by another entity is not applied, so its children keep their
              // parent.
-             if (newName != oldName && System.Array.IndexOf(GetEntityNames(), newName) >= 0)
+             if (newName != oldName && ParentManager.FindEntityByName(newName))
              {
                  return;
              }
