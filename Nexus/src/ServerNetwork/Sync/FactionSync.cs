@@ -297,9 +297,6 @@ namespace ServerNetwork.Sync
                     if (exsitingTags != null)
                     {
                         Log.Fatal($"Faction {exsitingTags.Tag}:{exsitingTags.FactionId} already exsists! Recieved: {Faction.FactionName}:{Faction.FactionId}. Is this desync?");
-                        // The flag is cleared on the early return as well, or every later local
-                        // faction creation would stay unpublished.
-                        IgnoreFactionCreate = false;
                         return;
                     }
                     Faction.CreateFactionInternal();
