@@ -130,11 +130,9 @@ Public Class AV_FileProperties
             Dim notes As String = If(row.Cells("Notes").Value?.ToString(), "")
             Dim speaker As String = If(row.Cells("Speaker").Value?.ToString(), "")
             ' The superscript characters become RTF superscript runs before CRLFs are turned into
-            ' \par. Nothing else in the text is escaped.
-            For Each kvp In dic
-                notes = notes.Replace(kvp.Key, kvp.Value)
-                speaker = speaker.Replace(kvp.Key, kvp.Value)
-            Next
+            ' \par. Backslashes, braces and non-ASCII characters are escaped as RTF.
+            notes = EscapeRtfText(notes, dic)
+            speaker = EscapeRtfText(speaker, dic)
             ' A multi-line note continues on a new paragraph, indented by one tab to line up under
             ' the note column.
             notes = notes.Replace(vbCrLf, "\par \tab ")
@@ -142,12 +140,12 @@ Public Class AV_FileProperties
             ' timecodes are excluded it gets no leading tab at all.
             If String.IsNullOrEmpty(speaker) Then
                 If includeTimecode AndAlso row.Cells("Timecode").Value IsNot Nothing Then
-                    rtfContent.AppendFormat("{0} ", row.Cells("Timecode").Value.ToString())
+                    rtfContent.AppendFormat("{0} ", EscapeRtfText(row.Cells("Timecode").Value.ToString(), dic))
                 End If
             Else
                 ' Add timecode with tab if includeTimecode is true
                 If includeTimecode AndAlso row.Cells("Timecode").Value IsNot Nothing Then
-                    rtfContent.AppendFormat("{0}\tab ", row.Cells("Timecode").Value.ToString())
+                    rtfContent.AppendFormat("{0}\tab ", EscapeRtfText(row.Cells("Timecode").Value.ToString(), dic))
                 ElseIf Not includeTimecode Then
                     ' Ensure single tab even if no timecode is included
                     rtfContent.Append("\tab ")
@@ -171,6 +169,24 @@ Public Class AV_FileProperties
         ' Passing True keeps the RTF on the clipboard after the application exits.
         Clipboard.SetDataObject(dataObject, True)
     End Sub
+    Private Shared Function EscapeRtfText(ByVal text As String, ByVal replacements As Dictionary(Of String, String)) As String
+        Dim sb As New StringBuilder()
+        For Each c As Char In text
+            Dim key As String = c.ToString()
+            If replacements.ContainsKey(key) Then
+                sb.Append(replacements(key))
+            ElseIf c = "\"c OrElse c = "{"c OrElse c = "}"c Then
+                sb.Append("\"c).Append(c)
+            ElseIf Convert.ToInt32(c) > 127 Then
+                Dim code As Integer = Convert.ToInt32(c)
+                If code > 32767 Then code -= 65536
+                sb.Append("\u").Append(code.ToString()).Append("?")
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
     'for some reason, old methods of stripping font require \plain command at beginning of every paragraph
     Private Function StripFontFromRtf(ByVal rtfString As String) As String
         ' Font entries are removed first and sizes next. Then the whole font table is replaced
@@ -380,8 +396,17 @@ Public Class AV_FileProperties
             End If
         End If
     End Sub
+    Private logbookContextMenu As ContextMenuStrip = Nothing
+    Private Sub AV_FileProperties_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        If logbookContextMenu IsNot Nothing Then
+            logbookContextMenu.Dispose()
+            logbookContextMenu = Nothing
+        End If
+    End Sub
     Private Sub ShowContextMenu(location As Point)
+        If logbookContextMenu IsNot Nothing Then logbookContextMenu.Dispose()
         Dim contextMenu As New ContextMenuStrip()
+        logbookContextMenu = contextMenu
         Dim copyToClipboardItem As New ToolStripMenuItem("Copy to Clipboard")
         AddHandler copyToClipboardItem.Click, AddressOf CopyToClipboardWithoutTimecodes
         contextMenu.Items.Add(copyToClipboardItem)
