@@ -23,8 +23,9 @@ Public Class About
 
     Private Sub btn_ViewChangelog_Click(sender As Object, e As EventArgs) Handles btn_ViewChangelog.Click
         ' Shown modally over this window.
-        Dim changelog As New ChangelogViewer
-        changelog.ShowDialog()
+        Using changelog As New ChangelogViewer
+            changelog.ShowDialog()
+        End Using
     End Sub
 End Class
 End Namespace
