@@ -39,10 +39,12 @@ Namespace Nexus
                 ' The Windows Forms Timer ticks on the UI thread, so the Tick handler can call
                 ' Invalidate directly. Each tick moves the block 5 px every 100 ms.
                 If _Style = ProgressBarStyle.Marquee Then
-                    _marqueeTimer = New Timer()
-                    _marqueeTimer.Interval = 100
-                    AddHandler _marqueeTimer.Tick, AddressOf MarqueeTimer_Tick
-                    _marqueeTimer.Start()
+                    If _marqueeTimer Is Nothing Then
+                        _marqueeTimer = New Timer()
+                        _marqueeTimer.Interval = 100
+                        AddHandler _marqueeTimer.Tick, AddressOf MarqueeTimer_Tick
+                        _marqueeTimer.Start()
+                    End If
                 Else
                     ' Leaving marquee mode stops and disposes the timer and clears the field, so
                     ' no further ticks repaint the control.
@@ -130,6 +132,7 @@ Namespace Nexus
             End Get
             Set(value As Color)
                 _barColor = value
+                Invalidate()
             End Set
         End Property
 
@@ -157,10 +160,10 @@ Namespace Nexus
                 End Using
             Else
                 ' Draw the progress bar
-                Dim progressPercent As Double = CDbl(Value) / CDbl(Maximum)
-                ' The fill width is Width × Value / Maximum, so Value 30, Maximum 100 and Width
-                ' 200 gives 60 px. Maximum must be nonzero: a zero gives an infinite or NaN ratio,
-                ' which CInt cannot convert.
+                Dim progressPercent As Double = (CDbl(Value) - CDbl(Minimum)) / (CDbl(Maximum) - CDbl(Minimum))
+                ' The fill width is Width × (Value − Minimum) / (Maximum − Minimum), so Value 30,
+                ' Minimum 0, Maximum 100 and Width 200 gives 60 px. Maximum must differ from
+                ' Minimum: equal bounds give an infinite or NaN ratio, which CInt cannot convert.
                 Dim progressRectangle As New Rectangle(0, 0, CInt(Width * progressPercent), Height)
                 Using progressBrush As New SolidBrush(_barColor)
                     e.Graphics.FillRectangle(progressBrush, progressRectangle)
@@ -182,9 +185,10 @@ Namespace Nexus
                 Using textBrush = New SolidBrush(ForeColor)
                     ' The subtitle is drawn at 70 % of the control's font size, so 10 pt gives 7
                     ' pt.
-                    Dim subtitleFont As Font = New Font(Font.FontFamily, Font.Size * 0.7!)
-                    Dim subtitleRectangle As New RectangleF(CInt(ClientRectangle.X), CSng(ClientRectangle.Y + ClientRectangle.Height / 2), CInt(ClientRectangle.Width), CSng(ClientRectangle.Height / 2))
-                    e.Graphics.DrawString(Subtitle, subtitleFont, textBrush, subtitleRectangle, format)
+                    Using subtitleFont As Font = New Font(Font.FontFamily, Font.Size * 0.7!)
+                        Dim subtitleRectangle As New RectangleF(CInt(ClientRectangle.X), CSng(ClientRectangle.Y + ClientRectangle.Height / 2), CInt(ClientRectangle.Width), CSng(ClientRectangle.Height / 2))
+                        e.Graphics.DrawString(Subtitle, subtitleFont, textBrush, subtitleRectangle, format)
+                    End Using
                 End Using
             End Using
         End Sub
@@ -342,7 +346,12 @@ Namespace Nexus
 
             Text = "Confirm Deletion"
 
-            Controls.Add(New Label() With {.Text = "Are you sure you want to delete this file?"})
+            Dim promptLabel As New Label() With {.Text = "Are you sure you want to delete this file?"}
+            Controls.Add(promptLabel)
+            PermanentlyDelete.Top = promptLabel.Bottom
+            _confirmButton.Top = PermanentlyDelete.Bottom
+            _cancelButton.Top = PermanentlyDelete.Bottom
+            _cancelButton.Left = _confirmButton.Right
             ' Callers read PermanentlyDelete.Checked after ShowDialog returns OK.
             Controls.Add(PermanentlyDelete)
             Controls.Add(_confirmButton)
@@ -389,7 +398,7 @@ Namespace Nexus
 
         Public Property SecondaryColumn As Integer
             Get
-                Return secondaryCol
+                Return secondaryCol.GetValueOrDefault()
             End Get
             Set(ByVal value As Integer)
                 secondaryCol = value
