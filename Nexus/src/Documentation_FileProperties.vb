@@ -4,7 +4,7 @@ Namespace Nexus
 ''' </summary>
 Public Class Documentation_FileProperties
     Private retval As NFile
-    Private CustomFields As List(Of CustomField) = Nothing
+    Private CustomFields As New List(Of CustomField)
 
     Public ReadOnly Property UpdatedProperties() As NFile
         Get
