@@ -184,26 +184,27 @@ Partial Public Class Form1
     ''' &lt;b&gt;a&lt;/b&gt;&lt;b&gt;b&lt;/b&gt;.
     ''' </summary>
     Private Function ConvertToHtml(ByVal inputRtf As String) As String
-        Dim rtb As New RichTextBox()
-        Dim html As New StringBuilder()
+        Using rtb As New RichTextBox()
+            Dim html As New StringBuilder()
 
-        rtb.Rtf = inputRtf
+            rtb.Rtf = inputRtf
 
-        For i As Integer = 0 To rtb.TextLength - 1
-            rtb.Select(i, 1)
+            For i As Integer = 0 To rtb.TextLength - 1
+                rtb.Select(i, 1)
 
-            If rtb.SelectionFont.Bold Then html.Append("<b>")
-            If rtb.SelectionFont.Italic Then html.Append("<i>")
-            If rtb.SelectionFont.Underline Then html.Append("<u>")
+                If rtb.SelectionFont.Bold Then html.Append("<b>")
+                If rtb.SelectionFont.Italic Then html.Append("<i>")
+                If rtb.SelectionFont.Underline Then html.Append("<u>")
 
-            html.Append(rtb.SelectedText)
+                html.Append(rtb.SelectedText)
 
-            If rtb.SelectionFont.Underline Then html.Append("</u>")
-            If rtb.SelectionFont.Italic Then html.Append("</i>")
-            If rtb.SelectionFont.Bold Then html.Append("</b>")
-        Next
+                If rtb.SelectionFont.Underline Then html.Append("</u>")
+                If rtb.SelectionFont.Italic Then html.Append("</i>")
+                If rtb.SelectionFont.Bold Then html.Append("</b>")
+            Next
 
-        Return html.ToString()
+            Return html.ToString()
+        End Using
     End Function
 
     ' ============================================================================
@@ -226,7 +227,10 @@ Partial Public Class Form1
     End Function
 
     Public Sub SetListViewScrollPosition(listView As ListView, pos As Integer)
-        NativeMethods.SendMessage(listView.Handle, 28UI, IntPtr.Zero, New IntPtr(pos))
+        Dim delta As Integer = pos - GetListViewScrollPosition(listView)
+        If delta <> 0 AndAlso listView.Items.Count > 0 Then
+            NativeMethods.SendMessage(listView.Handle, &H1014UI, IntPtr.Zero, New IntPtr(delta * listView.Items(0).Bounds.Height))
+        End If
     End Sub
 End Class
 End Namespace
