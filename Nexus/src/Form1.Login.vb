@@ -113,7 +113,7 @@ Partial Public Class Form1
                             Else
                                 ' The new password comes from the dialog. The id, name and email
                                 ' come from the token's claims.
-                                Dim userdata As New UserCreation With {.userId = Convert.ToInt32(payloadData("userId")), .DisplayName = Convert.ToString(payloadData("DisplayName")), .email = Convert.ToString(payloadData("email")), .password = frmChangePass.NewPassword}
+                                Dim userdata As New UserCreation With {.userId = Convert.ToInt32(payloadData("userId")), .username = loginData.username, .DisplayName = Convert.ToString(payloadData("DisplayName")), .email = Convert.ToString(payloadData("email")), .password = frmChangePass.NewPassword}
                                 ' A failed update is reported but does not stop the sign-in.
                                 ' Execution continues to the claim handling below.
                                 Try
@@ -235,6 +235,8 @@ Partial Public Class Form1
                 Status_Main.Items.Remove(LoggingInBar)
                 TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Me.Cursor = Cursors.Default
+            Finally
+                httpClient.Dispose()
             End Try
             ' Shared cleanup for every path through the Login branch that does not exit early.
             btn_LogInOut.Enabled = True

@@ -55,6 +55,7 @@ Public Class SessionTests
             LogIn(client, "newhire", "Welcome#2026")
             Pump(Function() Messages.Count = 2)
             Assert.Equal("Success!: Your password was changed successfully.", Messages.Last)
+            Assert.Contains("User newhire updated successfully!", client.Status_Main.Items.Cast(Of ToolStripItem).Select(Function(i) i.Text))
             client.btn_LogInOut.PerformClick()
             Pump(Function() client.btn_LogInOut.Text = "Login")
             LogIn(client, "newhire", "Changed#2027")
