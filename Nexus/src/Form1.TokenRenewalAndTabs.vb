@@ -41,6 +41,8 @@ Namespace Nexus
                 End If
             Catch ex As Exception
                 Return newToken
+            Finally
+                client.Dispose()
             End Try
         End Function
 
@@ -74,7 +76,11 @@ Namespace Nexus
             If response.StatusCode = System.Net.HttpStatusCode.Forbidden Then
                 Dim content As String = Await response.Content.ReadAsStringAsync()
                 Dim data As JToken
-                data = JObject.Parse(content)("code")
+                Try
+                    data = JObject.Parse(content)("code")
+                Catch ex As JsonReaderException
+                    data = Nothing
+                End Try
 
                 If data IsNot Nothing Then
                     Dim failureCode As String = data.ToString()
