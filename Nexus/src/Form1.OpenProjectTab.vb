@@ -91,7 +91,7 @@ Partial Public Class Form1
                                     ' rather than Lv_List, so CreateLayout must leave newTlp.Tag
                                     ' as a TagData whose lv_list holds every key that Lv_List
                                     ' holds. Otherwise the DirectCast or the key lookup throws,
-                                    ' and the outer Catch quietly drops the whole tab.
+                                    ' and the outer Catch drops the whole tab.
                                     Dim sectionLv As ListView = DirectCast(newTlp.Tag, TagData).lv_list(sn)
                                     Create_LVI(cleFile, sectionLv, x_users)
                                 End If
@@ -418,9 +418,10 @@ Partial Public Class Form1
 
             End If
         Catch ex As Exception
+            TimedMessage(Status_Main, "Unable to open project: " + ex.Message, 5000)
         Finally
-            ' Any exception above is swallowed, but the id is always released here so the project
-            ' can be opened again.
+            ' Any exception above is reported in the status bar, and the id is always released
+            ' here so the project can be opened again.
             OpeningTabs.Remove(pid)
         End Try
     End Sub
