@@ -225,82 +225,85 @@ Partial Public Class Form1
             End If
         End If
 
-        Dim form As New HearingPropertiesBox(userList, LayoutList)
-        If form.ShowDialog() = DialogResult.OK Then
-            Dim NewProjectDetails = form.ProjectDetails
+        Using form As New HearingPropertiesBox(userList, LayoutList)
+            If form.ShowDialog() = DialogResult.OK Then
+                Dim NewProjectDetails = form.ProjectDetails
 
-            ' Show confirmation dialog
-            Dim message As String = "Are you sure you want to create a new project?"
-            Dim title As String = "Confirm Submission"
-            Dim buttons As MessageBoxButtons = MessageBoxButtons.YesNo
-            Dim result As DialogResult = MessageBox.Show(message, title, buttons)
+                ' Show confirmation dialog
+                Dim message As String = "Are you sure you want to create a new project?"
+                Dim title As String = "Confirm Submission"
+                Dim buttons As MessageBoxButtons = MessageBoxButtons.YesNo
+                Dim result As DialogResult = MessageBox.Show(message, title, buttons)
 
-            ' Answering No discards the entered details without sending anything.
-            If result = DialogResult.Yes Then
-                ' A new project starts with empty lists and a fixed default category order for
-                ' participants.
-                Dim EmptyMetadata As New ProjectMetadata With {
-                    .SpellingList = New List(Of Spellings),
-                    .HearingInfo = New HearingInformation,
-                    .Participants = New List(Of Participant),
-                    .Glossary = New List(Of GlossaryEntry),
-                    .ParticipantLayout = New ParticipantLayout With {
-                        .CategoryOrder = New List(Of String) From {"Panel", "Staff", "Counsel", "Witnesses", "Other"}
+                ' Answering No discards the entered details without sending anything.
+                If result = DialogResult.Yes Then
+                    ' A new project starts with empty lists and a fixed default category order for
+                    ' participants.
+                    Dim EmptyMetadata As New ProjectMetadata With {
+                        .SpellingList = New List(Of Spellings),
+                        .HearingInfo = New HearingInformation,
+                        .Participants = New List(Of Participant),
+                        .Glossary = New List(Of GlossaryEntry),
+                        .ParticipantLayout = New ParticipantLayout With {
+                            .CategoryOrder = New List(Of String) From {"Panel", "Staff", "Counsel", "Witnesses", "Other"}
+                        }
                     }
-                }
 
-                Dim NewProjectRequest As New ProjectCreation With {
-                    .projectName = NewProjectDetails.projectName,
-                    .Description = NewProjectDetails.Description,
-                    .Client = NewProjectDetails.Client,
-                    .DueDate = NewProjectDetails.DueDate,
-                    .Status = NewProjectDetails.Status,
-                    .language = NewProjectDetails.language,
-                    .Duration = NewProjectDetails.Duration,
-                    .Layout = NewProjectDetails.Layout,
-                    .Users = NewProjectDetails.Users,
-                    .metadata = JsonConvert.DeserializeObject(Of ProjectMetadata)(JsonConvert.SerializeObject(EmptyMetadata)),
-                    .visibility = "Active"
-                }
+                    Dim NewProjectRequest As New ProjectCreation With {
+                        .projectName = NewProjectDetails.projectName,
+                        .Description = NewProjectDetails.Description,
+                        .Client = NewProjectDetails.Client,
+                        .DueDate = NewProjectDetails.DueDate,
+                        .Status = NewProjectDetails.Status,
+                        .language = NewProjectDetails.language,
+                        .Duration = NewProjectDetails.Duration,
+                        .Layout = NewProjectDetails.Layout,
+                        .Users = NewProjectDetails.Users,
+                        .metadata = JsonConvert.DeserializeObject(Of ProjectMetadata)(JsonConvert.SerializeObject(EmptyMetadata)),
+                        .visibility = "Active"
+                    }
 
-                Try
-                    ' Create HttpClient and set authorization header
-                    Dim token As String = SavedToken
-                    Dim client As New HttpClient()
-                    client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
+                    Try
+                        ' Create HttpClient and set authorization header
+                        Dim token As String = SavedToken
+                        Using client As New HttpClient()
+                            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
 
-                    ' Create HttpContent for the POST request
-                    Dim jsonString As String = JsonConvert.SerializeObject(NewProjectRequest, New JsonSerializerSettings With
-                                                {.NullValueHandling = NullValueHandling.Include})
-                    Dim httpContent As New StringContent(jsonString, Encoding.UTF8, "application/json")
+                            ' Create HttpContent for the POST request
+                            Dim jsonString As String = JsonConvert.SerializeObject(NewProjectRequest, New JsonSerializerSettings With
+                                                        {.NullValueHandling = NullValueHandling.Include})
+                            Dim httpContent As New StringContent(jsonString, Encoding.UTF8, "application/json")
 
-                    ' Send the POST request
-                    Dim response As HttpResponseMessage = Await client.PostAsync($"{SiteURL}{ApiPath}/projects", httpContent)
+                            ' Send the POST request
+                            Using response As HttpResponseMessage = Await client.PostAsync($"{SiteURL}{ApiPath}/projects", httpContent)
 
-                    ' Check the response
-                    If response.IsSuccessStatusCode Then
-                        ' Handle successful response
-                        TimedMessage(Status_Main, "Project created successfully!", 10000)
+                                ' Check the response
+                                If response.IsSuccessStatusCode Then
+                                    ' Handle successful response
+                                    TimedMessage(Status_Main, "Project created successfully!", 10000)
 
 
-                        ' Only tabs whose TagData has projectId 0 are repopulated after a project
-                        ' is created.
-                        For Each tab As ClosableTabPage In Tabs_Container.TabPages
-                            If DirectCast(tab.Tag, TagData).projectId = 0 Then
-                                tab = Await FetchAndPopulateProjects(tab)
-                            End If
-                        Next
+                                    ' Only tabs whose TagData has projectId 0 are repopulated after a project
+                                    ' is created.
+                                    For Each tab As ClosableTabPage In Tabs_Container.TabPages
+                                        If DirectCast(tab.Tag, TagData).projectId = 0 Then
+                                            tab = Await FetchAndPopulateProjects(tab)
+                                        End If
+                                    Next
 
-                    Else
-                        ' Handle error response
-                        TimedMessage(Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
-                    End If
-                Catch ex As Exception
-                    ' Handle any exceptions that occurred during the request
-                    TimedMessage(Status_Main, $"Error {ex.Message}", 10000)
-                End Try
+                                Else
+                                    ' Handle error response
+                                    TimedMessage(Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
+                                End If
+                            End Using
+                        End Using
+                    Catch ex As Exception
+                        ' Handle any exceptions that occurred during the request
+                        TimedMessage(Status_Main, $"Error {ex.Message}", 10000)
+                    End Try
+                End If
             End If
-        End If
+        End Using
     End Sub
 
 End Class
