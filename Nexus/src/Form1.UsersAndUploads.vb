@@ -293,21 +293,25 @@ Namespace Nexus
         Private Async Function UploadFile(ByVal fileInfo As FileInfo, ByVal sectionName As String, ByVal projectId As Integer, ByVal reportProgress As Action(Of Long, Long)) As Task(Of Boolean)
             Dim successful = False
             Try
-                Dim fileContent As New MultipartFormDataContent()
+                Using fileContent As New MultipartFormDataContent()
 
-                ' FileMode.Open throws if the file no longer exists, which ends in a False result.
-                Dim fileStreamContent = New ProgressableStreamContent(New System.IO.FileStream(fileInfo.FullName, System.IO.FileMode.Open, System.IO.FileAccess.Read), reportProgress)
+                    ' FileMode.Open throws if the file no longer exists, which ends in a False result.
+                    Using uploadStream As New System.IO.FileStream(fileInfo.FullName, System.IO.FileMode.Open, System.IO.FileAccess.Read)
+                        Dim fileStreamContent = New ProgressableStreamContent(uploadStream, reportProgress)
 
-                fileContent.Add(fileStreamContent, "file", fileInfo.Name)
-                Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
-                ' The section name is placed directly in the request path.
-                Dim response As HttpResponseMessage = Await client.PostAsync($"{SiteURL}{ApiPath}/projects/{projectId}/sections/{sectionName}/files", fileContent)
+                        fileContent.Add(fileStreamContent, "file", fileInfo.Name)
+                        Using client As New HttpClient()
+                            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+                            ' The section name is escaped and placed in the request path.
+                            Dim response As HttpResponseMessage = Await client.PostAsync($"{SiteURL}{ApiPath}/projects/{projectId}/sections/{Uri.EscapeDataString(sectionName)}/files", fileContent)
 
-                ' Check the response status code
-                If response.IsSuccessStatusCode Then
-                    successful = True
-                End If
+                            ' Check the response status code
+                            If response.IsSuccessStatusCode Then
+                                successful = True
+                            End If
+                        End Using
+                    End Using
+                End Using
             Catch ex As Exception
                 'No point in having a message each time a file is skipped
             End Try
