@@ -265,12 +265,14 @@ Partial Public Class Form1
 
         notificationQueue.Enqueue(note)
 
-        If wasEmpty Then
+        If wasEmpty AndAlso Not QTimer.Enabled Then
             ' Show the first notification immediately
             ShowBalloonTip(note.TipIcon, note.TipTitle, note.TipText, note.TipDuration)
             ' The shown note is removed right away, so the queue only ever holds notes still
             ' waiting.
             notificationQueue.Dequeue()
+            QTimer.Interval = note.TipDuration
+            QTimer.Start()
         Else
             ' Start the timer if not already running
             If Not QTimer.Enabled Then QTimer.Start()

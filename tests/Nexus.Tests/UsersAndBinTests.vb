@@ -135,6 +135,9 @@ Public Class UsersAndBinTests
             lv.ContextMenuStrip.Items.Cast(Of ToolStripItem).First(Function(i) i.Text = "Permanently Delete").PerformClick()
             Pump(Function() Not Rows(lv).Contains("gone.txt"))
             Assert.DoesNotContain("gone.txt", Api(client, "GET", "recycleBinContents") & Api(client, "GET", "projects/2/files"))
+            ' The second notification waits until the first balloon has had its time.
+            Assert.Equal("kept.txt was restored.", client.ntf_Main.BalloonTipText)
+            Pump(Function() client.ntf_Main.BalloonTipText = "gone.txt was permanently deleted.")
         End Using
     End Sub
 End Class
