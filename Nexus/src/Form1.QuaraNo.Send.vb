@@ -209,6 +209,9 @@ Partial Public Class Form1
 
         CardiChunkingStrategy = chunkingStrategy
 
+        Dim localFilePath As String = Nothing
+        Dim transcriptionPath As String = Nothing
+
         Try
             ' This check comes after the dialog, so the chosen settings are already stored even
             ' when nf is Nothing.
@@ -282,11 +285,11 @@ Partial Public Class Form1
             End If
 
             ' --- download file ---
-            Dim localFilePath As String = Path.Combine(Path.GetTempPath(), nf.physical_file_name)
+            localFilePath = Path.Combine(Path.GetTempPath(), nf.physical_file_name)
             Await DownloadFile(nf.projectId, nf.fileId, localFilePath)
 
             ' --- audio preprocessing (optional) ---
-            Dim transcriptionPath As String = Nothing
+            transcriptionPath = Nothing
 
             If useAudioPreprocessing Then
                 ReportProgress("prep_audio", "Preparing audio for transcription", "Applying audio enhancements", False, False)
@@ -407,6 +410,15 @@ Partial Public Class Form1
 
         Catch ex As Exception
             TimedMessage(Status_Main, $"QUARANO Error: {ex.Message}", 10000)
+        Finally
+            For Each tempPath As String In {localFilePath, transcriptionPath}
+                If Not String.IsNullOrEmpty(tempPath) Then
+                    Try
+                        File.Delete(tempPath)
+                    Catch
+                    End Try
+                End If
+            Next
         End Try
     End Function
 
