@@ -288,6 +288,8 @@ Partial Public Class Form1
                 ' part types are skipped.
                 For Each o As JToken In jRes("output")
 
+                    If TryCast(o("content"), JArray) Is Nothing Then Continue For
+
                     For Each content As JToken In o("content")
 
                         If content("type") IsNot Nothing AndAlso content("type").ToString() = "output_text" Then
