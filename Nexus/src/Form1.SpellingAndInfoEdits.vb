@@ -37,7 +37,7 @@ Partial Public Class Form1
         Dim Project = tag.project
         Dim ProjectID = tag.projectId
 
-        ' The entry is added before the save and is not removed if the save fails.
+        ' The entry is added before the save and is removed again if the save fails.
         Project.metadata.SpellingList.Add(NewSpelling)
         taggedData = EditTagData(taggedData, "project", Project)
         Dim UpdateMetadataTask = UpdateProject(Project, ProjectID)
@@ -48,6 +48,7 @@ Partial Public Class Form1
             ListView.Tag = taggedData
             RefreshControl(ListView)
         Else
+            Project.metadata.SpellingList.Remove(NewSpelling)
             TimedMessage(Status_Main, "Spelling List was not updated.", 10000)
         End If
     End Sub
