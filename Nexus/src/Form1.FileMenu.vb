@@ -7,6 +7,8 @@ Namespace Nexus
 Partial Public Class Form1
     Inherits Form
 
+    Private uploadQueueEmptiedAttached As Boolean
+
     ''' <summary>
     ''' Opens the properties dialog that matches the section's file type. On OK it saves the
     ''' changes, then reloads the whole project file list and rebuilds this section's view.
@@ -136,8 +138,8 @@ Partial Public Class Form1
                     End If
                 End If
 
-            ' Unlike the other branches, this one posts a message when the dialog is not
-            ' confirmed.
+            ' Unlike the other branches, this one posts a message when the save is not
+            ' successful.
             Case = "Generic"
                 ' Create a new instance of the Generic_FileProperties form and pass the file
                 Dim FileProperties As New Generic_FileProperties(file, Nothing)
@@ -170,10 +172,10 @@ Partial Public Class Form1
                             End If
                         Next
                         tag.ListView.ResumeLayout()
+                    Else
+                        ' Show an error message
+                        TimedMessage(Status_Main, "File properties update failed.", 10000)
                     End If
-                Else
-                    ' Show an error message
-                    TimedMessage(Status_Main, "File properties update failed.", 10000)
                 End If
 
             ' For an unrecognised subclass, no dialog opens and nothing changes.
@@ -191,16 +193,18 @@ Partial Public Class Form1
         Dim userList As New List(Of User)
         Try
             ' Fetch the user list from the server using its API path
-            Dim httpClient As New HttpClient()
-            ' Each request carries SavedToken as a Bearer credential.
-            httpClient.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
-            ' No separator is inserted between the parts, so the slashes must come from SiteURL
-            ' and ApiPath themselves.
-            Dim response As HttpResponseMessage = Await httpClient.GetAsync($"{SiteURL}{ApiPath}/users")
-            If response.IsSuccessStatusCode Then
-                Dim content As String = Await response.Content.ReadAsStringAsync()
-                userList = JsonConvert.DeserializeObject(Of List(Of User))(content)
-            End If
+            Using httpClient As New HttpClient()
+                ' Each request carries SavedToken as a Bearer credential.
+                httpClient.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
+                ' No separator is inserted between the parts, so the slashes must come from SiteURL
+                ' and ApiPath themselves.
+                Using response As HttpResponseMessage = Await httpClient.GetAsync($"{SiteURL}{ApiPath}/users")
+                    If response.IsSuccessStatusCode Then
+                        Dim content As String = Await response.Content.ReadAsStringAsync()
+                        userList = JsonConvert.DeserializeObject(Of List(Of User))(content)
+                    End If
+                End Using
+            End Using
         Catch ex As Exception
 
         End Try
@@ -277,10 +281,13 @@ Partial Public Class Form1
             Next
 
             ' Event handler for when the queue is emptied
-            AddHandler uploadQueue.QueueEmptied, Sub(sender2, e2)
-                                                     ' Process completed
+            If Not uploadQueueEmptiedAttached Then
+                uploadQueueEmptiedAttached = True
+                AddHandler uploadQueue.QueueEmptied, Sub(sender2, e2)
+                                                         ' Process completed
 
-                                                 End Sub
+                                                     End Sub
+            End If
         End If
 
     End Sub
