@@ -17,69 +17,71 @@ Partial Public Class Form1
 
     ' Update the NFile
     Private Async Function UpdateFileProperties(file As NFile, projectId As Integer, fileId As String) As Task(Of Boolean)
-        Dim client As New HttpClient()
-        ' This is longer than the HttpClient default of 100 seconds, which the other calls in this
-        ' region keep.
-        client.Timeout = TimeSpan.FromSeconds(300) ' Set the timeout to 300 seconds for upload
+        Using client As New HttpClient()
+            ' This is longer than the HttpClient default of 100 seconds, which the other calls in this
+            ' region keep.
+            client.Timeout = TimeSpan.FromSeconds(300) ' Set the timeout to 300 seconds for upload
 
-        ' Create a content object for sending the file
-        Dim body As StringContent
+            ' Create a content object for sending the file
+            Dim body As StringContent
 
-        Dim fileToSend As SendFile = file.CastAsSendFile
+            Dim fileToSend As SendFile = file.CastAsSendFile
 
-        ' Set the headers
-        client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+            ' Set the headers
+            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
 
-        ' Serialize the file object to JSON
-        Dim json As String
-        ' The Catch rethrows, so a serialization error reaches the caller instead of becoming a
-        ' False result.
-        Try
-            json = JsonConvert.SerializeObject(fileToSend)
-        Catch ex As Exception
-            Throw
-        End Try
+            ' Serialize the file object to JSON
+            Dim json As String
+            ' The Catch rethrows, so a serialization error reaches the caller instead of becoming a
+            ' False result.
+            Try
+                json = JsonConvert.SerializeObject(fileToSend)
+            Catch ex As Exception
+                Throw
+            End Try
 
-        ' Create the content object for sending JSON data
-        body = New StringContent(json, Encoding.UTF8, "application/json")
+            ' Create the content object for sending JSON data
+            body = New StringContent(json, Encoding.UTF8, "application/json")
 
-        ' Send the request and handle the response
-        Try
-            ' Any non-success status or exception gives False, and unlike the delete and restore
-            ' calls, no status message is shown.
-            Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files/{fileId}/update", body)
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                Dim replyContent As String = Await response.Content.ReadAsStringAsync
+            ' Send the request and handle the response
+            Try
+                ' Any non-success status or exception gives False, and unlike the delete and restore
+                ' calls, no status message is shown.
+                Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files/{fileId}/update", body)
+                If response.IsSuccessStatusCode Then
+                    Return True
+                Else
+                    Dim replyContent As String = Await response.Content.ReadAsStringAsync
+                    Return False
+                End If
+            Catch ex As Exception
                 Return False
-            End If
-        Catch ex As Exception
-            Return False
-        End Try
+            End Try
+        End Using
     End Function
 
     ' Delete the file
     Private Async Function DeleteFile(projectId As Integer, fileId As String) As Task(Of Boolean)
-        Dim client As New HttpClient()
+        Using client As New HttpClient()
 
-        ' Set the headers
-        client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+            ' Set the headers
+            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
 
-        ' Make the HTTP request
-        Try
-            Dim response As HttpResponseMessage = Await client.DeleteAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files/{fileId}")
-            ' Check the response status code
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                TimedMessage(Status_Main, $"Failed to delete file with status code: {response.StatusCode}", 10000)
+            ' Make the HTTP request
+            Try
+                Dim response As HttpResponseMessage = Await client.DeleteAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files/{fileId}")
+                ' Check the response status code
+                If response.IsSuccessStatusCode Then
+                    Return True
+                Else
+                    TimedMessage(Status_Main, $"Failed to delete file with status code: {response.StatusCode}", 10000)
+                    Return False
+                End If
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Return False
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Return False
-        End Try
+            End Try
+        End Using
     End Function
 
     ' Restore the file
@@ -87,58 +89,60 @@ Partial Public Class Form1
         ' Each return path below puts the cursor back, so any new exit must do the same.
         Dim original As Cursor = Me.Cursor
         Me.Cursor = Cursors.WaitCursor
-        Dim client As New HttpClient()
+        Using client As New HttpClient()
 
-        ' Set the headers
-        client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+            ' Set the headers
+            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
 
-        ' Make the HTTP request
-        Try
-            ' The restore request sends no body. The file id in the path is the only input.
-            Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/restoreFile/{fileId}", Nothing)
-            ' Check the response status code
-            If response.IsSuccessStatusCode Then
-                Me.Cursor = original
-                Return True
-            Else
-                TimedMessage(Status_Main, $"Failed to restore file with status code: {response.StatusCode}", 10000)
+            ' Make the HTTP request
+            Try
+                ' The restore request sends no body. The file id in the path is the only input.
+                Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/restoreFile/{fileId}", Nothing)
+                ' Check the response status code
+                If response.IsSuccessStatusCode Then
+                    Me.Cursor = original
+                    Return True
+                Else
+                    TimedMessage(Status_Main, $"Failed to restore file with status code: {response.StatusCode}", 10000)
+                    Me.Cursor = original
+                    Return False
+                End If
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Me.Cursor = original
                 Return False
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Me.Cursor = original
-            Return False
-        End Try
+            End Try
+        End Using
     End Function
 
     ' Permanently delete the file
     Private Async Function PermanentlyDeleteFile(fileId As String) As Task(Of Boolean)
         Dim original As Cursor = Me.Cursor
         Me.Cursor = Cursors.WaitCursor
-        Dim client As New HttpClient()
+        Using client As New HttpClient()
 
-        ' Set the headers
-        client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+            ' Set the headers
+            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
 
-        ' Make the HTTP request
-        Try
-            ' This targets the recycle bin, while DeleteFile uses the project files path.
-            Dim response As HttpResponseMessage = Await client.DeleteAsync($"{SiteURL}{ApiPath}/recycleBin/{fileId}/permanent")
-            ' Check the response status code
-            If response.IsSuccessStatusCode Then
-                Me.Cursor = original
-                Return True
-            Else
-                TimedMessage(Status_Main, $"Failed to permanently delete file with status code: {response.StatusCode}", 10000)
+            ' Make the HTTP request
+            Try
+                ' This targets the recycle bin, while DeleteFile uses the project files path.
+                Dim response As HttpResponseMessage = Await client.DeleteAsync($"{SiteURL}{ApiPath}/recycleBin/{fileId}/permanent")
+                ' Check the response status code
+                If response.IsSuccessStatusCode Then
+                    Me.Cursor = original
+                    Return True
+                Else
+                    TimedMessage(Status_Main, $"Failed to permanently delete file with status code: {response.StatusCode}", 10000)
+                    Me.Cursor = original
+                    Return False
+                End If
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Me.Cursor = original
                 Return False
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Me.Cursor = original
-            Return False
-        End Try
+            End Try
+        End Using
     End Function
 
     ' Download the file, with support to multiple files at the same time
@@ -160,8 +164,8 @@ Partial Public Class Form1
             ' ResponseHeadersRead returns once the headers arrive, so the body is streamed in
             ' chunks instead of buffered whole, which is what lets the bar advance during the
             ' download.
-            Using response = Await client.GetAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files/{fileId}", HttpCompletionOption.ResponseHeadersRead)
-                Try
+            Try
+                Using response = Await client.GetAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files/{fileId}", HttpCompletionOption.ResponseHeadersRead)
                     ' A non-success status throws here, so it takes the same Catch path as network
                     ' and file errors: the message is shown, the bar is removed and False is
                     ' returned.
@@ -199,7 +203,7 @@ Partial Public Class Form1
                                 totalBytesRead += _bytesRead
 
                                 ' Calculate the percentage of data downloaded
-                                Dim percent = CDbl(totalBytesRead * 100) / fileSize
+                                Dim percent = If(fileSize > 0, CDbl(totalBytesRead * 100) / fileSize, 0)
 
                                 ' Invoke the update from the main thread
                                 If Me.Status_Main.InvokeRequired Then
@@ -232,12 +236,12 @@ Partial Public Class Form1
                     End Using
                     Status_Main.Items.Remove(status)
                     Return True
-                Catch ex As Exception
-                    TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-                    Status_Main.Items.Remove(status)
-                    Return False
-                End Try
-            End Using
+                End Using
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
+                Status_Main.Items.Remove(status)
+                Return False
+            End Try
         End Using
     End Function
 
