@@ -185,6 +185,7 @@ Partial Public Class Form1
                                         If project.metadata IsNot Nothing AndAlso project.metadata.HearingInfo IsNot Nothing Then
 
                                             'Clear the current object
+                                            DisposeChildControls(CType(subctrl, Panel))
                                             CType(subctrl, Panel).Controls.Clear()
 
                                             Dim _hearingInfo As HearingInformation = project.metadata.HearingInfo
@@ -377,6 +378,7 @@ Partial Public Class Form1
                                             CType(subctrl, Panel).AutoScroll = True
 
                                             ' Clear existing controls
+                                            DisposeChildControls(CType(subctrl, Panel))
                                             CType(subctrl, Panel).Controls.Clear()
 
                                             Dim participants As List(Of Participant) = project.metadata.Participants
@@ -414,10 +416,10 @@ Partial Public Class Form1
                                                 Dim groupedData As Dictionary(Of String, List(Of Participant)) =
                                                 participants.GroupBy(Function(p) p.Category).ToDictionary(Function(g) g.Key, Function(g) g.ToList)
 
-                                                ' This set ignores case while groupedData lookups do
-                                                ' not, so a category name already rendered blocks
-                                                ' any later group whose name differs only in case.
-                                                Dim renderedCategories As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                                                ' This set matches names exactly, as groupedData
+                                                ' lookups do, so groups whose names differ only in
+                                                ' case are each rendered.
+                                                Dim renderedCategories As New HashSet(Of String)()
 
                                                 ' First, render preferred order
                                                 For Each category As String In categoryOrder
@@ -457,6 +459,7 @@ Partial Public Class Form1
                                         End If
 
                                         'Clear the current object
+                                        DisposeChildControls(CType(subctrl, Panel))
                                         CType(subctrl, Panel).Controls.Clear()
 
                                         ' GenericInfo must hold RTF markup. RichTextBox rejects
@@ -520,6 +523,14 @@ Partial Public Class Form1
                     If _lv.Items.Count > 0 Then _lv.EnsureVisible(_lv.Items.Count - 1)
                 End Try
             End If
+        Next
+    End Sub
+
+    Private Sub DisposeChildControls(host As Panel)
+        For Each _old As Control In host.Controls.Cast(Of Control)().ToList()
+            Dim _font As Font = _old.Font
+            _old.Dispose()
+            If _font IsNot host.Font Then _font.Dispose()
         Next
     End Sub
 End Class
