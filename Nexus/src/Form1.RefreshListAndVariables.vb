@@ -112,88 +112,98 @@ Partial Public Class Form1
     ''' Every failure shows a status message and returns an empty dictionary, never Nothing.
     ''' </summary>
     Private Async Function FetchAllVars() As Task(Of Dictionary(Of String, GlobalVariable))
-        Dim client As New HttpClient()
-        client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
+        Using client As New HttpClient()
+            client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
 
-        Try
-            Dim response As HttpResponseMessage = Await client.GetAsync($"{SiteURL}{ApiPath}/vars")
-            If response.IsSuccessStatusCode Then
-                Dim content As String = Await response.Content.ReadAsStringAsync()
+            Try
+                Using response As HttpResponseMessage = Await client.GetAsync($"{SiteURL}{ApiPath}/vars")
+                    If response.IsSuccessStatusCode Then
+                        Dim content As String = Await response.Content.ReadAsStringAsync()
 
-                Dim globalVariables As IEnumerable(Of GlobalVariable) = JsonConvert.DeserializeObject(Of List(Of GlobalVariable))(content)
+                        Dim globalVariables As IEnumerable(Of GlobalVariable) = JsonConvert.DeserializeObject(Of List(Of GlobalVariable))(content)
 
-                Dim dict As Dictionary(Of String, GlobalVariable)
-                dict = New Dictionary(Of String, GlobalVariable)
-                For Each globalVariable In globalVariables
-                    Dim newVar As New GlobalVariable()
-                    newVar.KeyName = globalVariable.KeyName
-                    newVar.Description = globalVariable.Description
-                    ' The JSON text is replaced by its parsed form, so callers get a parsed value
-                    ' rather than the raw string.
-                    newVar.ValueJson = JsonConvert.DeserializeObject(globalVariable.ValueJson)
-                    ' A duplicate or null KeyName throws here, and the Catch then returns an empty
-                    ' dictionary.
-                    dict.Add(newVar.KeyName, newVar)
-                Next
-                Return dict
-            Else
-                TimedMessage(Status_Main, $"Failed to fetch global variables with status code: {response.StatusCode}", 10000)
+                        Dim dict As Dictionary(Of String, GlobalVariable)
+                        dict = New Dictionary(Of String, GlobalVariable)
+                        For Each globalVariable In globalVariables
+                            Dim newVar As New GlobalVariable()
+                            newVar.KeyName = globalVariable.KeyName
+                            newVar.Description = globalVariable.Description
+                            ' The JSON text is replaced by its parsed form, so callers get a parsed value
+                            ' rather than the raw string.
+                            If TypeOf globalVariable.ValueJson Is String Then
+                                newVar.ValueJson = JsonConvert.DeserializeObject(globalVariable.ValueJson)
+                            Else
+                                newVar.ValueJson = globalVariable.ValueJson
+                            End If
+                            ' A duplicate or null KeyName throws here, and the Catch then returns an empty
+                            ' dictionary.
+                            dict.Add(newVar.KeyName, newVar)
+                        Next
+                        Return dict
+                    Else
+                        TimedMessage(Status_Main, $"Failed to fetch global variables with status code: {response.StatusCode}", 10000)
+                        Return New Dictionary(Of String, GlobalVariable)
+                    End If
+                End Using
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Return New Dictionary(Of String, GlobalVariable)
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Return New Dictionary(Of String, GlobalVariable)
-        End Try
+            End Try
+        End Using
     End Function
 
     ''' <summary>
     ''' Returns False instead of throwing, both for non-success status codes and for exceptions.
     ''' </summary>
     Private Async Function CreateVar(newVar As GlobalVariable) As Task(Of Boolean)
-        Dim client As New HttpClient()
-        client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
+        Using client As New HttpClient()
+            client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
 
-        Dim jsonContent As String = JsonConvert.SerializeObject(newVar)
+            Dim jsonContent As String = JsonConvert.SerializeObject(newVar)
 
-        Try
-            Dim content As New StringContent(jsonContent, System.Text.Encoding.UTF8, "application/json")
-            Dim response As HttpResponseMessage = Await client.PostAsync($"{SiteURL}{ApiPath}/vars", content)
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                TimedMessage(Status_Main, $"Failed to create global variable with status code: {response.StatusCode}", 10000)
+            Try
+                Dim content As New StringContent(jsonContent, System.Text.Encoding.UTF8, "application/json")
+                Using response As HttpResponseMessage = Await client.PostAsync($"{SiteURL}{ApiPath}/vars", content)
+                    If response.IsSuccessStatusCode Then
+                        Return True
+                    Else
+                        TimedMessage(Status_Main, $"Failed to create global variable with status code: {response.StatusCode}", 10000)
+                        Return False
+                    End If
+                End Using
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Return False
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Return False
-        End Try
+            End Try
+        End Using
     End Function
 
     Private Async Function UpdateVar(keyName As String, updatedVar As GlobalVariable) As Task(Of Boolean)
-        Dim client As New HttpClient()
-        client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
+        Using client As New HttpClient()
+            client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
 
-        Dim settings As New JsonSerializerSettings()
-        ' Auto writes a $type entry wherever a value's runtime type differs from its declared
-        ' type, such as a parsed ValueJson. CreateVar uses default settings and writes no such
-        ' entries.
-        settings.TypeNameHandling = TypeNameHandling.Auto
-        Dim jsonContent As String = JsonConvert.SerializeObject(updatedVar, settings)
+            Dim settings As New JsonSerializerSettings()
+            ' Auto writes a $type entry wherever a value's runtime type differs from its declared
+            ' type, such as a parsed ValueJson. CreateVar uses default settings and writes no such
+            ' entries.
+            settings.TypeNameHandling = TypeNameHandling.Auto
+            Dim jsonContent As String = JsonConvert.SerializeObject(updatedVar, settings)
 
-        Try
-            Dim content As New StringContent(jsonContent, System.Text.Encoding.UTF8, "application/json")
-            Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/vars/{keyName}", content)
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                TimedMessage(Status_Main, $"Failed to update global variable with status code: {response.StatusCode}", 10000)
+            Try
+                Dim content As New StringContent(jsonContent, System.Text.Encoding.UTF8, "application/json")
+                Using response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/vars/{keyName}", content)
+                    If response.IsSuccessStatusCode Then
+                        Return True
+                    Else
+                        TimedMessage(Status_Main, $"Failed to update global variable with status code: {response.StatusCode}", 10000)
+                        Return False
+                    End If
+                End Using
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Return False
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Return False
-        End Try
+            End Try
+        End Using
     End Function
 #End Region
 End Class
