@@ -58,31 +58,33 @@ Partial Public Class Form1
     ''' Same as FetchVar, but it authenticates with AppToken instead of the user's SavedToken.
     ''' </summary>
     Friend Async Function FetchVarA(keyName As String, varType As Type) As Task(Of GlobalVariable)
-        Dim httpClient As New HttpClient()
-        httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", AppToken)
-        Try
-            Dim response As HttpResponseMessage = Await httpClient.GetAsync($"{SiteURL}{ApiPath}/vars/{keyName}")
-            If response.IsSuccessStatusCode Then
-                Dim str As String = Await response.Content.ReadAsStringAsync()
-                Dim serializerSettings As New JsonSerializerSettings With {
-                .TypeNameHandling = TypeNameHandling.None
-            }
-                serializerSettings.Converters.Add(New RectangleConverter())
-                Dim globalVar As GlobalVariable = JsonConvert.DeserializeObject(Of GlobalVariable)(str, serializerSettings)
-                If TypeOf globalVar.ValueJson Is String Then
-                    globalVar.ValueJson = JsonConvert.DeserializeObject(CStr(globalVar.ValueJson), varType, serializerSettings)
-                ElseIf TypeOf globalVar.ValueJson Is JToken Then
-                    globalVar.ValueJson = DirectCast(globalVar.ValueJson, JToken).ToObject(varType, JsonSerializer.Create(serializerSettings))
-                End If
-                Return globalVar
-            Else
-                TimedMessage(Status_Main, $"Failed to fetch global variable with status code: {response.StatusCode}", 10000)
+        Using httpClient As New HttpClient()
+            httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", AppToken)
+            Try
+                Using response As HttpResponseMessage = Await httpClient.GetAsync($"{SiteURL}{ApiPath}/vars/{keyName}")
+                    If response.IsSuccessStatusCode Then
+                        Dim str As String = Await response.Content.ReadAsStringAsync()
+                        Dim serializerSettings As New JsonSerializerSettings With {
+                        .TypeNameHandling = TypeNameHandling.None
+                    }
+                        serializerSettings.Converters.Add(New RectangleConverter())
+                        Dim globalVar As GlobalVariable = JsonConvert.DeserializeObject(Of GlobalVariable)(str, serializerSettings)
+                        If TypeOf globalVar.ValueJson Is String Then
+                            globalVar.ValueJson = JsonConvert.DeserializeObject(CStr(globalVar.ValueJson), varType, serializerSettings)
+                        ElseIf TypeOf globalVar.ValueJson Is JToken Then
+                            globalVar.ValueJson = DirectCast(globalVar.ValueJson, JToken).ToObject(varType, JsonSerializer.Create(serializerSettings))
+                        End If
+                        Return globalVar
+                    Else
+                        TimedMessage(Status_Main, $"Failed to fetch global variable with status code: {response.StatusCode}", 10000)
+                        Return Nothing
+                    End If
+                End Using
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Return Nothing
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Return Nothing
-        End Try
+            End Try
+        End Using
     End Function
 
 #End Region
@@ -103,6 +105,7 @@ Partial Public Class Form1
     Private Async Sub tmr_CheckForUpdates_Tick(sender As Object, e As EventArgs) Handles tmr_CheckForUpdates.Tick
         ' The timer can fire more often than checks are wanted; this gate sets the real interval.
         If DateTime.Now <= NextCheckForUpdates Then Return
+        NextCheckForUpdates = DateTime.Now.AddMinutes(30)
         Await FetchUpdates()
         If UpdateList Is Nothing OrElse UpdateList.Count = 0 Then
             UpdateIsAvailable = False
