@@ -17,92 +17,94 @@ Partial Public Class Form1
             ' Values that are missing or empty keep whatever the fields already hold. Any
             ' exception ends loading at that point, leaving the settings read so far applied and
             ' the rest unchanged.
-            Dim myKey = Registry.CurrentUser.OpenSubKey("Software\PelraFen\Nexus\Settings")
-            If myKey IsNot Nothing Then
-                'load custom settings here
-                Dim tryRefresh As Integer = CInt(myKey.GetValue("RefreshInterval"))
-                ' CInt of a missing value gives 0, so only a positive stored interval replaces the
-                ' current one.
-                If tryRefresh > 0 Then
-                    RefreshInterval = CInt(tryRefresh)
-                End If
+            Using myKey = Registry.CurrentUser.OpenSubKey("Software\PelraFen\Nexus\Settings")
+                If myKey IsNot Nothing Then
+                    'load custom settings here
+                    Dim tryRefresh As Integer = CInt(myKey.GetValue("RefreshInterval"))
+                    ' CInt of a missing value gives 0, so only a positive stored interval replaces the
+                    ' current one.
+                    If tryRefresh > 0 Then
+                        RefreshInterval = CInt(tryRefresh)
+                    End If
 
-                Dim tryServerTimeout As Integer = CInt(myKey.GetValue("ServerTimeout"))
-                If tryServerTimeout > 0 Then
-                    ServerTimeout = CInt(tryServerTimeout)
-                End If
+                    Dim tryServerTimeout As Integer = CInt(myKey.GetValue("ServerTimeout"))
+                    If tryServerTimeout > 0 Then
+                        ServerTimeout = CInt(tryServerTimeout)
+                    End If
 
-                Dim MyListViewFontName As String = myKey.GetValue("DefaultFont")
-                If MyListViewFontName <> "" Then
-                    ' Only the family name is stored, and the size is always 12 points.
-                    Dim newlistviewfidilefont As Font = New Font(MyListViewFontName, 12)
-                    DefaultListViewFont = newlistviewfidilefont
-                End If
+                    Dim MyListViewFontName As String = myKey.GetValue("DefaultFont")
+                    If MyListViewFontName <> "" Then
+                        ' Only the family name is stored, and the size is always 12 points.
+                        Dim newlistviewfidilefont As Font = New Font(MyListViewFontName, 12)
+                        DefaultListViewFont = newlistviewfidilefont
+                    End If
 
-                Dim mySaveLocation As String = myKey.GetValue("DefaultSaveLocation")
-                If mySaveLocation <> "" Then
-                    DefaultSaveLocation = mySaveLocation
-                    ' The last-used save folder is reset to the default here; ApplyMySettings does
-                    ' not do this.
-                    LastsaveLocation = DefaultSaveLocation
-                End If
+                    Dim mySaveLocation As String = myKey.GetValue("DefaultSaveLocation")
+                    If mySaveLocation <> "" Then
+                        DefaultSaveLocation = mySaveLocation
+                        ' The last-used save folder is reset to the default here; ApplyMySettings does
+                        ' not do this.
+                        LastsaveLocation = DefaultSaveLocation
+                    End If
 
-                Dim myDCA As String = myKey.GetValue("DoubleClickAction")
-                If myDCA <> "" Then
-                    DoubleClickAction = myDCA
-                End If
+                    Dim myDCA As String = myKey.GetValue("DoubleClickAction")
+                    If myDCA <> "" Then
+                        DoubleClickAction = myDCA
+                    End If
 
-                Dim myJLDisplay As String = myKey.GetValue("JobListDateFormat")
-                If myJLDisplay <> "" Then
-                    Select Case myJLDisplay
-                        Case "Short"
-                            JobListDateFormat = DateDisplayFormats.Short
-                        Case "Standard"
-                            JobListDateFormat = DateDisplayFormats.Standard
-                        Case "Long"
-                            JobListDateFormat = DateDisplayFormats.Long
-                        ' Unrecognised text falls back to Friendly, the same as an empty value.
-                        Case Else
-                            JobListDateFormat = DateDisplayFormats.Friendly
-                    End Select
-                Else
-                    JobListDateFormat = DateDisplayFormats.Friendly
-                End If
+                    Dim myJLDisplay As String = myKey.GetValue("JobListDateFormat")
+                    If myJLDisplay <> "" Then
+                        Select Case myJLDisplay
+                            Case "Short"
+                                JobListDateFormat = DateDisplayFormats.Short
+                            Case "Standard"
+                                JobListDateFormat = DateDisplayFormats.Standard
+                            Case "Long"
+                                JobListDateFormat = DateDisplayFormats.Long
+                            ' Unrecognised text falls back to Friendly, the same as an empty value.
+                            Case Else
+                                JobListDateFormat = DateDisplayFormats.Friendly
+                        End Select
+                    Else
+                        JobListDateFormat = DateDisplayFormats.Friendly
+                    End If
 
-                Dim myJLStyle As String = myKey.GetValue("JobListStyle")
-                ' An empty value resets the style to Classic, but an unrecognised non-empty value
-                ' leaves the current style unchanged.
-                If myJLStyle <> "" Then
-                    If myJLStyle = "Classic" Then
+                    Dim myJLStyle As String = myKey.GetValue("JobListStyle")
+                    ' An empty value resets the style to Classic, but an unrecognised non-empty value
+                    ' leaves the current style unchanged.
+                    If myJLStyle <> "" Then
+                        If myJLStyle = "Classic" Then
+                            JobListStyle = JobListStyles.Classic
+                        ElseIf myJLStyle = "Compact" Then
+                            JobListStyle = JobListStyles.Compact
+                        End If
+                    Else
                         JobListStyle = JobListStyles.Classic
-                    ElseIf myJLStyle = "Compact" Then
-                        JobListStyle = JobListStyles.Compact
                     End If
-                Else
-                    JobListStyle = JobListStyles.Classic
-                End If
 
-                Dim myJLSortBy As String = myKey.GetValue("JobListSortBy")
-                ' Same rule as the style: empty gives Client, and unknown text keeps the current
-                ' value.
-                If myJLSortBy <> "" Then
-                    If myJLSortBy = "Client" Then
+                    Dim myJLSortBy As String = myKey.GetValue("JobListSortBy")
+                    ' Same rule as the style: empty gives Client, and unknown text keeps the current
+                    ' value.
+                    If myJLSortBy <> "" Then
+                        If myJLSortBy = "Client" Then
+                            JobListSortBy = CompactView.GroupByCriteria.Client
+                        ElseIf myJLSortBy = "DueDate" Then
+                            JobListSortBy = CompactView.GroupByCriteria.DueDate
+                        End If
+                    Else
                         JobListSortBy = CompactView.GroupByCriteria.Client
-                    ElseIf myJLSortBy = "DueDate" Then
-                        JobListSortBy = CompactView.GroupByCriteria.DueDate
                     End If
+
+                    Dim myUseProjSubs As Integer = CInt(myKey.GetValue("UseProjectSubfolders"))
+                    ' A missing value reads as 0 and so false. Any non-zero number is true.
+                    UseProjectSubfolders = CBool(myUseProjSubs)
                 Else
-                    JobListSortBy = CompactView.GroupByCriteria.Client
+                    'create the settings folder
+                    Dim NewKey = Registry.CurrentUser.CreateSubKey("Software\PelraFen\Nexus\Settings")
+                    NewKey?.Close()
+
                 End If
-
-                Dim myUseProjSubs As Integer = CInt(myKey.GetValue("UseProjectSubfolders"))
-                ' A missing value reads as 0 and so false. Any non-zero number is true.
-                UseProjectSubfolders = CBool(myUseProjSubs)
-            Else
-                'create the settings folder
-                Dim NewKey = Registry.CurrentUser.CreateSubKey("Software\PelraFen\Nexus\Settings")
-
-            End If
+            End Using
         Catch ex As Exception
 
         End Try
@@ -110,82 +112,84 @@ Partial Public Class Form1
     End Sub
     Private Sub ApplyMySettings()
         Try
-            Dim myKey = Registry.CurrentUser.OpenSubKey("Software\PelraFen\Nexus\Settings")
-            If myKey IsNot Nothing Then
-                'load custom settings here
-                Dim tryRefresh As Integer = CInt(myKey.GetValue("RefreshInterval"))
-                If tryRefresh > 0 Then
-                    RefreshInterval = CInt(tryRefresh)
-                End If
+            Using myKey = Registry.CurrentUser.OpenSubKey("Software\PelraFen\Nexus\Settings")
+                If myKey IsNot Nothing Then
+                    'load custom settings here
+                    Dim tryRefresh As Integer = CInt(myKey.GetValue("RefreshInterval"))
+                    If tryRefresh > 0 Then
+                        RefreshInterval = CInt(tryRefresh)
+                    End If
 
-                Dim tryServerTimeout As Integer = CInt(myKey.GetValue("ServerTimeout"))
-                If tryServerTimeout > 0 Then
-                    ServerTimeout = CInt(tryServerTimeout)
-                End If
+                    Dim tryServerTimeout As Integer = CInt(myKey.GetValue("ServerTimeout"))
+                    If tryServerTimeout > 0 Then
+                        ServerTimeout = CInt(tryServerTimeout)
+                    End If
 
-                Dim MyListViewFontName As String = myKey.GetValue("DefaultFont")
-                If MyListViewFontName <> "" Then
-                    Dim newlistviewfidilefont As Font = New Font(MyListViewFontName, 12)
-                    DefaultListViewFont = newlistviewfidilefont
-                End If
+                    Dim MyListViewFontName As String = myKey.GetValue("DefaultFont")
+                    If MyListViewFontName <> "" Then
+                        Dim newlistviewfidilefont As Font = New Font(MyListViewFontName, 12)
+                        DefaultListViewFont = newlistviewfidilefont
+                    End If
 
-                Dim mySaveLocation As String = myKey.GetValue("DefaultSaveLocation")
-                If mySaveLocation <> "" Then
-                    DefaultSaveLocation = mySaveLocation
-                End If
+                    Dim mySaveLocation As String = myKey.GetValue("DefaultSaveLocation")
+                    If mySaveLocation <> "" Then
+                        DefaultSaveLocation = mySaveLocation
+                    End If
 
-                Dim myDCA As String = myKey.GetValue("DoubleClickAction")
-                If myDCA <> "" Then
-                    DoubleClickAction = myDCA
-                End If
+                    Dim myDCA As String = myKey.GetValue("DoubleClickAction")
+                    If myDCA <> "" Then
+                        DoubleClickAction = myDCA
+                    End If
 
-                Dim myJLDisplay As String = myKey.GetValue("JobListDateFormat")
-                If myJLDisplay <> "" Then
-                    Select Case myJLDisplay
-                        Case "Short"
-                            JobListDateFormat = DateDisplayFormats.Short
-                        Case "Standard"
-                            JobListDateFormat = DateDisplayFormats.Standard
-                        Case "Long"
-                            JobListDateFormat = DateDisplayFormats.Long
-                        Case Else
-                            JobListDateFormat = DateDisplayFormats.Friendly
-                    End Select
-                Else
-                    JobListDateFormat = DateDisplayFormats.Friendly
-                End If
+                    Dim myJLDisplay As String = myKey.GetValue("JobListDateFormat")
+                    If myJLDisplay <> "" Then
+                        Select Case myJLDisplay
+                            Case "Short"
+                                JobListDateFormat = DateDisplayFormats.Short
+                            Case "Standard"
+                                JobListDateFormat = DateDisplayFormats.Standard
+                            Case "Long"
+                                JobListDateFormat = DateDisplayFormats.Long
+                            Case Else
+                                JobListDateFormat = DateDisplayFormats.Friendly
+                        End Select
+                    Else
+                        JobListDateFormat = DateDisplayFormats.Friendly
+                    End If
 
-                Dim myJLStyle As String = myKey.GetValue("JobListStyle")
-                If myJLStyle <> "" Then
-                    If myJLStyle = "Classic" Then
+                    Dim myJLStyle As String = myKey.GetValue("JobListStyle")
+                    If myJLStyle <> "" Then
+                        If myJLStyle = "Classic" Then
+                            JobListStyle = JobListStyles.Classic
+                        ElseIf myJLStyle = "Compact" Then
+                            JobListStyle = JobListStyles.Compact
+                        End If
+                    Else
                         JobListStyle = JobListStyles.Classic
-                    ElseIf myJLStyle = "Compact" Then
-                        JobListStyle = JobListStyles.Compact
                     End If
-                Else
-                    JobListStyle = JobListStyles.Classic
-                End If
 
-                Dim myJLSortBy As String = myKey.GetValue("JobListSortBy")
-                If myJLSortBy <> "" Then
-                    If myJLSortBy = "Client" Then
+                    Dim myJLSortBy As String = myKey.GetValue("JobListSortBy")
+                    If myJLSortBy <> "" Then
+                        If myJLSortBy = "Client" Then
+                            JobListSortBy = CompactView.GroupByCriteria.Client
+                        ElseIf myJLSortBy = "DueDate" Then
+                            JobListSortBy = CompactView.GroupByCriteria.DueDate
+                        End If
+                    Else
                         JobListSortBy = CompactView.GroupByCriteria.Client
-                    ElseIf myJLSortBy = "DueDate" Then
-                        JobListSortBy = CompactView.GroupByCriteria.DueDate
                     End If
+
+                    Dim myUseProjSubs As Integer = CInt(myKey.GetValue("UseProjectSubfolders"))
+                    ' Integer-to-Boolean conversion: 0 is False and any other value is True.
+                    UseProjectSubfolders = myUseProjSubs
+
                 Else
-                    JobListSortBy = CompactView.GroupByCriteria.Client
+                    'create the settings folder
+                    Dim NewKey = Registry.CurrentUser.CreateSubKey("Software\PelraFen\Nexus\Settings")
+                    NewKey?.Close()
+
                 End If
-
-                Dim myUseProjSubs As Integer = CInt(myKey.GetValue("UseProjectSubfolders"))
-                ' Integer-to-Boolean conversion: 0 is False and any other value is True.
-                UseProjectSubfolders = myUseProjSubs
-
-            Else
-                'create the settings folder
-                Dim NewKey = Registry.CurrentUser.CreateSubKey("Software\PelraFen\Nexus\Settings")
-
-            End If
+            End Using
         Catch ex As Exception
 
         End Try
