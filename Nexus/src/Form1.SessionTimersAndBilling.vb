@@ -60,7 +60,7 @@ Partial Public Class Form1
                 Dim span As TimeSpan = expire - DateTimeOffset.Now
                 ' Schedule the next renewal one minute before expiry. For example, a token
                 ' expiring in 15 minutes gives 900000 - 60000 = 840000 ms.
-                RenewSessionTimer.Interval = Math.Round(span.TotalMilliseconds - 60000)
+                RenewSessionTimer.Interval = Math.Max(1.0, Math.Round(span.TotalMilliseconds - 60000))
                 RenewSessionTimer.Start()
                 TimedMessage(Status_Main, $"Session renewed until: {expire}", 5000)
             End If
@@ -84,7 +84,7 @@ Partial Public Class Form1
             If payload.ContainsKey("exp") Then
                 Dim expire As DateTimeOffset = DateTimeOffset.FromUnixTimeSeconds(Convert.ToInt64(payload("exp"))).ToLocalTime
                 Dim expiration As TimeSpan = expire - DateTimeOffset.Now
-                AppRenewSessionTimer.Interval = Math.Round(expiration.TotalMilliseconds - 60000)
+                AppRenewSessionTimer.Interval = Math.Max(1.0, Math.Round(expiration.TotalMilliseconds - 60000))
                 AppRenewSessionTimer.Start()
             End If
         Else
