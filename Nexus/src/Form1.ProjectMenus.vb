@@ -152,6 +152,9 @@ Namespace Nexus
                         ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, $"Error {ex.Message}", 10000)
                     End Try
                 End If
+
+                editprops.Dispose()
+
             End Sub
         End Class
 

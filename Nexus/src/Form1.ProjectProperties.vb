@@ -64,30 +64,32 @@ Partial Public Class Form1
             Try
                 Dim token As String = SavedToken
 
-                Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
+                Using client As New HttpClient()
+                    client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
 
-                ' Null properties are written as explicit nulls, so the PUT carries every field of
-                ' ProjectCreation.
-                Dim settings As New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Include}
-                Dim json As String = JsonConvert.SerializeObject(creation, settings)
-                Dim content As New StringContent(json, Encoding.UTF8, "application/json")
+                    ' Null properties are written as explicit nulls, so the PUT carries every field of
+                    ' ProjectCreation.
+                    Dim settings As New JsonSerializerSettings With {.NullValueHandling = NullValueHandling.Include}
+                    Dim json As String = JsonConvert.SerializeObject(creation, settings)
+                    Dim content As New StringContent(json, Encoding.UTF8, "application/json")
 
-                Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{updatedId}", content)
+                    Using response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{updatedId}", content)
 
-                If response.IsSuccessStatusCode Then
-                    TimedMessage(Status_Main, "Project saved successfully!", 10000)
+                        If response.IsSuccessStatusCode Then
+                            TimedMessage(Status_Main, "Project saved successfully!", 10000)
 
-                    For Each projectTab As ClosableTabPage In Tabs_Container.TabPages
-                        ' Every tab's Tag must be a TagData. Only tabs tagged with projectId 0 are
-                        ' reloaded.
-                        If CType(projectTab.Tag, TagData).projectId = 0 Then
-                            projectTab = Await FetchAndPopulateProjects(projectTab)
+                            For Each projectTab As ClosableTabPage In Tabs_Container.TabPages
+                                ' Every tab's Tag must be a TagData. Only tabs tagged with projectId 0 are
+                                ' reloaded.
+                                If CType(projectTab.Tag, TagData).projectId = 0 Then
+                                    projectTab = Await FetchAndPopulateProjects(projectTab)
+                                End If
+                            Next
+                        Else
+                            TimedMessage(Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
                         End If
-                    Next
-                Else
-                    TimedMessage(Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
-                End If
+                    End Using
+                End Using
 
             Catch ex As Exception
                 ' Failures while building, sending or reloading tabs all end here and are shown in
@@ -96,6 +98,8 @@ Partial Public Class Form1
             End Try
 
         End If
+
+        propertiesBox.Dispose()
 
     End Sub
 
