@@ -260,6 +260,7 @@ Partial Public Class Form1
                     End Select
                     ' Stored as 1 or 0 rather than as a Boolean.
                     regkey.SetValue("UseProjectSubfolders", If(SettingsUseProjectSubfolderCheckbox.Checked, 1, 0), RegistryValueKind.DWord)
+                    regkey.Close()
                 End If
             Catch ex As Exception
             End Try
@@ -352,8 +353,8 @@ Partial Public Class Form1
         End Sub
 
         Friend Sub RecycleBinItemsListview_SelectedIndexChanged(sender As Object, e As EventArgs)
-            ' Enabled only when exactly one row is selected. Two or more rows disable it.
-            RestoreSelectedFilesButton.Enabled = RecycleBinItemsListview.SelectedItems.Count = 1
+            ' Enabled when at least one row is selected.
+            RestoreSelectedFilesButton.Enabled = RecycleBinItemsListview.SelectedItems.Count > 0
         End Sub
     End Class
 
