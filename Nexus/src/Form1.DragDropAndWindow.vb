@@ -63,6 +63,7 @@ Partial Public Class Form1
         Dim pleaseUploadThese As New List(Of FileInfo)
 
         For Each file In files
+            If Directory.Exists(file) Then Continue For
             Dim fileInfo As New FileInfo(file)
 
             ' The limit is 500 * 1024 * 1024 = 524,288,000 bytes, which fits in Integer. A file of
@@ -113,8 +114,12 @@ Partial Public Class Form1
                                 End Function)
         Next
 
-        AddHandler uploadQueue.QueueEmptied, Sub()
-                                             End Sub
+        Static queueEmptiedHooked As Boolean
+        If Not queueEmptiedHooked Then
+            AddHandler uploadQueue.QueueEmptied, Sub()
+                                                 End Sub
+            queueEmptiedHooked = True
+        End If
 
     End Sub
 
@@ -122,7 +127,7 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' One wheel notch is usually Delta 120, so with 3 lines it scrolls 120 * 3 / 5 = 72 pixels.
-    ''' The result is clamped at the top.
+    ''' The result is clamped at the top and the bottom.
     ''' </summary>
     Private Sub groupBox_MouseWheel(sender As Object, e As MouseEventArgs)
         ' Check if the sender is a GroupBox
@@ -133,7 +138,7 @@ Partial Public Class Form1
             ' Calculate the new vertical scroll position
             Dim numberOfLines As Integer = SystemInformation.MouseWheelScrollLines
             Dim newVerticalScrollPos As Integer =
-            Math.Max(0, parentPanel.VerticalScroll.Value - CInt(e.Delta * numberOfLines / 5))
+            Math.Min(parentPanel.VerticalScroll.Maximum, Math.Max(0, parentPanel.VerticalScroll.Value - CInt(e.Delta * numberOfLines / 5)))
             ' Adjust the scroll position
             parentPanel.VerticalScroll.Value = newVerticalScrollPos
 
@@ -199,13 +204,13 @@ Partial Public Class Form1
             friendly = Math.Abs(delta.Days) & " days ago"
         ElseIf delta.TotalDays < -30 And delta.TotalDays >= -59 Then
             friendly = "a month ago"
-        ElseIf delta.TotalDays < -60 And delta.TotalDays >= -365 Then
+        ElseIf delta.TotalDays < -59 And delta.TotalDays >= -365 Then
             ' Months round to nearest with ties to even. 90 days ago gives "3 months ago", while
             ' 75 days gives CInt(-2.5) = -2, so "2 months ago".
             friendly = Math.Abs(CInt(delta.Days / 30)) & " months ago"
-        ElseIf delta.TotalDays < -366 And delta.TotalDays >= -730 Then
+        ElseIf delta.TotalDays < -365 And delta.TotalDays >= -730 Then
             friendly = "a year ago"
-        ElseIf delta.TotalDays < -731 Then
+        ElseIf delta.TotalDays < -730 Then
             ' 800 days ago gives 800 / 365 = 2.19, so "2 years ago".
             friendly = Math.Abs(CInt(delta.Days / 365)) & " years ago"
         ElseIf delta.TotalDays = 0 Then
@@ -457,6 +462,8 @@ Partial Public Class Form1
                     Dim modifiedByName = userList.FirstOrDefault(Function(user) user.UserID = nf.modified_by)
                     If modifiedByName IsNot Nothing Then
                         listViewItem.SubItems.Add(modifiedByName.DisplayName)
+                    Else
+                        listViewItem.SubItems.Add("N/A")
                     End If
                 Else
                     ' The file-name column is filled by the item text, so it gets no subitem.

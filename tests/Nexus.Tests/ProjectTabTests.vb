@@ -192,6 +192,9 @@ Public Class ProjectTabTests
             Assert.Contains("up-drop.txt", Names(lv))
             Assert.DoesNotContain("too-big.bin", Names(lv))
             Assert.Contains("File too-big.bin exceeds the maximum allowed size of 500MB.", Status(client))
+            ' A dropped folder is passed over.
+            Raise(lv, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, {dir}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+            Assert.DoesNotContain(Path.GetFileName(dir), Names(lv))
         End Using
         File.Delete(big)
         Using client = SignIn("user", "User#2026")
