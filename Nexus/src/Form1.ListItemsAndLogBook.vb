@@ -125,6 +125,8 @@ Partial Public Class Form1
                             Dim sUser = userList.FirstOrDefault(Function(p) p.userId = nf.modified_by)
                             If sUser IsNot Nothing Then
                                 .SubItems.Add(sUser.DisplayName)
+                            Else
+                                .SubItems.Add("N/A")
                             End If
                         ElseIf col.Name.ToLower = "filename" Or col.Name.ToLower = "file name" Then
                             'do nothing. header is link column-always position 0
@@ -238,6 +240,9 @@ Partial Public Class Form1
                     Dim speakerId As String = If(log.SpeakerIdText, "")
                     Dim timeIn As String = If(log.TimeInText, "")
 
+                    logText = logText.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+                    speakerId = speakerId.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+
                     ' Replace superscript characters
                     For Each kvp In superscriptReplacements
                         ' Only the log text and speaker id get superscript control words. Time
@@ -312,6 +317,9 @@ Partial Public Class Form1
                 Dim speakerId As String = If(log.SpeakerIdText, "")
                 Dim timeIn As String = If(log.TimeInText, "")
 
+                logText = logText.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+                speakerId = speakerId.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+
                 ' Replace superscript characters
                 For Each kvp In superscriptReplacements
                     logText = logText.Replace(kvp.Key, kvp.Value)
@@ -371,9 +379,9 @@ Partial Public Class Form1
                     End If
                 Else
                     If includeTimecode Then
-                        ' With a time code the speaker is followed directly by the text. For
-                        ' example, "00:01", "Q." and "Hi" give "00:01" + tab + "Q.Hi".
-                        sb.AppendFormat("{0}" & vbTab & "{1}", timeIn, speakerId)
+                        ' With a time code the speaker is followed by two spaces and the text. For
+                        ' example, "00:01", "Q." and "Hi" give "00:01" + tab + "Q.  Hi".
+                        sb.AppendFormat("{0}" & vbTab & "{1}  ", timeIn, speakerId)
                     Else
                         sb.AppendFormat(vbTab & "{0}  ", speakerId)
                     End If
@@ -431,10 +439,14 @@ Partial Public Class Form1
         lv.Refresh()
 
         Dim tooltipBuilder As New StringBuilder()
-        ' Index 0 is the item text, so columns are read from 1. The limit is evaluated once, so
-        ' subitems added inside the loop do not extend it. lv.Columns must hold at least as many
-        ' columns as the item has subitems.
-        For i As Integer = 1 To lvi.SubItems.Count - 1
+        ' Index 0 is the item text, so columns are read from 1. The old subitems are removed
+        ' first and one value is added per column up to the old count. lv.Columns must hold at
+        ' least as many columns as the item had subitems.
+        Dim lastSubItem As Integer = lvi.SubItems.Count - 1
+        For j As Integer = lastSubItem To 1 Step -1
+            lvi.SubItems.RemoveAt(j)
+        Next
+        For i As Integer = 1 To lastSubItem
             Dim col As ColumnHeader = lv.Columns(i)
             If col.Name = "AssignedTo" And nf.MetadataDictionary.ContainsKey("assignedTo") Then
                 Dim userNames As New List(Of String)
@@ -488,6 +500,8 @@ Partial Public Class Form1
                     Dim sUser = userList.FirstOrDefault(Function(p) p.userId = nf.modified_by)
                     If sUser IsNot Nothing Then
                         lvi.SubItems.Add(sUser.DisplayName)
+                    Else
+                        lvi.SubItems.Add("N/A")
                     End If
                 Else
                     lvi.SubItems.Add("N/A")
