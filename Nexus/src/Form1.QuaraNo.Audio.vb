@@ -55,8 +55,8 @@ Partial Public Class Form1
                     ' The folder is remembered before the write, so a failed write still sets the
                     ' start folder for the next save.
                     LastsaveLocation = Path.GetDirectoryName(sfd.FileName)
-                    ' Encoding.UTF8 writes a byte-order mark before the "{\rtf" header.
-                    File.WriteAllText(sfd.FileName, beautifiedRTF, Encoding.UTF8)
+                    ' UTF-8 is written without a byte-order mark so the file begins with the "{\rtf" header.
+                    File.WriteAllText(sfd.FileName, beautifiedRTF, New UTF8Encoding(False))
 
                     MessageBox.Show("The QUARANO transcript was saved locally.",
                                     "Local Save Complete",
@@ -320,6 +320,8 @@ Partial Public Class Form1
                 End Try
                 Throw New TimeoutException("ffmpeg audio preprocessing timed out.")
             End If
+
+            proc.WaitForExit()
 
             If proc.ExitCode <> 0 Then
                 Throw New ApplicationException("ffmpeg audio preprocessing failed:" & Environment.NewLine & stderrBuilder.ToString())
