@@ -34,6 +34,7 @@ Partial Public Class Form1
 
         ' Child controls are found by name. If the panel holds several TreeViews, the last one in
         ' Controls order is used for expand, collapse and copy.
+        If Panel Is Nothing Then Exit Sub
         For Each ctrl As Control In Panel.Controls
             Select Case ctrl.GetType
                 Case GetType(Label)
@@ -101,7 +102,7 @@ Partial Public Class Form1
                                                   Dim treeText As String = GetFormattedTreeText(DescriptionTree.Nodes)
 
                                                   ' Set the formatted tree text to the clipboard
-                                                  Clipboard.SetText(treeText)
+                                                  If Not String.IsNullOrEmpty(treeText) Then Clipboard.SetText(treeText)
                                               End Sub
             contextMenu.Items.Add(CopyToClipboard)
 
@@ -299,8 +300,12 @@ Partial Public Class Form1
                 i += 1
                 uploadQueue.Enqueue(Function() lv_uploadFile(td.projectId, TargetListView, td.SectionName, selectedFile))
             Next
-            AddHandler uploadQueue.QueueEmptied, Sub(sender1, eventArgs)
-                                                 End Sub
+            Static queueEmptiedHooked As Boolean
+            If Not queueEmptiedHooked Then
+                AddHandler uploadQueue.QueueEmptied, Sub(sender1, eventArgs)
+                                                     End Sub
+                queueEmptiedHooked = True
+            End If
         End If
     End Sub
 
@@ -383,6 +388,7 @@ Partial Public Class Form1
         If regKey IsNot Nothing AndAlso regKey.GetValue("Content Type") IsNot Nothing Then
             mimeType = regKey.GetValue("Content Type").ToString()
         End If
+        If regKey IsNot Nothing Then regKey.Close()
 
         Return mimeType
     End Function
