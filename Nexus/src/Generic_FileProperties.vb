@@ -42,6 +42,7 @@ Public Class Generic_FileProperties
         ' Save writes into this same object, so the caller's NFile changes only when Save is
         ' pressed.
         retval = f
+        CustomFields = If(customs, New List(Of Nexus.CustomField))
     End Sub
 
     Private Sub rtb_Notes_KeyDown(sender As Object, e As KeyEventArgs)
