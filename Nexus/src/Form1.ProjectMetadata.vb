@@ -94,6 +94,7 @@ Partial Public Class Form1
         AddHandler mi.Click, Async Sub(menusender, menuEventArgs)
                                  Dim editor As New GlossaryEditor(proj)
                                  If editor.ShowDialog() <> DialogResult.OK Then Exit Sub
+                                 If proj.metadata Is Nothing Then proj.metadata = New ProjectMetadata()
                                  proj.metadata.Glossary = editor.ResultGlossary
                                  If Await UpdateProject(proj, td.projectId) Then RefreshControl(td.tlp) Else TimedMessage(Status_Main, "Glossary was not updated.", 10000)
                              End Sub

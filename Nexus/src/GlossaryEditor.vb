@@ -366,8 +366,10 @@ Public Class GlossaryEditor
             End If
         Next
 
-        'persist back to project metadata
-        _project.metadata.Glossary = _working.ToList()
+        'persist back to project metadata when present; otherwise callers read ResultGlossary
+        If _project IsNot Nothing AndAlso _project.metadata IsNot Nothing Then
+            _project.metadata.Glossary = _working.ToList()
+        End If
 
         'client state complete, not yet saved to disk
         _isDirty = False
@@ -635,9 +637,15 @@ Public Class GlossaryEditor
 
             ' Imported entries are appended after existing ones. They are not checked against
             ' terms already in the list.
-            Dim result = Await ImportGlossaryFromText(dlg.SourceText)
+            Dim result As GlossaryImportResult
+            Try
+                result = Await ImportGlossaryFromText(dlg.SourceText)
+            Catch ex As Exception
+                MessageBox.Show("Import failed: " & ex.Message, "Import", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Return
+            End Try
 
-            'import always succeeds, or throws
+            'import succeeded here; failures were reported above
             For Each entry In result.Entries
                 _working.Add(entry)
             Next
