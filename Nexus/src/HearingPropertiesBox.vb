@@ -53,7 +53,9 @@ Public Class HearingPropertiesBox
             If SelectedLayout IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(SelectedLayout.Thumbnail) Then
                 Dim imageBytes As Byte() = Convert.FromBase64String(SelectedLayout.Thumbnail)
                 Using ms As New MemoryStream(imageBytes)
-                    pb_Layout.Image = Image.FromStream(ms)
+                    Using img As Image = Image.FromStream(ms)
+                        pb_Layout.Image = New Bitmap(img)
+                    End Using
                 End Using
             End If
         End If
@@ -219,9 +221,9 @@ Public Class HearingPropertiesBox
             .Duration = txt_Duration.Text,
             .visibility = visibility
         }
-        ' Layout rule: new hearings and administrators store the selected layout; anyone else
-        ' keeps oldLayout.
-        If IsNewLayout Or Form1.MyRole = Form1.Roles.Admin Then
+        ' Layout rule: new hearings and administrators store the selected layout when one is set;
+        ' otherwise oldLayout is kept.
+        If (IsNewLayout Or Form1.MyRole = Form1.Roles.Admin) AndAlso SelectedLayout IsNot Nothing Then
             ProjectDetails.Layout = SelectedLayout
         Else
             ProjectDetails.Layout = oldLayout
