@@ -647,7 +647,7 @@ Partial Public Class ParticipantEditor
             GroupBy(Function(p) p.Category)
 
         For Each g In grouped
-            sb.AppendLine(g.Key.ToUpperInvariant())
+            sb.AppendLine(If(g.Key, "").ToUpperInvariant())
             For Each p In g
                 Dim line = "• " & p.Name
                 If Not String.IsNullOrWhiteSpace(p.Role) Then
