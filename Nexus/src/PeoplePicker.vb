@@ -38,6 +38,9 @@ Public Class PeoplePicker
             readOnlyLabel.Text = String.Join(", ", _selectedUsers.Select(Function(u) u.DisplayName))
             Controls.Add(readOnlyLabel)
         Else
+            For Each c As Control In Controls.Cast(Of Control)().Where(Function(x) x IsNot _up AndAlso x IsNot _uc).ToList()
+                c.Dispose()
+            Next
             Controls.Clear()
             Controls.Add(_up)
             Controls.Add(_uc)
@@ -114,6 +117,7 @@ Public Class PeoplePicker
         If userDisplayControl IsNot Nothing Then
             _up.Controls.Remove(userDisplayControl)
             _selectedUsers.Remove(userDisplayControl.User)
+            userDisplayControl.Dispose()
         End If
     End Sub
 End Class
