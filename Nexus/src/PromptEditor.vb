@@ -165,8 +165,8 @@ Public Class PromptEditor
     Private Sub txtPrompt_Validated(sender As Object, e As EventArgs)
         If Not _suppressEditorEvents Then
             Dim item = TryCast(lstPrompts.SelectedItem, PromptEditorItem)
-            If item IsNot Nothing AndAlso item.Value <> txtPrompt.Text Then
-                item.Value = txtPrompt.Text
+            If item IsNot Nothing AndAlso item.Value <> txtPrompt.Text.Replace(vbCrLf, vbLf) Then
+                item.Value = txtPrompt.Text.Replace(vbCrLf, vbLf)
                 _isDirty = True
                 UpdateDirtyUi()
             End If
@@ -266,21 +266,23 @@ Public Class PromptEditor
     Private Async Function UpdateVar(keyName As String, updatedVar As GlobalVariable) As Task(Of Boolean)
 
         Try
-            Dim client As New HttpClient
-            client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
-            Dim JsonSettings As New Newtonsoft.Json.JsonSerializerSettings
-            ' Auto adds $type names wherever a runtime type differs from the declared one, so the
-            ' bundle type can travel with ValueJson.
-            JsonSettings.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto
-            Dim SerVar As String = Newtonsoft.Json.JsonConvert.SerializeObject(updatedVar, JsonSettings)
-            Dim content = New StringContent(SerVar, System.Text.Encoding.UTF8, "application/json")
-            Dim response = Await client.PutAsync($"{SiteURL}{ApiPath}/vars/{keyName}", content)
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                MsgBox($"Failed to update global variable with status code: {response.StatusCode}", MsgBoxStyle.Exclamation, "System Prompts")
-                Return False
-            End If
+            Using client As New HttpClient
+                client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
+                Dim JsonSettings As New Newtonsoft.Json.JsonSerializerSettings
+                ' Auto adds $type names wherever a runtime type differs from the declared one, so the
+                ' bundle type can travel with ValueJson.
+                JsonSettings.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.Auto
+                Dim SerVar As String = Newtonsoft.Json.JsonConvert.SerializeObject(updatedVar, JsonSettings)
+                Dim content = New StringContent(SerVar, System.Text.Encoding.UTF8, "application/json")
+                Using response = Await client.PutAsync($"{SiteURL}{ApiPath}/vars/{keyName}", content)
+                    If response.IsSuccessStatusCode Then
+                        Return True
+                    Else
+                        MsgBox($"Failed to update global variable with status code: {response.StatusCode}", MsgBoxStyle.Exclamation, "System Prompts")
+                        Return False
+                    End If
+                End Using
+            End Using
 
         Catch ex As Exception
             MsgBox($"An error occurred: {ex.Message}", MsgBoxStyle.Exclamation, "System Prompts")
@@ -290,27 +292,29 @@ Public Class PromptEditor
 
     Friend Async Function FetchVar(keyName As String, varType As System.Type) As Task(Of GlobalVariable)
         Try
-            Dim client As New HttpClient
-            client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
-            Dim response = Await client.GetAsync($"{SiteURL}{ApiPath}/vars/{keyName}")
-            If response.IsSuccessStatusCode Then
-                Dim GlobVarStr As String = Await response.Content.ReadAsStringAsync
-                Dim JsonSettings As New Newtonsoft.Json.JsonSerializerSettings
-                JsonSettings.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.None
-                Dim Globvar As GlobalVariable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of GlobalVariable)(GlobVarStr, JsonSettings)
-                ' The server may return ValueJson as a JSON string or as an already parsed token.
-                ' Both are converted to varType, and any other shape is returned unchanged.
-                If TypeOf Globvar.ValueJson Is String Then
-                    Globvar.ValueJson = Newtonsoft.Json.JsonConvert.DeserializeObject(CStr(Globvar.ValueJson), varType, JsonSettings)
-                ElseIf TypeOf Globvar.ValueJson Is Newtonsoft.Json.Linq.JToken Then
-                    Globvar.ValueJson = DirectCast(Globvar.ValueJson, Newtonsoft.Json.Linq.JToken).ToObject(varType, Newtonsoft.Json.JsonSerializer.Create(JsonSettings))
-                End If
-                Return Globvar
-            Else
-                ' On a non-success status the user is told here, and the caller receives Nothing.
-                MsgBox($"Failed to fetch global variable with status code: {response.StatusCode}", MsgBoxStyle.Exclamation, "System Prompts")
-                Return Nothing
-            End If
+            Using client As New HttpClient
+                client.DefaultRequestHeaders.Authorization = New System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", SavedToken)
+                Using response = Await client.GetAsync($"{SiteURL}{ApiPath}/vars/{keyName}")
+                    If response.IsSuccessStatusCode Then
+                        Dim GlobVarStr As String = Await response.Content.ReadAsStringAsync
+                        Dim JsonSettings As New Newtonsoft.Json.JsonSerializerSettings
+                        JsonSettings.TypeNameHandling = Newtonsoft.Json.TypeNameHandling.None
+                        Dim Globvar As GlobalVariable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of GlobalVariable)(GlobVarStr, JsonSettings)
+                        ' The server may return ValueJson as a JSON string or as an already parsed token.
+                        ' Both are converted to varType, and any other shape is returned unchanged.
+                        If TypeOf Globvar.ValueJson Is String Then
+                            Globvar.ValueJson = Newtonsoft.Json.JsonConvert.DeserializeObject(CStr(Globvar.ValueJson), varType, JsonSettings)
+                        ElseIf TypeOf Globvar.ValueJson Is Newtonsoft.Json.Linq.JToken Then
+                            Globvar.ValueJson = DirectCast(Globvar.ValueJson, Newtonsoft.Json.Linq.JToken).ToObject(varType, Newtonsoft.Json.JsonSerializer.Create(JsonSettings))
+                        End If
+                        Return Globvar
+                    Else
+                        ' On a non-success status the user is told here, and the caller receives Nothing.
+                        MsgBox($"Failed to fetch global variable with status code: {response.StatusCode}", MsgBoxStyle.Exclamation, "System Prompts")
+                        Return Nothing
+                    End If
+                End Using
+            End Using
         Catch ex As Exception
             MsgBox($"An error occurred: {ex.Message}", MsgBoxStyle.Exclamation, "System Prompts")
             Return Nothing
