@@ -26,6 +26,19 @@ Public Class QuaraNoConfigDialog
         _PrimaryLanguage = Form1.LanguageIdCodes.English
         _LanguageMode = Form1.QuaraNoLanguageMode.UnilingualConfirmed
 
+        ' The designer fills this list with other text, so it is replaced before an index is
+        ' chosen.
+        cmbLanguage.Items.Clear()
+        cmbLanguage.Items.AddRange({
+            "English only",
+            "Mostly English",
+            "Bilingual — English primary",
+            "Bilingual — French primary",
+            "Mostly French",
+            "French only"
+        })
+        cmbLanguage.SelectedIndex = GetLanguageProfileIndex(_PrimaryLanguage, _LanguageMode)
+
         ' Setting SelectedIndex here raises the change handlers, which replace the placeholder
         ' description text.
         InitializeSelections()
@@ -33,7 +46,7 @@ Public Class QuaraNoConfigDialog
 
     ''' <summary>
     ''' Each value is used directly as a cmbLanguage index, so this order must match the item list
-    ''' filled in the second constructor.
+    ''' filled in both constructors.
     ''' </summary>
     Private Enum LanguageProfiles
         EnglishOnly
