@@ -34,6 +34,7 @@ Public Class QuaraNoTranscriptViewer
         InitializeComponent()
         lvAuditNotes.SmallImageList = ilSeverity 'Attach the ImageList once
         rtbTranscript.Text = transcript
+        _OriginalRtf = rtbTranscript.Rtf
         UpdateStats()
     End Sub
     Sub New(AudioFile as NFile)
@@ -123,11 +124,12 @@ Public Class QuaraNoTranscriptViewer
                 Dim existingSeverity As Form1.AuditReasonSeverity =
                     CType(System.Enum.Parse(GetType(Form1.AuditReasonSeverity), existing.SubItems(3).Text), Form1.AuditReasonSeverity)
 
-                ' An upgrade changes only the severity text and colour; the row keeps the first
-                ' entry's token, reason, type, icon and Tag.
+                ' An upgrade changes only the severity text, icon and colour; the row keeps the
+                ' first entry's token, reason, type and Tag.
                 If auditEntry.Severity > existingSeverity Then
                     ' Update the UI row in-place.
                     existing.SubItems(3).Text = auditEntry.Severity.ToString()
+                    existing.ImageIndex = GetSeverityImageIndex(auditEntry.Severity)
 
                     ApplySeverityStyling(existing, auditEntry.Severity)
                 End If
@@ -252,9 +254,11 @@ Public Class QuaraNoTranscriptViewer
 
         ' If no valid match found, wrap to start
         If matchIndex < 0 Then
-            ' Only the first occurrence from the start is tested here; if it is not a whole word,
-            ' nothing is selected.
+            ' Occurrences from the start are tested in turn until one is a whole word.
             matchIndex = IndexOfToken(transcriptText, searchToken, 0)
+            While matchIndex >= 0 AndAlso Not IsValidBoundary(transcriptText, matchIndex, searchToken.Length)
+                matchIndex = IndexOfToken(transcriptText, searchToken, matchIndex + 1)
+            End While
 
             ' Still validate after wrap
             If matchIndex < 0 OrElse Not IsValidBoundary(transcriptText, matchIndex, searchToken.Length) Then
@@ -378,7 +382,8 @@ Public Class QuaraNoTranscriptViewer
                 tokenEnd += 1
             End While
 
-            If tokenEnd < textContent.Length AndAlso textContent(tokenEnd) = "*"c Then
+            If tokenEnd < textContent.Length AndAlso textContent(tokenEnd) = "*"c AndAlso
+               IsValidBoundary(textContent, tokenIndex, targetToken.Length) Then
                 rtbTranscript.Select(tokenEnd, 1)
                 rtbTranscript.SelectedText = String.Empty
 
@@ -536,7 +541,7 @@ Public Class QuaraNoTranscriptViewer
 
         ' The control's current RTF is compared ordinally with the baseline, so a formatting
         ' change counts as an edit as well as a text change.
-        If String.Equals(rtbTranscript.Rtf, _OriginalRtf, StringComparison.Ordinal) Then
+        If _thisFile Is Nothing OrElse String.Equals(rtbTranscript.Rtf, _OriginalRtf, StringComparison.Ordinal) Then
             Return
         End If
 
@@ -588,33 +593,35 @@ Public Class QuaraNoTranscriptViewer
     ''' </summary>
     Private Async Function UpdateFileProperties(file As NFile, projectId As Integer, fileId As String) As Task(Of Boolean)
         Try
-            Dim thisClient As New HttpClient()
-            thisClient.Timeout = TimeSpan.FromSeconds(300) ' Set timeout to 5 minutes (300 seconds)
+            Using thisClient As New HttpClient()
+                thisClient.Timeout = TimeSpan.FromSeconds(300) ' Set timeout to 5 minutes (300 seconds)
 
-            Dim castfile As SendFile = CType(file.CastAsSendFile(), SendFile)
+                Dim castfile As SendFile = CType(file.CastAsSendFile(), SendFile)
 
-            thisClient.DefaultRequestHeaders.Authorization =
-                New AuthenticationHeaderValue("Bearer", Form1.SavedToken)
+                thisClient.DefaultRequestHeaders.Authorization =
+                    New AuthenticationHeaderValue("Bearer", Form1.SavedToken)
 
 
-            Dim jsonContent As String
-            Try
-                jsonContent = JsonConvert.SerializeObject(castfile)
-            Catch ex As Exception
-                Throw
-            End Try
+                Dim jsonContent As String
+                Try
+                    jsonContent = JsonConvert.SerializeObject(castfile)
+                Catch ex As Exception
+                    Throw
+                End Try
 
-            Dim albContent As New StringContent(jsonContent, Encoding.UTF8, "application/json")
+                Dim albContent As New StringContent(jsonContent, Encoding.UTF8, "application/json")
 
-            Dim response As HttpResponseMessage = Await thisClient.PutAsync(
-                $"{Form1.SiteURL}{Form1.ApiPath}/projects/{projectId}/files/{fileId}/update", albContent)
+                Using response As HttpResponseMessage = Await thisClient.PutAsync(
+                        $"{Form1.SiteURL}{Form1.ApiPath}/projects/{projectId}/files/{fileId}/update", albContent)
 
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                Dim responseBody As String = Await response.Content.ReadAsStringAsync()
-                Return False
-            End If
+                    If response.IsSuccessStatusCode Then
+                        Return True
+                    Else
+                        Dim responseBody As String = Await response.Content.ReadAsStringAsync()
+                        Return False
+                    End If
+                End Using
+            End Using
 
         Catch ex As Exception
             Return False
