@@ -53,6 +53,7 @@ Partial Class SpellingBox
         Me.btn_Cancel.TabIndex = 2
         Me.btn_Cancel.Text = "Cancel"
         Me.btn_Cancel.UseVisualStyleBackColor = True
+        Me.btn_Cancel.DialogResult = System.Windows.Forms.DialogResult.Cancel
         '
         'chk_Confirmed
         '
@@ -68,6 +69,7 @@ Partial Class SpellingBox
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(7.0!, 15.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.CancelButton = Me.btn_Cancel
         Me.ClientSize = New System.Drawing.Size(329, 74)
         Me.Controls.Add(Me.chk_Confirmed)
         Me.Controls.Add(Me.btn_Cancel)
