@@ -27,7 +27,12 @@ Public Class TaskQueue
 
         While queue.Count > 0
             Dim currentTask As Func(Of Task) = queue.Dequeue()
-            Await currentTask() ' Execute the next task.
+            Try
+                Await currentTask() ' Execute the next task.
+            Catch ex As Exception
+                ' A failing task must not stop the tasks queued after it.
+                System.Diagnostics.Debug.WriteLine(ex)
+            End Try
         End While
 
         RaiseEvent QueueEmptied(Me, EventArgs.Empty) ' Raise the event when the queue is empty.
