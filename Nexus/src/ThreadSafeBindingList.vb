@@ -73,8 +73,8 @@ Public Class ThreadSafeBindingList(Of T)
             Dim sortedList = Me.OrderBy(keySelector).ToList()
             Me.ClearItems()
 
-            For Each item As T In sortedList
-                MyBase.Add(item)
+            For i As Integer = 0 To sortedList.Count - 1
+                Me.InsertItem(i, sortedList(i))
             Next
         End SyncLock
     End Sub
