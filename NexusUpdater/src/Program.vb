@@ -11,6 +11,7 @@ Module Program
     Private logPath As String = Path.Combine(Path.GetTempPath(), "NexusUpdater.log")
 
     Sub Main(args As String())
+        Directory.CreateDirectory(Path.GetDirectoryName(logPath))
         File.AppendAllText(logPath, $"{DateTime.Now:HH:mm:ss} - Updater started{Environment.NewLine}")
         ' GetResult rethrows any download or file exception unwrapped, ending the process
         ' without a log entry.
@@ -107,6 +108,7 @@ Module Program
 
         ' Launch installer
         Console.WriteLine("Launching installer...")
+        SignalUpdateUIExit()
 
         Dim startInfo As New ProcessStartInfo() With {
             .FileName = installerPath,
