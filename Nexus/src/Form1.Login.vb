@@ -274,64 +274,65 @@ Partial Public Class Form1
         Dim AppPass As String = "APP_ACCOUNT_PASSWORD"  ' Replace with actual password
 
         ' Create HttpClient instance
-        Dim httpClient As New HttpClient()
+        Using httpClient As New HttpClient()
 
-        ' Define login credentials
-        Dim loginData = New With {.username = AppUser, .password = AppPass}
+            ' Define login credentials
+            Dim loginData = New With {.username = AppUser, .password = AppPass}
 
-        ' Serialize login data to JSON
-        Dim content As New StringContent(JsonConvert.SerializeObject(loginData), Encoding.UTF8, "application/json")
-        ' A non-success response leaves AppToken unchanged and shows nothing. Only exceptions
-        ' reach the status message.
-        Try
-            ' Send POST request to login endpoint
-            Dim response As HttpResponseMessage = Await httpClient.PostAsync($"{SiteURL}{ApiPath}/login", content)
+            ' Serialize login data to JSON
+            Dim content As New StringContent(JsonConvert.SerializeObject(loginData), Encoding.UTF8, "application/json")
+            ' A non-success response leaves AppToken unchanged and shows nothing. Only exceptions
+            ' reach the status message.
+            Try
+                ' Send POST request to login endpoint
+                Dim response As HttpResponseMessage = Await httpClient.PostAsync($"{SiteURL}{ApiPath}/login", content)
 
-            ' Check if the request was successful (status code 200)
-            If response.IsSuccessStatusCode Then
-                ' Response was successful, parse the JSON response
-                Dim data As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(Await response.Content.ReadAsStringAsync())
-                ' Login successful, get the token from the response data:
-                AppToken = data("token").ToString()
-                ' Split the token by its three periods to separate the header, payload, and signature
-                Dim tokensplitter As String() = AppToken.Split(".")
-                ' Check if the token has the expected format (header, payload, and signature)
-                If tokensplitter.Length = 3 Then
-                    Dim payload As String = tokensplitter(1) ' Payload is the second part of the token
+                ' Check if the request was successful (status code 200)
+                If response.IsSuccessStatusCode Then
+                    ' Response was successful, parse the JSON response
+                    Dim data As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(Await response.Content.ReadAsStringAsync())
+                    ' Login successful, get the token from the response data:
+                    AppToken = data("token").ToString()
+                    ' Split the token by its three periods to separate the header, payload, and signature
+                    Dim tokensplitter As String() = AppToken.Split(".")
+                    ' Check if the token has the expected format (header, payload, and signature)
+                    If tokensplitter.Length = 3 Then
+                        Dim payload As String = tokensplitter(1) ' Payload is the second part of the token
 
-                    ' Decode the base64 URL encoded payload
-                    payload = payload.Replace("-", "+").Replace("_", "/")
-                    payload = payload.PadRight(payload.Length + (4 - payload.Length Mod 4) Mod 4, "="c)
+                        ' Decode the base64 URL encoded payload
+                        payload = payload.Replace("-", "+").Replace("_", "/")
+                        payload = payload.PadRight(payload.Length + (4 - payload.Length Mod 4) Mod 4, "="c)
 
-                    Dim bytes As Byte() = Convert.FromBase64String(payload)
-                    Dim decodedPayload As String = Encoding.UTF8.GetString(bytes)
-                    ' Now you have the decoded payload, you can access any claims or data within it
-                    ' For example, if the payload contains a user ID claim, you can access it like this:
-                    Dim payloadData As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(decodedPayload)
-                    If payloadData.ContainsKey("exp") Then
-                        ' Assuming payloadData is a dictionary containing the token's payload data
-                        Dim expiration As Long = Convert.ToInt64(payloadData("exp"))
+                        Dim bytes As Byte() = Convert.FromBase64String(payload)
+                        Dim decodedPayload As String = Encoding.UTF8.GetString(bytes)
+                        ' Now you have the decoded payload, you can access any claims or data within it
+                        ' For example, if the payload contains a user ID claim, you can access it like this:
+                        Dim payloadData As Dictionary(Of String, Object) = JsonConvert.DeserializeObject(Of Dictionary(Of String, Object))(decodedPayload)
+                        If payloadData.ContainsKey("exp") Then
+                            ' Assuming payloadData is a dictionary containing the token's payload data
+                            Dim expiration As Long = Convert.ToInt64(payloadData("exp"))
 
-                        ' Convert seconds to DateTime
-                        Dim expirationTime As DateTimeOffset = DateTimeOffset.FromUnixTimeSeconds(expiration)
+                            ' Convert seconds to DateTime
+                            Dim expirationTime As DateTimeOffset = DateTimeOffset.FromUnixTimeSeconds(expiration)
 
-                        ' Convert expiration time to local time and calculate duration until expiration
-                        Dim durationUntilExpiration As TimeSpan = expirationTime.ToLocalTime() - DateTimeOffset.Now
+                            ' Convert expiration time to local time and calculate duration until expiration
+                            Dim durationUntilExpiration As TimeSpan = expirationTime.ToLocalTime() - DateTimeOffset.Now
 
-                        ' Trigger event 1 minute before expiration
-                        Dim earlyTriggerTimer As New Timer()
-                        AppRenewSessionTimer = earlyTriggerTimer
-                        earlyTriggerTimer.Interval = CInt(durationUntilExpiration.TotalMilliseconds - 60000)
-                        ' The service account's expiry goes to its own handler, not the user's.
-                        AddHandler earlyTriggerTimer.Tick, AddressOf AppRenewSessionTimer_Tick
-                        earlyTriggerTimer.Start()
+                            ' Trigger event 1 minute before expiration
+                            Dim earlyTriggerTimer As New Timer()
+                            AppRenewSessionTimer = earlyTriggerTimer
+                            earlyTriggerTimer.Interval = CInt(durationUntilExpiration.TotalMilliseconds - 60000)
+                            ' The service account's expiry goes to its own handler, not the user's.
+                            AddHandler earlyTriggerTimer.Tick, AddressOf AppRenewSessionTimer_Tick
+                            earlyTriggerTimer.Start()
+                        End If
                     End If
-                End If
 
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"Application Account couldn't connect.", 10000)
-        End Try
+                End If
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"Application Account couldn't connect.", 10000)
+            End Try
+        End Using
     End Sub
 End Class
 End Namespace

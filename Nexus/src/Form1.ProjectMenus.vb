@@ -116,36 +116,37 @@ Namespace Nexus
                     Dim pid = projectCreation.projectId
                     Try
                         Dim token = ParentScope.MenuScope.MainForm.SavedToken
-                        Dim client As New HttpClient()
-                        client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
-                        ' Include writes every property Nothing as an explicit JSON null instead
-                        ' of leaving it out of the body.
-                        Dim jsonSettings As New JsonSerializerSettings With {
-                            .NullValueHandling = NullValueHandling.Include
-                        }
-                        Dim jsonContent As String = JsonConvert.SerializeObject(projectCreation, jsonSettings)
+                        Using client As New HttpClient()
+                            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
+                            ' Include writes every property Nothing as an explicit JSON null instead
+                            ' of leaving it out of the body.
+                            Dim jsonSettings As New JsonSerializerSettings With {
+                                .NullValueHandling = NullValueHandling.Include
+                            }
+                            Dim jsonContent As String = JsonConvert.SerializeObject(projectCreation, jsonSettings)
 
-                        ' Prepare the content for the PUT request
-                        Dim content As New StringContent(jsonContent, Encoding.UTF8, "application/json")
+                            ' Prepare the content for the PUT request
+                            Dim content As New StringContent(jsonContent, Encoding.UTF8, "application/json")
 
-                        ' Send the PUT request with Bearer token
-                        Dim response As HttpResponseMessage = Await client.PutAsync($"{ParentScope.MenuScope.MainForm.SiteURL}{ParentScope.MenuScope.MainForm.ApiPath}/projects/{pid}", content)
+                            ' Send the PUT request with Bearer token
+                            Dim response As HttpResponseMessage = Await client.PutAsync($"{ParentScope.MenuScope.MainForm.SiteURL}{ParentScope.MenuScope.MainForm.ApiPath}/projects/{pid}", content)
 
-                        ' Handle the response
-                        If response.IsSuccessStatusCode Then
-                            ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, "Project saved successfully!", 10000)
-                            For Each t As ClosableTabPage In ParentScope.MenuScope.MainForm.Tabs_Container.TabPages
-                                ' Every tab page must be a ClosableTabPage whose Tag is a TagData.
-                                ' Any other Tag fails the cast, and a Nothing Tag fails on
-                                ' projectId. Only pages with projectId 0 are reloaded.
-                                If DirectCast(t.Tag, TagData).projectId = 0 Then
-                                    Await ParentScope.MenuScope.MainForm.FetchAndPopulateProjects(t)
-                                End If
-                            Next
-                        Else
-                            ' Only the reason phrase is shown. The response body is not read.
-                            ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
-                        End If
+                            ' Handle the response
+                            If response.IsSuccessStatusCode Then
+                                ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, "Project saved successfully!", 10000)
+                                For Each t As ClosableTabPage In ParentScope.MenuScope.MainForm.Tabs_Container.TabPages
+                                    ' Every tab page must be a ClosableTabPage whose Tag is a TagData.
+                                    ' Any other Tag fails the cast, and a Nothing Tag fails on
+                                    ' projectId. Only pages with projectId 0 are reloaded.
+                                    If DirectCast(t.Tag, TagData).projectId = 0 Then
+                                        Await ParentScope.MenuScope.MainForm.FetchAndPopulateProjects(t)
+                                    End If
+                                Next
+                            Else
+                                ' Only the reason phrase is shown. The response body is not read.
+                                ParentScope.MenuScope.MainForm.TimedMessage(ParentScope.MenuScope.MainForm.Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
+                            End If
+                        End Using
                     Catch ex As Exception
                         ' Only serialization and the request are inside this Try. Failures in
                         ' fetching details or showing the dialog are not handled here.

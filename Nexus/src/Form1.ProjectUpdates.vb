@@ -25,29 +25,30 @@ Partial Public Class Form1
     Async Function UpdateProject(projectinfo As Project, projectId As Integer) As Task(Of Boolean)
         Try
             Dim token As String = SavedToken
-            Dim client As New HttpClient()
-            client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
+            Using client As New HttpClient()
+                client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
 
-            ' Serialize the project data
-            Dim serializerSettings = New JsonSerializerSettings With {
-                .NullValueHandling = NullValueHandling.Include
-            }
-            ' Null properties are written as explicit JSON nulls, so the request body always has
-            ' every field of Project.
-            Dim projectJson As String = JsonConvert.SerializeObject(projectinfo, serializerSettings)
-            Dim content As New StringContent(projectJson, Encoding.UTF8, "application/json")
+                ' Serialize the project data
+                Dim serializerSettings = New JsonSerializerSettings With {
+                    .NullValueHandling = NullValueHandling.Include
+                }
+                ' Null properties are written as explicit JSON nulls, so the request body always has
+                ' every field of Project.
+                Dim projectJson As String = JsonConvert.SerializeObject(projectinfo, serializerSettings)
+                Dim content As New StringContent(projectJson, Encoding.UTF8, "application/json")
 
-            ' Send the update request
-            Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{projectId}", content)
+                ' Send the update request
+                Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{projectId}", content)
 
-            ' Ensure success status
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                ' Failure never returns False. This throw is caught below and rethrown, so the
-                ' caller gets "Error: Server Error: <reason>".
-                Throw New Exception($"Server Error: {response.ReasonPhrase}")
-            End If
+                ' Ensure success status
+                If response.IsSuccessStatusCode Then
+                    Return True
+                Else
+                    ' Failure never returns False. This throw is caught below and rethrown, so the
+                    ' caller gets "Error: Server Error: <reason>".
+                    Throw New Exception($"Server Error: {response.ReasonPhrase}")
+                End If
+            End Using
         Catch ex As Exception
             ' Handle exceptions with detailed error messages
             Throw New Exception($"Error: {ex.Message}")
@@ -57,26 +58,27 @@ Partial Public Class Form1
     Async Function UpdateProjectVisibility(projectVisibility As String, projectId As Integer) As Task(Of Boolean)
         Try
             Dim token As String = SavedToken
-            Dim client As New HttpClient()
-            client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
+            Using client As New HttpClient()
+                client.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", token)
 
-            ' Serialize the project data
-            Dim projectJson As String = JsonConvert.SerializeObject(New With {.visibility = projectVisibility})
-            ' The body has one field, for example {"visibility":"public"} when projectVisibility
-            ' is "public".
-            Dim content As New StringContent(projectJson, Encoding.UTF8, "application/json")
+                ' Serialize the project data
+                Dim projectJson As String = JsonConvert.SerializeObject(New With {.visibility = projectVisibility})
+                ' The body has one field, for example {"visibility":"public"} when projectVisibility
+                ' is "public".
+                Dim content As New StringContent(projectJson, Encoding.UTF8, "application/json")
 
-            ' Send the update request
-            Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{projectId}/visibility", content)
+                ' Send the update request
+                Dim response As HttpResponseMessage = Await client.PutAsync($"{SiteURL}{ApiPath}/projects/{projectId}/visibility", content)
 
-            ' Ensure success status
-            If response.IsSuccessStatusCode Then
-                Return True
-            Else
-                ' As in UpdateProject, a non-success status reaches the caller as a rethrown
-                ' exception, never as False.
-                Throw New Exception($"Server Error: {response.ReasonPhrase}")
-            End If
+                ' Ensure success status
+                If response.IsSuccessStatusCode Then
+                    Return True
+                Else
+                    ' As in UpdateProject, a non-success status reaches the caller as a rethrown
+                    ' exception, never as False.
+                    Throw New Exception($"Server Error: {response.ReasonPhrase}")
+                End If
+            End Using
         Catch ex As Exception
             ' Handle exceptions with detailed error messages
             Throw New Exception($"Error: {ex.Message}")

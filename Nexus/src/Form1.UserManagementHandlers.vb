@@ -38,17 +38,18 @@ Partial Public Class Form1
             Try
                 ' Send PUT request to update user
                 Dim token As String = MainForm.SavedToken
-                Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
-                Dim json As String = JsonConvert.SerializeObject(updatedUser)
-                Dim content As New StringContent(json, Encoding.UTF8, "application/json")
-                ' Adjust the URL as needed for your API
-                Dim response As HttpResponseMessage = Await client.PutAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users/{selectedUser.userId}", content)
-                If response.IsSuccessStatusCode Then
-                    MainForm.TimedMessage(MainForm.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
-                Else
-                    MainForm.TimedMessage(MainForm.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
-                End If
+                Using client As New HttpClient()
+                    client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
+                    Dim json As String = JsonConvert.SerializeObject(updatedUser)
+                    Dim content As New StringContent(json, Encoding.UTF8, "application/json")
+                    ' Adjust the URL as needed for your API
+                    Dim response As HttpResponseMessage = Await client.PutAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users/{selectedUser.userId}", content)
+                    If response.IsSuccessStatusCode Then
+                        MainForm.TimedMessage(MainForm.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
+                    Else
+                        MainForm.TimedMessage(MainForm.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
+                    End If
+                End Using
             Catch ex As Exception
                 MainForm.TimedMessage(MainForm.Status_Main, $"Error: {ex.Message}", 10000)
             End Try
@@ -56,65 +57,66 @@ Partial Public Class Form1
             ' This reload runs whether the PUT succeeded, returned an error status or threw, so
             ' the list always shows what the server holds after the attempt.
             Try
-                Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", MainForm.SavedToken)
-                Dim response As HttpResponseMessage = Await client.GetAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users")
-                If response.IsSuccessStatusCode Then
-                    ' Read the JSON response content as a string
-                    Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
+                Using client As New HttpClient()
+                    client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", MainForm.SavedToken)
+                    Dim response As HttpResponseMessage = Await client.GetAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users")
+                    If response.IsSuccessStatusCode Then
+                        ' Read the JSON response content as a string
+                        Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
 
-                    ' Deserialize JSON to list of users
-                    Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(jsonResponse)
+                        ' Deserialize JSON to list of users
+                        Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(jsonResponse)
 
-                    ' Suspend ListView UI updates during the bulk insert
-                    UserListView.SuspendLayout()
-                    ' Items are cleared before rebuilding, so any earlier Tag references are
-                    ' dropped. If the role is neither Admin nor Manager, the list stays empty.
-                    UserListView.Items.Clear()
+                        ' Suspend ListView UI updates during the bulk insert
+                        UserListView.SuspendLayout()
+                        ' Items are cleared before rebuilding, so any earlier Tag references are
+                        ' dropped. If the role is neither Admin nor Manager, the list stays empty.
+                        UserListView.Items.Clear()
 
-                    For Each userEntry As User In users
-                        ' As on opening the tab, entries with a userId below 1 are never listed.
-                        If userEntry.userId < 1 Then Continue For
-                        ' Create ListViewItem for each user
-                        Dim listItem As New ListViewItem(userEntry.username)
-                        ' Admins get every user. Managers get only entries whose role string is
-                        ' exactly "User". The column order below must match the ListView's column
-                        ' headers.
-                        If MainForm.MyRole = Roles.Admin Then
-                            listItem.SubItems.Add(userEntry.DisplayName)
-                            listItem.SubItems.Add(userEntry.email)
-                            ' Users without a "shortcode" metadata key show "N/A" rather than
-                            ' failing the lookup.
-                            listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
-                            listItem.SubItems.Add(userEntry.role)
-                            listItem.SubItems.Add(userEntry.status)
-                            listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
-                            ' The edit handlers read this Tag back with TryCast, so it must stay a
-                            ' User object.
-                            listItem.Tag = userEntry ' Store User object in Tag property
-                            UserListView.Items.Add(listItem)
-                        Else
-                            If MainForm.MyRole = Roles.Manager Then
-                                If userEntry.role = "User" Then
-                                    listItem.SubItems.Add(userEntry.DisplayName)
-                                    listItem.SubItems.Add(userEntry.email)
-                                    listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
-                                    listItem.SubItems.Add(userEntry.role)
-                                    listItem.SubItems.Add(userEntry.status)
-                                    listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
-                                    listItem.Tag = userEntry ' Store User object in Tag property
-                                    UserListView.Items.Add(listItem)
+                        For Each userEntry As User In users
+                            ' As on opening the tab, entries with a userId below 1 are never listed.
+                            If userEntry.userId < 1 Then Continue For
+                            ' Create ListViewItem for each user
+                            Dim listItem As New ListViewItem(userEntry.username)
+                            ' Admins get every user. Managers get only entries whose role string is
+                            ' exactly "User". The column order below must match the ListView's column
+                            ' headers.
+                            If MainForm.MyRole = Roles.Admin Then
+                                listItem.SubItems.Add(userEntry.DisplayName)
+                                listItem.SubItems.Add(userEntry.email)
+                                ' Users without a "shortcode" metadata key show "N/A" rather than
+                                ' failing the lookup.
+                                listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
+                                listItem.SubItems.Add(userEntry.role)
+                                listItem.SubItems.Add(userEntry.status)
+                                listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
+                                ' The edit handlers read this Tag back with TryCast, so it must stay a
+                                ' User object.
+                                listItem.Tag = userEntry ' Store User object in Tag property
+                                UserListView.Items.Add(listItem)
+                            Else
+                                If MainForm.MyRole = Roles.Manager Then
+                                    If userEntry.role = "User" Then
+                                        listItem.SubItems.Add(userEntry.DisplayName)
+                                        listItem.SubItems.Add(userEntry.email)
+                                        listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
+                                        listItem.SubItems.Add(userEntry.role)
+                                        listItem.SubItems.Add(userEntry.status)
+                                        listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
+                                        listItem.Tag = userEntry ' Store User object in Tag property
+                                        UserListView.Items.Add(listItem)
+                                    End If
                                 End If
                             End If
-                        End If
 
-                    Next
+                        Next
 
-                    ' Resume ListView UI updates
-                    UserListView.ResumeLayout()
-                Else
-                    MainForm.TimedMessage(MainForm.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
-                End If
+                        ' Resume ListView UI updates
+                        UserListView.ResumeLayout()
+                    Else
+                        MainForm.TimedMessage(MainForm.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
+                    End If
+                End Using
             Catch ex As Exception
                 MainForm.TimedMessage(MainForm.Status_Main, $"An error occurred {ex.Message}", 10000)
             End Try
@@ -147,76 +149,78 @@ Partial Public Class Form1
             Try
                 ' Send PUT request to update user
                 Dim token As String = MainForm.SavedToken
-                Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
-                Dim json As String = JsonConvert.SerializeObject(updatedUser)
-                Dim content As New StringContent(json, Encoding.UTF8, "application/json")
-                ' Adjust the URL as needed for your API
-                Dim response As HttpResponseMessage = Await client.PutAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users/{selectedUser.userId}", content)
-                If response.IsSuccessStatusCode Then
-                    MainForm.TimedMessage(MainForm.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
-                Else
-                    MainForm.TimedMessage(MainForm.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
-                End If
+                Using client As New HttpClient()
+                    client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
+                    Dim json As String = JsonConvert.SerializeObject(updatedUser)
+                    Dim content As New StringContent(json, Encoding.UTF8, "application/json")
+                    ' Adjust the URL as needed for your API
+                    Dim response As HttpResponseMessage = Await client.PutAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users/{selectedUser.userId}", content)
+                    If response.IsSuccessStatusCode Then
+                        MainForm.TimedMessage(MainForm.Status_Main, $"User {updatedUser.username} updated successfully!", 10000)
+                    Else
+                        MainForm.TimedMessage(MainForm.Status_Main, $"Server Error: {response.ReasonPhrase}", 10000)
+                    End If
+                End Using
             Catch ex As Exception
                 MainForm.TimedMessage(MainForm.Status_Main, $"Error: {ex.Message}", 10000)
             End Try
 
             ' The reload runs even after a failed save, as in EditUser_Click.
             Try
-                Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", MainForm.SavedToken)
-                Dim response As HttpResponseMessage = Await client.GetAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users")
-                If response.IsSuccessStatusCode Then
-                    ' Read the JSON response content as a string
-                    Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
+                Using client As New HttpClient()
+                    client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", MainForm.SavedToken)
+                    Dim response As HttpResponseMessage = Await client.GetAsync($"{MainForm.SiteURL}{MainForm.ApiPath}/users")
+                    If response.IsSuccessStatusCode Then
+                        ' Read the JSON response content as a string
+                        Dim jsonResponse As String = Await response.Content.ReadAsStringAsync()
 
-                    ' Deserialize JSON to list of users
-                    Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(jsonResponse)
+                        ' Deserialize JSON to list of users
+                        Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(jsonResponse)
 
-                    ' Suspend ListView UI updates during the bulk insert
-                    UserListView.SuspendLayout()
-                    ' Clearing first means a user or role that no longer qualifies disappears from
-                    ' the list.
-                    UserListView.Items.Clear()
+                        ' Suspend ListView UI updates during the bulk insert
+                        UserListView.SuspendLayout()
+                        ' Clearing first means a user or role that no longer qualifies disappears from
+                        ' the list.
+                        UserListView.Items.Clear()
 
-                    For Each userEntry As User In users
+                        For Each userEntry As User In users
 
-                        ' Create ListViewItem for each user
-                        Dim listItem As New ListViewItem(userEntry.username)
-                        If MainForm.MyRole = Roles.Admin Then
-                            listItem.SubItems.Add(userEntry.DisplayName)
-                            listItem.SubItems.Add(userEntry.email)
-                            listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
-                            listItem.SubItems.Add(userEntry.role)
-                            listItem.SubItems.Add(userEntry.status)
-                            listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
-                            listItem.Tag = userEntry ' Store User object in Tag property
-                            UserListView.Items.Add(listItem)
-                        Else
-                            If MainForm.MyRole = Roles.Manager Then
-                                ' The filter compares the role name as a plain string, so the
-                                ' server's spelling of "User" must match.
-                                If userEntry.role = "User" Then
-                                    listItem.SubItems.Add(userEntry.DisplayName)
-                                    listItem.SubItems.Add(userEntry.email)
-                                    listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
-                                    listItem.SubItems.Add(userEntry.role)
-                                    listItem.SubItems.Add(userEntry.status)
-                                    listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
-                                    listItem.Tag = userEntry ' Store User object in Tag property
-                                    UserListView.Items.Add(listItem)
+                            ' Create ListViewItem for each user
+                            Dim listItem As New ListViewItem(userEntry.username)
+                            If MainForm.MyRole = Roles.Admin Then
+                                listItem.SubItems.Add(userEntry.DisplayName)
+                                listItem.SubItems.Add(userEntry.email)
+                                listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
+                                listItem.SubItems.Add(userEntry.role)
+                                listItem.SubItems.Add(userEntry.status)
+                                listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
+                                listItem.Tag = userEntry ' Store User object in Tag property
+                                UserListView.Items.Add(listItem)
+                            Else
+                                If MainForm.MyRole = Roles.Manager Then
+                                    ' The filter compares the role name as a plain string, so the
+                                    ' server's spelling of "User" must match.
+                                    If userEntry.role = "User" Then
+                                        listItem.SubItems.Add(userEntry.DisplayName)
+                                        listItem.SubItems.Add(userEntry.email)
+                                        listItem.SubItems.Add(If(userEntry.MetadataDictionary.ContainsKey("shortcode"), userEntry.MetadataDictionary("shortcode").ToString(), "N/A"))
+                                        listItem.SubItems.Add(userEntry.role)
+                                        listItem.SubItems.Add(userEntry.status)
+                                        listItem.SubItems.Add(If(userEntry.forcePasswordChange, "Yes", "No")) ' Add force password change status
+                                        listItem.Tag = userEntry ' Store User object in Tag property
+                                        UserListView.Items.Add(listItem)
+                                    End If
                                 End If
                             End If
-                        End If
 
-                    Next
+                        Next
 
-                    ' Resume ListView UI updates
-                    UserListView.ResumeLayout()
-                Else
-                    MainForm.TimedMessage(MainForm.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
-                End If
+                        ' Resume ListView UI updates
+                        UserListView.ResumeLayout()
+                    Else
+                        MainForm.TimedMessage(MainForm.Status_Main, $"Failed To load users With status code {response.StatusCode}", 10000)
+                    End If
+                End Using
             Catch ex As Exception
                 MainForm.TimedMessage(MainForm.Status_Main, $"An error occurred {ex.Message}", 10000)
             End Try

@@ -101,52 +101,53 @@ Namespace Nexus
             userListView.Columns.Add(forcePasswordChangeColumn)
 
             Try
-                Dim client As New HttpClient()
-                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+                Using client As New HttpClient()
+                    client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
 
-                Dim responseMessage As HttpResponseMessage = Await client.GetAsync($"{SiteURL}{ApiPath}/users")
+                    Dim responseMessage As HttpResponseMessage = Await client.GetAsync($"{SiteURL}{ApiPath}/users")
 
-                If responseMessage.IsSuccessStatusCode Then
-                    Dim usersJson As String = Await responseMessage.Content.ReadAsStringAsync()
+                    If responseMessage.IsSuccessStatusCode Then
+                        Dim usersJson As String = Await responseMessage.Content.ReadAsStringAsync()
 
-                    Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(usersJson)
+                        Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(usersJson)
 
-                    For Each listedUser As User In users
-                        ' Entries with a userId below 1 are never listed.
-                        If listedUser.userId > 0 Then ' Skip iteration if userId is less than 1
-                            Dim userItem As New ListViewItem(listedUser.username)
-                            ' Populate additional columns here
-                            If MyRole = Roles.Admin Then
-                                userItem.SubItems.Add(listedUser.DisplayName)
-                                userItem.SubItems.Add(listedUser.email)
-                                ' Users without a "shortcode" metadata entry show "N/A" in that
-                                ' column.
-                                userItem.SubItems.Add(If(listedUser.MetadataDictionary.ContainsKey("shortcode"), listedUser.MetadataDictionary("shortcode").ToString(), "N/A"))
-                                userItem.SubItems.Add(listedUser.role)
-                                userItem.SubItems.Add(listedUser.status)
-                                userItem.SubItems.Add(If(listedUser.forcePasswordChange, "Yes", "No"))
-                                ' The tag holds the full User object for the edit handler to read
-                                ' back.
-                                userItem.Tag = listedUser ' Set the user object as the tag
-                                userListView.Items.Add(userItem)
-                            ElseIf MyRole = Roles.Manager Then
-                                If listedUser.role = "User" Then
+                        For Each listedUser As User In users
+                            ' Entries with a userId below 1 are never listed.
+                            If listedUser.userId > 0 Then ' Skip iteration if userId is less than 1
+                                Dim userItem As New ListViewItem(listedUser.username)
+                                ' Populate additional columns here
+                                If MyRole = Roles.Admin Then
                                     userItem.SubItems.Add(listedUser.DisplayName)
                                     userItem.SubItems.Add(listedUser.email)
+                                    ' Users without a "shortcode" metadata entry show "N/A" in that
+                                    ' column.
                                     userItem.SubItems.Add(If(listedUser.MetadataDictionary.ContainsKey("shortcode"), listedUser.MetadataDictionary("shortcode").ToString(), "N/A"))
                                     userItem.SubItems.Add(listedUser.role)
                                     userItem.SubItems.Add(listedUser.status)
                                     userItem.SubItems.Add(If(listedUser.forcePasswordChange, "Yes", "No"))
+                                    ' The tag holds the full User object for the edit handler to read
+                                    ' back.
                                     userItem.Tag = listedUser ' Set the user object as the tag
                                     userListView.Items.Add(userItem)
+                                ElseIf MyRole = Roles.Manager Then
+                                    If listedUser.role = "User" Then
+                                        userItem.SubItems.Add(listedUser.DisplayName)
+                                        userItem.SubItems.Add(listedUser.email)
+                                        userItem.SubItems.Add(If(listedUser.MetadataDictionary.ContainsKey("shortcode"), listedUser.MetadataDictionary("shortcode").ToString(), "N/A"))
+                                        userItem.SubItems.Add(listedUser.role)
+                                        userItem.SubItems.Add(listedUser.status)
+                                        userItem.SubItems.Add(If(listedUser.forcePasswordChange, "Yes", "No"))
+                                        userItem.Tag = listedUser ' Set the user object as the tag
+                                        userListView.Items.Add(userItem)
+                                    End If
                                 End If
                             End If
-                        End If
-                    Next
+                        Next
 
-                Else
-                    TimedMessage(Status_Main, $"Failed To load users With status code {responseMessage.StatusCode}", 10000)
-                End If
+                    Else
+                        TimedMessage(Status_Main, $"Failed To load users With status code {responseMessage.StatusCode}", 10000)
+                    End If
+                End Using
             Catch ex As Exception
                 ' Handle any exceptions that occur during the request
                 TimedMessage(Status_Main, $"An error occurred {ex.Message}", 10000)
@@ -191,10 +192,11 @@ Namespace Nexus
                                                    Dim doomedUser = CType(userListView.SelectedItems(0).Tag, User)
                                                    If MsgBox($"Are you sure you want to delete {doomedUser.username}?", MsgBoxStyle.YesNo, "Confirm deletion") <> MsgBoxResult.Yes Then Return
                                                    Try
-                                                       Dim client As New HttpClient()
-                                                       client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
-                                                       Dim response As HttpResponseMessage = Await client.DeleteAsync($"{SiteURL}{ApiPath}/users/{doomedUser.userId}")
-                                                       TimedMessage(Status_Main, If(response.IsSuccessStatusCode, $"User {doomedUser.username} deleted.", $"Server Error: {response.ReasonPhrase}"), 10000)
+                                                       Using client As New HttpClient()
+                                                           client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+                                                           Dim response As HttpResponseMessage = Await client.DeleteAsync($"{SiteURL}{ApiPath}/users/{doomedUser.userId}")
+                                                           TimedMessage(Status_Main, If(response.IsSuccessStatusCode, $"User {doomedUser.username} deleted.", $"Server Error: {response.ReasonPhrase}"), 10000)
+                                                       End Using
                                                    Catch ex As Exception
                                                        TimedMessage(Status_Main, $"Error: {ex.Message}", 10000)
                                                    End Try
@@ -231,39 +233,40 @@ Namespace Nexus
         ''' success; callers must tell the two apart.
         ''' </summary>
         Private Async Function FetchProjectFileList(projectId As Integer) As Task(Of List(Of NFile))
-            Dim client As New HttpClient()
-            client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+            Using client As New HttpClient()
+                client.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
 
-            Try
-                Dim response As HttpResponseMessage = Await client.GetAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files")
+                Try
+                    Dim response As HttpResponseMessage = Await client.GetAsync($"{SiteURL}{ApiPath}/projects/{projectId}/files")
 
-                If response.IsSuccessStatusCode Then
-                    Dim responseContent As String = Await response.Content.ReadAsStringAsync()
-                    Dim jsonArray As JArray = JArray.Parse(responseContent)
+                    If response.IsSuccessStatusCode Then
+                        Dim responseContent As String = Await response.Content.ReadAsStringAsync()
+                        Dim jsonArray As JArray = JArray.Parse(responseContent)
 
-                    Dim fileList As New List(Of NFile)
-                    ' An element that is not a JSON object fails this cast outside the inner Try,
-                    ' so the whole call returns Nothing.
-                    For Each item As JObject In jsonArray
-                        Try
-                            ' Entries that cannot be converted to NFile are dropped without a
-                            ' message, so the list may be shorter than the response.
-                            Dim fileEntry As NFile = item.ToObject(Of NFile)()
-                            fileList.Add(fileEntry)
-                        Catch ex As Exception
-                            'Entry couldn't be converted, skip it
-                        End Try
-                    Next
+                        Dim fileList As New List(Of NFile)
+                        ' An element that is not a JSON object fails this cast outside the inner Try,
+                        ' so the whole call returns Nothing.
+                        For Each item As JObject In jsonArray
+                            Try
+                                ' Entries that cannot be converted to NFile are dropped without a
+                                ' message, so the list may be shorter than the response.
+                                Dim fileEntry As NFile = item.ToObject(Of NFile)()
+                                fileList.Add(fileEntry)
+                            Catch ex As Exception
+                                'Entry couldn't be converted, skip it
+                            End Try
+                        Next
 
-                    Return fileList
-                Else
-                    TimedMessage(Status_Main, $"Failed to fetch file list with status code: {response.StatusCode}", 10000)
+                        Return fileList
+                    Else
+                        TimedMessage(Status_Main, $"Failed to fetch file list with status code: {response.StatusCode}", 10000)
+                        Return Nothing
+                    End If
+                Catch ex As Exception
+                    TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                     Return Nothing
-                End If
-            Catch ex As Exception
-                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-                Return Nothing
-            End Try
+                End Try
+            End Using
         End Function
 
 

@@ -20,38 +20,39 @@ Partial Public Class Form1
 #Region "Global Vars"
 
     Friend Async Function FetchVar(keyName As String, varType As Type) As Task(Of GlobalVariable)
-        Dim httpClient As New HttpClient()
-        httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
-        Try
-            Dim response As HttpResponseMessage = Await httpClient.GetAsync($"{SiteURL}{ApiPath}/vars/{keyName}")
-            If response.IsSuccessStatusCode Then
-                Dim str As String = Await response.Content.ReadAsStringAsync()
-                ' With TypeNameHandling.None, type names in the payload are ignored, so the result
-                ' type comes only from varType.
-                Dim serializerSettings As New JsonSerializerSettings With {
-                .TypeNameHandling = TypeNameHandling.None
-            }
-                serializerSettings.Converters.Add(New RectangleConverter())
-                Dim globalVar As GlobalVariable = JsonConvert.DeserializeObject(Of GlobalVariable)(str, serializerSettings)
-                ' The payload may carry the value as a JSON string, which is parsed a second time,
-                ' or as an already parsed token. Either way it ends up as varType; any other value
-                ' is returned unchanged.
-                If TypeOf globalVar.ValueJson Is String Then
-                    globalVar.ValueJson = JsonConvert.DeserializeObject(CStr(globalVar.ValueJson), varType, serializerSettings)
-                ElseIf TypeOf globalVar.ValueJson Is JToken Then
-                    globalVar.ValueJson = DirectCast(globalVar.ValueJson, JToken).ToObject(varType, JsonSerializer.Create(serializerSettings))
+        Using httpClient As New HttpClient()
+            httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", SavedToken)
+            Try
+                Dim response As HttpResponseMessage = Await httpClient.GetAsync($"{SiteURL}{ApiPath}/vars/{keyName}")
+                If response.IsSuccessStatusCode Then
+                    Dim str As String = Await response.Content.ReadAsStringAsync()
+                    ' With TypeNameHandling.None, type names in the payload are ignored, so the result
+                    ' type comes only from varType.
+                    Dim serializerSettings As New JsonSerializerSettings With {
+                    .TypeNameHandling = TypeNameHandling.None
+                }
+                    serializerSettings.Converters.Add(New RectangleConverter())
+                    Dim globalVar As GlobalVariable = JsonConvert.DeserializeObject(Of GlobalVariable)(str, serializerSettings)
+                    ' The payload may carry the value as a JSON string, which is parsed a second time,
+                    ' or as an already parsed token. Either way it ends up as varType; any other value
+                    ' is returned unchanged.
+                    If TypeOf globalVar.ValueJson Is String Then
+                        globalVar.ValueJson = JsonConvert.DeserializeObject(CStr(globalVar.ValueJson), varType, serializerSettings)
+                    ElseIf TypeOf globalVar.ValueJson Is JToken Then
+                        globalVar.ValueJson = DirectCast(globalVar.ValueJson, JToken).ToObject(varType, JsonSerializer.Create(serializerSettings))
+                    End If
+                    Return globalVar
+                Else
+                    ' On failure the error shows in the status bar for 10 seconds and Nothing is
+                    ' returned, so callers must check for Nothing.
+                    TimedMessage(Status_Main, $"Failed to fetch global variable with status code: {response.StatusCode}", 10000)
+                    Return Nothing
                 End If
-                Return globalVar
-            Else
-                ' On failure the error shows in the status bar for 10 seconds and Nothing is
-                ' returned, so callers must check for Nothing.
-                TimedMessage(Status_Main, $"Failed to fetch global variable with status code: {response.StatusCode}", 10000)
+            Catch ex As Exception
+                TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
                 Return Nothing
-            End If
-        Catch ex As Exception
-            TimedMessage(Status_Main, $"An error occurred: {ex.Message}", 10000)
-            Return Nothing
-        End Try
+            End Try
+        End Using
     End Function
 
     ''' <summary>
@@ -153,16 +154,17 @@ Partial Public Class Form1
             Dim newUser As UserCreation = frmUsers.NewUser
             Try
                 Dim token As String = SavedToken
-                Dim httpClient As New HttpClient()
-                httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
-                Dim json As String = JsonConvert.SerializeObject(newUser)
-                Dim content As New StringContent(json, Encoding.UTF8, "application/json")
-                Dim response As HttpResponseMessage = Await httpClient.PostAsync($"{SiteURL}{ApiPath}/users", content)
-                If response.IsSuccessStatusCode Then
-                    TimedMessage(Status_Main, $"User {newUser.username} created successfully!", 10000)
-                Else
-                    TimedMessage(Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
-                End If
+                Using httpClient As New HttpClient()
+                    httpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
+                    Dim json As String = JsonConvert.SerializeObject(newUser)
+                    Dim content As New StringContent(json, Encoding.UTF8, "application/json")
+                    Dim response As HttpResponseMessage = Await httpClient.PostAsync($"{SiteURL}{ApiPath}/users", content)
+                    If response.IsSuccessStatusCode Then
+                        TimedMessage(Status_Main, $"User {newUser.username} created successfully!", 10000)
+                    Else
+                        TimedMessage(Status_Main, $"Server Error {response.ReasonPhrase}", 10000)
+                    End If
+                End Using
             Catch ex As Exception
                 TimedMessage(Status_Main, $"Error {ex.Message}", 10000)
             End Try
