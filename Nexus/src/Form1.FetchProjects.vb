@@ -161,10 +161,6 @@ Partial Public Class Form1
                         .metadata = JsonConvert.DeserializeObject(Of ProjectMetadata)(projectin.metadata),
                         .visibility = projectin.visibility
                     }
-                    ' This reads through metadata.ParticipantLayout, and yields Nothing when the
-                    ' project has no metadata or no ParticipantLayout.
-                    Dim y = project.metadata?.ParticipantLayout?.CategoryOrder
-
                     ' Return the project object
                     Return project
                 Else
