@@ -506,9 +506,7 @@ Partial Public Class Form1
 
         ' The old tab contents are removed only here, after both fetches and the whole build have
         ' finished. If an Await above throws, the tab keeps what it showed before.
-        For Each oldCtrl As Control In ntp.Controls.Cast(Of Control)().ToList()
-            DisposeJobListControl(oldCtrl)
-        Next
+        DisposeChildControls(ntp)
         ntp.Controls.Clear()
         ntp.Controls.Add(panelJobList)
         panelJobList.Visible = True
@@ -517,21 +515,6 @@ Partial Public Class Form1
         ' Returns the same tab page that was passed in, now holding the new job list.
         Return ntp
     End Function
-
-    ' Disposes a control tree together with the fonts and context menus that its controls own.
-    Private Sub DisposeJobListControl(ctrl As Control)
-        For Each child As Control In ctrl.Controls.Cast(Of Control)().ToList()
-            DisposeJobListControl(child)
-        Next
-        Dim ownFont As Font = Nothing
-        If ctrl.Parent IsNot Nothing AndAlso ctrl.Font IsNot ctrl.Parent.Font AndAlso ctrl.Font IsNot Me.DefaultListViewFont Then
-            ownFont = ctrl.Font
-        End If
-        Dim cms As ContextMenuStrip = ctrl.ContextMenuStrip
-        ctrl.Dispose()
-        If cms IsNot Nothing Then cms.Dispose()
-        If ownFont IsNot Nothing Then ownFont.Dispose()
-    End Sub
 
 End Class
 End Namespace

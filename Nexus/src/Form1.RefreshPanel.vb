@@ -526,11 +526,16 @@ Partial Public Class Form1
         Next
     End Sub
 
-    Private Sub DisposeChildControls(host As Panel)
+    ' Disposes the controls inside host, with their own controls and the fonts and context menus
+    ' that they own. A font that a control only inherits from host is left alone.
+    Private Sub DisposeChildControls(host As Control)
         For Each _old As Control In host.Controls.Cast(Of Control)().ToList()
+            DisposeChildControls(_old)
             Dim _font As Font = _old.Font
+            Dim _menu As ContextMenuStrip = _old.ContextMenuStrip
             _old.Dispose()
-            If _font IsNot host.Font Then _font.Dispose()
+            If _menu IsNot Nothing Then _menu.Dispose()
+            If _font IsNot host.Font AndAlso _font IsNot DefaultListViewFont Then _font.Dispose()
         Next
     End Sub
 End Class
