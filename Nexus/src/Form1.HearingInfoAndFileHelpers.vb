@@ -49,7 +49,7 @@ Partial Public Class Form1
             End Select
         Next
 
-        If e.Button = MouseButtons.Right AndAlso Panel IsNot Nothing Then
+        If e.Button = MouseButtons.Right Then
             Dim contextMenu As New ContextMenuStrip
             Dim thisHearing As Nexus.HearingInformation = Nothing
 

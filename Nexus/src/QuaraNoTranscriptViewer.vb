@@ -260,8 +260,7 @@ Public Class QuaraNoTranscriptViewer
                 matchIndex = IndexOfToken(transcriptText, searchToken, matchIndex + 1)
             End While
 
-            ' Still validate after wrap
-            If matchIndex < 0 OrElse Not IsValidBoundary(transcriptText, matchIndex, searchToken.Length) Then
+            If matchIndex < 0 Then
                 Return ' No valid occurrence exists
             End If
         End If
