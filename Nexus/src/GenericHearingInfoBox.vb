@@ -12,6 +12,10 @@ Public Class GenericHearingInfoBox
 
     Private undoStack As New Stack(Of String)()
     ''' <summary>
+    ''' The box's state before the latest edit, which TextChanged pushes so Undo can go back to it.
+    ''' </summary>
+    Private lastRtf As String = String.Empty
+    ''' <summary>
     ''' This flag is true only while Undo is writing a restored state into the box.
     ''' </summary>
     Private undoing As Boolean = False
@@ -31,6 +35,7 @@ Public Class GenericHearingInfoBox
         ' The constructor argument must be valid RTF, because the Rtf setter throws an exception
         ' otherwise.
         rtb_Info.Rtf = Me.initialRtf
+        lastRtf = rtb_Info.Rtf
 
         ' Set up event handling for toolbar button clicks
         Me.SetupToolStripFormatting()
@@ -124,7 +129,7 @@ Public Class GenericHearingInfoBox
         ' Try to parse the input value as a float
         If Single.TryParse(toolStripFontSize.Text, newSize) AndAlso newSize >= 1 AndAlso newSize <= 1638 Then
             ' If the input is valid, update the font size of the selected text in the RichTextBox
-            rtb_Info.SelectionFont = New Font(rtb_Info.SelectionFont.FontFamily, newSize, rtb_Info.SelectionFont.Style)
+            If rtb_Info.SelectionFont IsNot Nothing Then rtb_Info.SelectionFont = New Font(rtb_Info.SelectionFont.FontFamily, newSize, rtb_Info.SelectionFont.Style)
         Else
             ' If the input is invalid, cancel the change and keep the old font size
             e.Cancel = True
@@ -143,7 +148,7 @@ Public Class GenericHearingInfoBox
             ' Try to parse the input value as a float
             If Single.TryParse(toolStripFontSize.Text, newSize) AndAlso newSize >= 1 AndAlso newSize <= 1638 Then
                 ' If the input is valid, update the font size of the selected text in the RichTextBox
-                rtb_Info.SelectionFont = New Font(rtb_Info.SelectionFont.FontFamily, newSize, rtb_Info.SelectionFont.Style)
+                If rtb_Info.SelectionFont IsNot Nothing Then rtb_Info.SelectionFont = New Font(rtb_Info.SelectionFont.FontFamily, newSize, rtb_Info.SelectionFont.Style)
             End If
 
             ' Prevent the "ding" sound when the Enter key is pressed
@@ -256,18 +261,20 @@ Public Class GenericHearingInfoBox
             ' Pop the previous state from the stack and restore it
             Dim previousRtf As String = undoStack.Pop()
             rtb_Info.Rtf = previousRtf
+            lastRtf = rtb_Info.Rtf
 
             ' Reset the undoing flag
             undoing = False
         End If
     End Sub
     Private Sub rtb_Info_TextChanged(sender As Object, e As EventArgs)
-        ' Push the current state onto the stack when text changes
+        ' Push the state from before this change onto the stack when text changes
         If Not undoing Then
             ' Each edit pushes the whole document's RTF, so memory use grows with the number of
             ' edits.
-            undoStack.Push(rtb_Info.Rtf)
+            undoStack.Push(lastRtf)
         End If
+        lastRtf = rtb_Info.Rtf
     End Sub
     ''' <summary>
     ''' This returns the current RTF whether the user pressed OK or Cancel, so callers should check

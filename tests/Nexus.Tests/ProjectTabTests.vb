@@ -420,13 +420,23 @@ Public Class ProjectTabTests
             RightClick(info)
             Choose(ShownMenu(), "Copy To Clipboard")
             Assert.Contains("Plain notes", CStr(Clipboard.GetData(DataFormats.Rtf)))
+            ' Each Undo takes back the one edit before it, also after an earlier Undo.
+            Dim undone As String = ""
             OnDialog = Sub(f)
-                           DirectCast(f, GenericHearingInfoBox).rtb_Info.Text = "Edited notes"
-                           DirectCast(f, GenericHearingInfoBox).btn_OK.PerformClick()
+                           Dim box = DirectCast(f, GenericHearingInfoBox)
+                           For Each attempt In {1, 2}
+                               box.rtb_Info.Text = "Edited notes"
+                               box.ToolStrip_Format.Items.OfType(Of ToolStripMenuItem).Single(Function(i) i.Text.StartsWith("Undo")).PerformClick()
+                               undone &= box.rtb_Info.Text
+                           Next
+                           box.rtb_Info.Text = "Edited notes"
+                           box.btn_OK.PerformClick()
                        End Sub
             RightClick(info)
             Choose(ShownMenu(), "Edit Information")
             Pump(Function() FindControls(Of RichTextBox)(panel("GenericInfo")).Any(Function(r) r.Text.Contains("Edited notes")))
+            Assert.Contains("Plain notes", undone)
+            Assert.DoesNotContain("Edited", undone)
             Assert.Contains("Edited notes", CStr(Metadata(client, id)("GenericInfo")))
 
             ' Participants and glossary editors, saved through the project and redrawn.
