@@ -270,8 +270,9 @@ Partial Public Class Form1
     ''' user's SavedToken.
     ''' </summary>
     Private Async Sub AppLogin()
-        Dim AppUser As String = "appacct"  ' Replace with actual username
-        Dim AppPass As String = "APP_ACCOUNT_PASSWORD"  ' Replace with actual password
+        ' The account's name and password are application settings, set in Nexus.exe.config.
+        Dim AppUser As String = My.Settings.AppUser
+        Dim AppPass As String = My.Settings.AppPass
 
         ' Create HttpClient instance
         Using httpClient As New HttpClient()

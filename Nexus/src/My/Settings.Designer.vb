@@ -171,6 +171,20 @@ Namespace My
                 Return CType(Me("OpenAiApiKey"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("appacct")> _
+        Public ReadOnly Property AppUser() As String
+            Get
+                Return CType(Me("AppUser"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("APP_ACCOUNT_PASSWORD")> _
+        Public ReadOnly Property AppPass() As String
+            Get
+                Return CType(Me("AppPass"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
