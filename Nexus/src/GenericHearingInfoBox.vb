@@ -273,8 +273,8 @@ Public Class GenericHearingInfoBox
             ' Each edit pushes the whole document's RTF, so memory use grows with the number of
             ' edits.
             undoStack.Push(lastRtf)
+            lastRtf = rtb_Info.Rtf
         End If
-        lastRtf = rtb_Info.Rtf
     End Sub
     ''' <summary>
     ''' This returns the current RTF whether the user pressed OK or Cancel, so callers should check
